@@ -249,7 +249,7 @@ Public Class CRApplicants
 
     Private Function FindConString(Auth As String) As String
         Dim conKey As Microsoft.Win32.RegistryKey
-        conKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Visibility Software\Cyber Recruiter", True)
+        conKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\CydeVo\Cyber Recruiter", True)
         If conKey Is Nothing Then Exit Function
 
         Dim csKey, s As String
@@ -541,8 +541,8 @@ Public Class CRApplicants
                     Dim ac4 As SqlCommand
                     ac4 = New SqlCommand("insert reqhistory(code,histdate,histtype,prettyhistory,changedby,changedate,changetime) values(@code," & FBD(AD) & ",@histtype,@pretty,'API','" & Today.ToString("MM/dd/yyyy") & "','" & TimeOfDay.ToString("T") & "')", con)
                     AddParam(ac4, "@code", AllCRFunctions.TU(Req))
-                    AddParam(ac4, "@histtype", "Applicant Assigned (<a href=AppDetail.aspx?applnum=" & FBN(Re) & ">" & AllCRFunctions.FindApplicantName(FBN(Re), Session("ConString")) & "</A>)  <a href=PrintResume.aspx?applnum=" & FBN(Re) & " TARGET=""_blank"">Resume</A>")
-                    AddParam(ac4, "@pretty", "Applicant Assigned (" & AllCRFunctions.FindApplicantName(FBN(Re), Session("ConString")) & ")")
+                    AddParam(ac4, "@histtype", "Applicant Assigned (<a href=AppDetail.aspx?applnum=" & FBN(Re) & ">" & AllCRFunctions.FindApplicantName(FBN(Re), con) & "</A>)  <a href=PrintResume.aspx?applnum=" & FBN(Re) & " TARGET=""_blank"">Resume</A>")
+                    AddParam(ac4, "@pretty", "Applicant Assigned (" & AllCRFunctions.FindApplicantName(FBN(Re), con) & ")")
                     ac4.ExecuteNonQuery()
 
 

@@ -929,7 +929,7 @@ Public Class CRRequisitions
         rd.Close()
     End Function
     Private Function FindConString(ByVal Auth As String) As String
-        Dim key As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\Visibility Software\Cyber Recruiter", True)
+        Dim key As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\CydeVo\Cyber Recruiter", True)
         If key Is Nothing Then
         Else
             Dim sTemp As String = CStr(key.GetValue("CSKey"))

@@ -410,6 +410,13 @@ Public Class CRCodes
     End Function
 
     ''' <summary>
+    ''' False when the code holds a quote, apostrophe, comma, plus or ampersand.
+    ''' </summary>
+    Private Function CodeisGood(ByVal Code As String) As Boolean
+        Return Code.IndexOfAny(New Char() {""""c, "'"c, ","c, "+"c, "&"c}) < 0
+    End Function
+
+    ''' <summary>
     ''' Returns Nothing when the registry key is missing or CSKey is not exactly 24 characters after
     ''' trimming. The caller then passes that result to SqlConnection.
     ''' </summary>

@@ -278,6 +278,43 @@ Partial Public Class AllCRFunctions
 
         Return ReturnHT
     End Function
+    ''' <summary>
+    ''' Trimmed text of a field: "" for null and for SQL Server's empty dates (1/1/1900, 12/30/1899,
+    ''' a bare 12:00:00 AM). Line breaks stay, since callers turn them into &lt;BR&gt;.
+    ''' </summary>
+    Public Shared Function FN(ByVal WhichRecord As System.Data.IDataRecord, ByVal WhichField As String) As String
+        If WhichRecord.IsDBNull(WhichRecord.GetOrdinal(WhichField)) Then Return ""
+        Return BlankEmptyDate(Trim(WhichRecord(WhichField)))
+    End Function
+    Public Shared Function FN(ByVal WhichRecord As System.Data.DataRow, ByVal WhichField As String) As String
+        If IsDBNull(WhichRecord(WhichField)) Then Return ""
+        Return BlankEmptyDate(Trim(WhichRecord(WhichField)))
+    End Function
+    Private Shared Function BlankEmptyDate(ByVal TempField As String) As String
+        If TempField = "1/1/1900" Or TempField = "01/01/1900" Or TempField = "12/30/1899" Or TempField = "12:00:00 AM" Then
+            Return ""
+        End If
+        Return TempField
+    End Function
+    Public Shared Function TU(ByVal WhichString As String) As String
+        Return Trim(UCase(WhichString))
+    End Function
+    ''' <summary>Wraps the trimmed list in the delimiter, e.g. BE("a,b", ",") gives ",a,b,".</summary>
+    Public Shared Function BE(ByVal WhichField As String, ByVal WhichChar As String) As String
+        Dim TempField As String = Trim(WhichField)
+        If Len(Trim(WhichChar)) > 0 Then
+            If Left(TempField, 1) <> Trim(WhichChar) Then TempField = Trim(WhichChar) & TempField
+            If Right(TempField, 1) <> Trim(WhichChar) Then TempField = TempField & Trim(WhichChar)
+        End If
+        Return TempField
+    End Function
+    ''' <summary>Doubles the apostrophes of a value that goes inside '...' in SQL text.</summary>
+    Public Shared Function FQ(ByVal WhichValue As String) As String
+        Return Replace(WhichValue, "'", "''")
+    End Function
+    Public Shared Function CountCommas(ByVal WhichString As String) As Integer
+        Return Len(WhichString) - Len(Replace(WhichString, ",", ""))
+    End Function
     Public Shared Function FBN(ByVal WhichValue As String) As String
         If Len(Trim(WhichValue)) = 0 Then
             Return "0"

@@ -5,7 +5,7 @@ Imports System.Web.UI.Page
 Imports TSHAK.Components
 Partial Public Class AllCRFunctions
  Public Shared Function IsDupCode(ByVal WhichCode As String, ByVal WhichTable As String, ByVal ConString As String) As Boolean
-  Dim IsDupCode As Boolean = False
+  IsDupCode = False
   Dim objCmd As SqlCommand
   Dim objCon As New SqlConnection(ConString)
   Dim objDR As SqlDataReader
@@ -262,6 +262,22 @@ Partial Public Class AllCRFunctions
   End If
   Return (WhichFieldValue)
  End Function
+ ''' <summary>The code whose description matches, the inverse of FindCodeField; "" when none does.</summary>
+ Public Shared Function FindCodeFromDescr(ByVal WhichTable As String, ByVal WhichDescr As String, ByRef con As SqlConnection) As String
+  Dim WhichCode As String = ""
+  If Len(Trim(WhichTable)) > 0 And Len(Trim(WhichDescr)) > 0 Then
+   Dim objCmd As New SqlCommand("select code from codetables where rtrim(upper(wtable))=@wtable and rtrim(upper(descr))=@descr", con)
+   objCmd.Parameters.AddWithValue("@wtable", TU(WhichTable))
+   objCmd.Parameters.AddWithValue("@descr", TU(WhichDescr))
+   Dim objDR As SqlDataReader = objCmd.ExecuteReader()
+   If objDR.HasRows Then
+    objDR.Read()
+    WhichCode = FN(objDR, "code")
+   End If
+   objDR.Close()
+  End If
+  Return (WhichCode)
+ End Function
  Public Shared Function FindDescr(ByVal WhichCode As String, ByVal WhichTable As String, ByVal WhichConString As String) As String
   Dim WhichDescr = WhichCode
   If Len(Trim(WhichCode)) > 0 Then
@@ -478,7 +494,7 @@ Partial Public Class AllCRFunctions
      Dim regKey As Microsoft.Win32.RegistryKey
      Dim key As String
      Try
-      regKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\Northwind Labs\Cyber Recruiter", True)
+      regKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\CydeVo\Cyber Recruiter", True)
       If regKey Is Nothing Then
       Else
        key = regKey.GetValue("CSKey")

@@ -10,6 +10,26 @@ Imports System.IO.File
 Imports Telerik.Web.UI
 Partial Public Class AllCRFunctions
 
+   ''' <summary>The first row's value of the column, with no template filter.</summary>
+   Public Shared Function FindSetupField(ByVal WhichField As String, ByVal WhichTable As String, ByRef con As System.Data.SqlClient.SqlConnection) As String
+      Return FindSetupField(WhichField, WhichTable, con, "")
+   End Function
+
+   ''' <summary>
+   ''' The key for SecureQueryString links: the bytes of setupsystem.InstallCode (the column the
+   ''' FindSetupField fallback adds when it is missing).
+   ''' </summary>
+   Public Shared Function FindQKey(ByRef con As System.Data.SqlClient.SqlConnection) As Byte()
+      Return System.Text.Encoding.UTF8.GetBytes(FindSetupField("installcode", "setupsystem", con))
+   End Function
+
+   ''' <summary>Sets the column to the value in every row of the table (a setup table has one).</summary>
+   Public Shared Sub UpdateTableField(ByVal WhichTable As String, ByVal WhichField As String, ByVal WhichValue As String, ByRef con As System.Data.SqlClient.SqlConnection)
+      Dim cmd As New SqlClient.SqlCommand("update " & WhichTable & " set " & WhichField & "=@value", con)
+      cmd.Parameters.AddWithValue("@value", WhichValue)
+      cmd.ExecuteNonQuery()
+   End Sub
+
    ''' <summary>
    ''' Reads the first row of the column from the table on the caller's open connection, and leaves
    ''' that connection open. A template of "DEFAULT" and a blank template both read the table with
@@ -60,7 +80,7 @@ Partial Public Class AllCRFunctions
                Dim CSvalue As String
                ' The second argument opens the key writable, so the process needs write rights to
                ' it. Any failure here is swallowed by the outer Try.
-               Key = Registry.LocalMachine.OpenSubKey("SOFTWARE\Visibility Software\Cyber Recruiter", True)
+               Key = Registry.LocalMachine.OpenSubKey("SOFTWARE\CydeVo\Cyber Recruiter", True)
                If Key Is Nothing Then
                   Exit Try
                End If

@@ -262,6 +262,34 @@ DoNotWrite:
         End Try
 DoNotWrite:
     End Sub
+    ''' <summary>
+    ''' Sends one message through the SMTP server of the setup table (smtpserver, smtpport, smtpssl,
+    ''' smtpuserid, smtppassword). BodyType "T" sends plain text, anything else HTML. With
+    ''' WriteEmailLog True the message is also written to emaillog.
+    ''' </summary>
+    Public Shared Sub SendCREmailCon(ByVal FromAdd As String, ByVal ToAdd As String, ByVal ESubject As String, ByVal EText As String, ByRef con As SqlClient.SqlConnection, ByVal UserID As String, ByVal WriteEmailLog As Boolean, ByVal Attachments As Hashtable, Optional ByVal BodyType As String = "H")
+        SendCREmail(FromAdd, ToAdd, ESubject, EText, con, UserID, WriteEmailLog, Attachments, "", "", If(BodyType = "T", EmailFormat.Text, EmailFormat.HTML))
+    End Sub
+    Public Shared Sub SendCREmail(ByVal FromAdd As String, ByVal ToAdd As String, ByVal ESubject As String, ByVal EText As String, ByRef con As SqlClient.SqlConnection, ByVal UserID As String, ByVal WriteEmailLog As Boolean, ByVal Attachments As Hashtable, ByVal CCAdd As String, ByVal BCCAdd As String, ByVal Format As EmailFormat)
+        Dim Msg As New System.Net.Mail.MailMessage
+        Msg.From = New System.Net.Mail.MailAddress(FromAdd)
+        Msg.To.Add(New System.Net.Mail.MailAddress(ToAdd))
+        If Len(Trim(CCAdd)) > 0 Then Msg.CC.Add(New System.Net.Mail.MailAddress(CCAdd))
+        If Len(Trim(BCCAdd)) > 0 Then Msg.Bcc.Add(New System.Net.Mail.MailAddress(BCCAdd))
+        Msg.Subject = ESubject
+        Msg.AlternateViews.Add(System.Net.Mail.AlternateView.CreateAlternateViewFromString(EText, Nothing, If(Format = EmailFormat.Text, "text/plain", "text/html")))
+
+        Dim SmtpMail As New System.Net.Mail.SmtpClient
+        SmtpMail.Host = FindSetupField("smtpserver", "setup", con)
+        SmtpMail.Port = CInt(FindSetupField("smtpport", "setup", con))
+        SmtpMail.EnableSsl = TU(FindSetupField("smtpssl", "setup", con)) = "Y"
+        If Len(Trim(FindSetupField("smtpuserid", "setup", con))) > 0 Then
+            SmtpMail.UseDefaultCredentials = False
+            SmtpMail.Credentials = New System.Net.NetworkCredential(FindSetupField("smtpuserid", "setup", con), FindSetupField("smtppassword", "setup", con))
+        End If
+        SmtpMail.Send(Msg)
+        If WriteEmailLog Then AllCRFunctions.WriteEmailLog(ESubject, EText, UserID, con, ToAdd)
+    End Sub
     Public Shared Sub WriteEmailLog(ByVal WhichSubject As String, ByVal WhichMessage As String, ByVal WhichUserID As String, ByVal ConString As String, ByVal SentTo As String)
         Dim con As New SqlClient.SqlConnection(ConString)
         Dim cmd As SqlClient.SqlCommand

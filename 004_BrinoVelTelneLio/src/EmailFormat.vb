@@ -1,3 +1,4 @@
+Partial Public Class AllCRFunctions
 Public Enum EmailFormat
 	''' <summary>
 	''' Zero, so an unassigned EmailFormat value means HTML.
@@ -5,3 +6,4 @@ Public Enum EmailFormat
 	HTML = 0
 	Text = 1
 End Enum
+End Class

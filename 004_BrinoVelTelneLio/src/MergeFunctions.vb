@@ -24,7 +24,7 @@ Public Class MergeFunctions
         con.Open()
         Try
             PrintApp = "N"
-            If Len(Trim(UserID)) > 0 Then PrintApp = AllCRFunctions.FindSecurity("printapp", UserID, ConString)
+            If Len(Trim(UserID)) > 0 Then PrintApp = AllCRFunctions.FindSecurity("printapp", UserID, con)
 
             qKey = AllCRFunctions.FindQKey(con)
 

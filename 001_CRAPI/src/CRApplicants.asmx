@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="CRApplicants.asmx.vb" Class="CRAPI.CRApplicants" %>

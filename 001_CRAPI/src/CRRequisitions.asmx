@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="CRRequisitions.asmx.vb" Class="CRAPI.CRRequisitions" %>

@@ -1,0 +1,1 @@
+<%@ WebService Language="VB" CodeBehind="Code.asmx.vb" Class="CRAPI.CRCodes" %>
