@@ -5,13 +5,13 @@
 #   ./run.sh setup      003's setup form under Xvfb (on $DISPLAY when one is set)
 #   ./run.sh standins   only the stand-ins, for trying 004 from the README example
 # Settings (environment): CR_SQL_PORT (1433), CR_SMTP_PORT (2525), CR_HTTP_PORT (8089),
-# CR_WEB_PORT (8080), CR_RUN (./.run: SQLite files, received mail, logs).
+# CR_WEB_PORT (8080), CR_FCGI_PORT (9000), CR_RUN (./.run: SQLite files, received mail, logs).
 set -euo pipefail
 root=$(cd "$(dirname "$0")" && pwd)
 cd "$root"
 export LANG=en_US.UTF-8 MONO_IOMAP=all DOTNET_CLI_TELEMETRY_OPTOUT=1 DOTNET_NOLOGO=1
 export CR_SQL_PORT=${CR_SQL_PORT:-1433} CR_SMTP_PORT=${CR_SMTP_PORT:-2525} CR_HTTP_PORT=${CR_HTTP_PORT:-8089}
-export CR_WEB_PORT=${CR_WEB_PORT:-8080} CR_RUN=${CR_RUN:-$root/.run}
+export CR_WEB_PORT=${CR_WEB_PORT:-8080} CR_FCGI_PORT=${CR_FCGI_PORT:-9000} CR_RUN=${CR_RUN:-$root/.run}
 export CR_MAIL_DIR=$CR_RUN/mail
 mkdir -p "$CR_RUN/data"
 trap 'kill $(jobs -p) 2>/dev/null || true' EXIT
@@ -47,8 +47,8 @@ case "${1:-}" in
     dotnet build 001_CRAPI/src/CRAPI.vbproj
     standins
     web=$root/001_CRAPI/src
-    sed -e "s#@RUN@#$CR_RUN#g" -e "s#@WEB@#$web#g" -e "s#@PORT@#$CR_WEB_PORT#g" 001_CRAPI/nginx.conf > "$CR_RUN/nginx.conf"
-    start fastcgi 9000 fastcgi-mono-server4 "/applications=/:$web" /socket=tcp:127.0.0.1:9000
+    sed -e "s#@RUN@#$CR_RUN#g" -e "s#@WEB@#$web#g" -e "s#@PORT@#$CR_WEB_PORT#g" -e "s#@FCGI@#$CR_FCGI_PORT#g" 001_CRAPI/nginx.conf > "$CR_RUN/nginx.conf"
+    start fastcgi "$CR_FCGI_PORT" fastcgi-mono-server4 "/applications=/:$web" "/socket=tcp:127.0.0.1:$CR_FCGI_PORT"
     start nginx "$CR_WEB_PORT" nginx -c "$CR_RUN/nginx.conf"
     echo "Web services: http://127.0.0.1:$CR_WEB_PORT/Code.asmx, /CRApplicants.asmx, /CRRequisitions.asmx (Ctrl+C stops)"
     wait
