@@ -30,10 +30,10 @@ start() {
 standins() {
   dotnet build -c Release -v q stubs/SqlServerStandIn >/dev/null
   start sqlserver "$CR_SQL_PORT" dotnet stubs/SqlServerStandIn/bin/Release/net10.0/SqlServerStandIn.dll \
-    --port "$CR_SQL_PORT" --data "$CR_RUN/data" --schema "$root/database/schema.sql"
+    --port "$CR_SQL_PORT" --data "$CR_RUN/data" --schema "$root/database/schema.sql" --create CRDemo
   start smtp "$CR_SMTP_PORT" /usr/bin/python3 -m aiosmtpd -n -l "127.0.0.1:$CR_SMTP_PORT" -c aiosmtpd.handlers.Mailbox "$CR_MAIL_DIR"
   start http "$CR_HTTP_PORT" python3 -u stubs/HttpServices/server.py "$CR_HTTP_PORT"
-  echo "SQL Server stand-in 127.0.0.1,$CR_SQL_PORT (databases in $CR_RUN/data); SMTP 127.0.0.1:$CR_SMTP_PORT (mail in $CR_MAIL_DIR); HTTP stand-in 127.0.0.1:$CR_HTTP_PORT"
+  echo "SQL Server stand-in 127.0.0.1,$CR_SQL_PORT (database CRDemo; more with CREATE DATABASE; files in $CR_RUN/data); SMTP 127.0.0.1:$CR_SMTP_PORT (mail in $CR_MAIL_DIR); HTTP stand-in 127.0.0.1:$CR_HTTP_PORT"
 }
 
 case "${1:-}" in

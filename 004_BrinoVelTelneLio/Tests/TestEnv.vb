@@ -14,9 +14,15 @@ Public Module TestEnv
     Public ReadOnly MailDir As String = If(Environment.GetEnvironmentVariable("CR_MAIL_DIR"), Path.Combine(Path.GetTempPath(), "crmail"))
     Public Const CSKey As String = "TestKey-0123456789abcdef"
 
-    ''' <summary>The connection string of a database that did not exist before (made from the schema).</summary>
+    ''' <summary>The connection string of a new database (CREATE DATABASE makes it from the schema).</summary>
     Public Function NewDatabase() As String
-        Return "Server=127.0.0.1," & SqlPort & ";Database=t" & Guid.NewGuid().ToString("N").Substring(0, 12) & ";User ID=sa;Password=x;Pooling=true"
+        Dim name = "t" & Guid.NewGuid().ToString("N").Substring(0, 12)
+        Exec(ServerConnection("master"), "create database " & name)
+        Return ServerConnection(name)
+    End Function
+
+    Public Function ServerConnection(ByVal database As String) As String
+        Return "Server=127.0.0.1," & SqlPort & ";Database=" & database & ";User ID=sa;Password=x;Pooling=true"
     End Function
 
     Public Function Exec(ByVal con As String, ByVal sql As String, ParamArray values() As Object) As Object

@@ -1,5 +1,5 @@
 // The SQLite side of the SQL Server stand-in (see Program.cs): opens one SQLite file per database
-// name, creates a new one from the T-SQL schema, translates the T-SQL the parts send, and gives
+// name, creates new ones from the T-SQL schema, translates the T-SQL the parts send, and gives
 // SQLite SQL Server's rules where the code leans on them:
 //  - text compares case-insensitively and ignoring trailing spaces: columns have the CI collation,
 //    and so have the results of rtrim/ltrim/upper/lower/isnull (SQLite would compare those byte by
@@ -13,7 +13,8 @@
 // T-SQL translated (only what the parts use): isnull -> ifnull, len() (trailing spaces ignored),
 // N'..' literals, @@IDENTITY and SCOPE_IDENTITY() -> last_insert_rowid(), getdate(), TOP n -> LIMIT n
 // (also in a sub-select), INSERT without INTO, DELETE without FROM, '+' next to a string literal ->
-// '||', parameter names in any case, CREATE TABLE and ALTER TABLE ADD with T-SQL types, USE db;
+// '||', parameter names in any case, CREATE TABLE and ALTER TABLE ADD with T-SQL types, CREATE
+// DATABASE (from the schema), USE db;
 // SET options are ignored. [bracketed] names are SQLite syntax already.
 using System.Globalization;
 using System.Text.RegularExpressions;
@@ -39,9 +40,11 @@ sealed partial class Sql : IDisposable
         return null;
     }
 
-    public static Sql Open(string name) => new(name);
+    // As on SQL Server, a database must exist before a login or USE names it: CREATE DATABASE (or
+    // the --create option) makes it from the schema. master always exists and holds no tables.
+    public static Sql Open(string name, bool create = false) => new(name, create);
 
-    Sql(string name)
+    Sql(string name, bool create)
     {
         if (!Regex.IsMatch(name, @"^\w[\w.-]*$")) throw new ArgumentException($"Database name '{name}' is not usable as a file name.");
         Name = name;
@@ -50,6 +53,8 @@ sealed partial class Sql : IDisposable
         {
             Directory.CreateDirectory(DataDir);
             bool fresh = !File.Exists(file);
+            if (fresh && !create && !name.Equals("master", StringComparison.OrdinalIgnoreCase))
+                throw new ArgumentException($"Database '{name}' does not exist.");
             c = new SqliteConnection($"Data Source={file};Pooling=False");
             c.Open();
             c.CreateCollation("CI", Ci);
@@ -58,7 +63,7 @@ sealed partial class Sql : IDisposable
             c.CreateFunction<object, string, object>("conv", Conv, true);
             c.CreateFunction("getdate", () => Canon(DateTime.Now));
             Exec("pragma foreign_keys=on; pragma synchronous=normal");
-            if (fresh) CreateFromSchema();
+            if (fresh && create) CreateFromSchema();
         }
     }
 
