@@ -804,6 +804,7 @@ Public Class OnboardingFunctions
             Else
                 ' An empty table returns False without setting pErrorMessage, so False does not
                 ' always mean an error.
+                rdr.Close()
                 Return False
             End If
             rdr.Close()
@@ -838,6 +839,7 @@ Public Class OnboardingFunctions
                     End Try
                 Loop
             Else
+                rdr.Close()
                 Return False
             End If
             rdr.Close()
