@@ -5,7 +5,7 @@ Imports BrinoVelTelneLio.Tests.OnboardingTests
 
 ' G34: onboarding PDF forms filled, signed, flattened and stored (OnboardingFunctions.vb through Persits.PDF).
 Public Class OnboardingPdfTests
-    Private Const SignatureFont As String = "/usr/share/fonts/truetype/dejavu/DejaVuSans-Oblique.ttf"
+    Private Const SignatureFont As String = "/usr/share/fonts/truetype/dejavu/DejaVuSans.ttf" ' Debian fonts-dejavu-core (fontconfig-config pulls it in)
 
     ''' <summary>A one-page AcroForm: a text field per name and, when given, a radio group with the choices Male and Female.</summary>
     Friend Shared Function MakeForm(ByVal names As String(), Optional ByVal radio As String = "") As Byte()
