@@ -48,7 +48,7 @@ namespace CRAlerts
 
             // Remove CRLF and tabs
             Result = Strings.Replace(Strings.Replace(Result, "\r\n", "", 1, -1, Microsoft.VisualBasic.CompareMethod.Binary), "\t", "", 1, -1, Microsoft.VisualBasic.CompareMethod.Binary);
-            return Result;
+            return Result ?? "";
         }
 
         // Used for Text fields in a DataRow
@@ -82,7 +82,7 @@ namespace CRAlerts
             // Remove CRLF and tabs
             Result = Strings.Replace(Strings.Replace(Result, "\r\n", "", 1, -1, Microsoft.VisualBasic.CompareMethod.Binary), "\t", "", 1, -1, Microsoft.VisualBasic.CompareMethod.Binary);
 
-            return Result;
+            return Result ?? "";
         }
 
         // Used for MEMO fields
@@ -115,7 +115,7 @@ namespace CRAlerts
 
             // Remove tabs
             Result = Strings.Replace(Result, "\t", "", 1, -1, Microsoft.VisualBasic.CompareMethod.Binary);
-            return Result;
+            return Result ?? "";
         }
         // Make sure all phone numbers are (999) 999-9999
         internal static string FixPhone(string Phone)
