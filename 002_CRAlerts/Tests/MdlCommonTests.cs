@@ -29,8 +29,8 @@ public class MdlCommonTests
     public void FN_OnReaderAndRow_BlanksNullsAndPlaceholderDates_RemovesCrLfAndTabs_FN2KeepsCrLf()
     {
         var con = NewDb();
-        Exec(con, "insert apphistory(changedate,histdate,changedby,changetime,reqcode,statuscode,prettyhistory) values(@p0,@p1,@p2,@p3,@p4,null,@p5)",
-            new DateTime(1900, 1, 1), new DateTime(1899, 12, 30), " a\r\nb\tc ", "1/1/1900 12:00:00 AM", "12:00:00 AM", "x\r\n\ty");
+        Exec(con, "insert apphistory(changedate,histdate,changedby,changetime,reqcode,histsource,statuscode,prettyhistory) values(@p0,@p1,@p2,@p3,@p4,@p5,null,@p6)",
+            new DateTime(1900, 1, 1), new DateTime(1899, 12, 30), " a\r\nb\tc ", "1/1/1900 12:00:00 AM", "12/30/1899", "01/01/1900", "x\r\n\ty");
         const string select = "select * from apphistory";
         var table = new DataTable();
         new SqlDataAdapter(select, con).Fill(table);
@@ -40,10 +40,11 @@ public class MdlCommonTests
             foreach (var fn in new Func<string, string>[] { f => FN(rdr, f), f => FN(table.Rows[0], f) })
             {
                 Assert.Equal("", fn("changedate"));
-                Assert.Equal("", fn("histdate"));
+                Assert.Equal("", fn("histdate")); // VB shows 12/30/1899 as "12:00:00 AM"
                 Assert.Equal("abc", fn("changedby"));
                 Assert.Equal("1/1/1900 12:00:00 AM", fn("changetime"));
                 Assert.Equal("", fn("reqcode"));
+                Assert.Equal("", fn("histsource"));
                 Assert.Equal("", fn("statuscode"));
                 Assert.Equal("xy", fn("prettyhistory"));
             }
@@ -52,6 +53,7 @@ public class MdlCommonTests
             Assert.Equal("", FN2(rdr, "changedate"));
             Assert.Equal("", FN2(rdr, "histdate"));
             Assert.Equal("", FN2(rdr, "reqcode"));
+            Assert.Equal("", FN2(rdr, "histsource"));
             Assert.Equal("", FN2(rdr, "statuscode"));
         }
     }
