@@ -40,7 +40,7 @@ Partial Public Class AllCRFunctions
         End If
 
         Dim AdditionalInfo As String = FindAdditionalInfoCon(ApprovalSeq, CN)
-        Dim mail_body As String = "<HTML><BODY>" & FindSetupField("emailreqapproval", "setupsystem", CN, "") & "</BODY></HTML>"
+        Dim mail_body As String = FindSetupField("emailreqapproval", "setupsystem", CN, "")
         Dim sReqPrintPageName As String = FindSetupField("reqprintpage", "setupsystem", CN, "")
 
         CM = New SqlClient.SqlCommand("select r.code,r.descr,r.jobdesc,r.ksa,r.jobdescpublic,r.otherdesc,r.recruiter,r.supervisor,r.status,r.statusdate,r.opendate,r.dateneeded,r.jobtype,r.fromsalary,r.tosalary,r.salarygrade,r.whyopen,r.ftpt,r.direct,r.exempt,r.olevel1,r.olevel2,r.olevel3,r.olevel4,r.olevel5,r.misc1,r.misc2,r.misc3,r.misc4,r.misc5,r.misc6,r.misc7,r.misc8,r.misc9,r.misc10,r.misc11,r.misc12,r.misc13,r.misc14,r.misc15,r.misc16,r.misc17,r.misc18,r.misc19,r.misc20,r.employeereplacing,r.realopenings,ct.descr as StatusDesc from requisition r left outer join codetables ct on r.status=ct.code and ct.wtable='RS' where rtrim(upper(r.code))=@code", CN)
@@ -49,6 +49,7 @@ Partial Public Class AllCRFunctions
         If RS.HasRows = True Then
             RS.Read()
             If Len(Trim(mail_body)) > 0 Then
+                mail_body = "<HTML><BODY>" & mail_body & "</BODY></HTML>"
                 Dim data As New TSHAK.Components.SecureQueryString()
                 Dim data3 As New TSHAK.Components.SecureQueryString()
                 data("req") = System.Web.HttpUtility.UrlEncode(TU(Req))

@@ -46,13 +46,14 @@ Partial Public Class AllCRFunctions
         aCon.Open()
 
 
-        Body = "<HTML><BODY>" & FindSetupField("emailolapproval", "setupsystem", objDataCon, "") & "</BODY></HTML>"
+        Body = FindSetupField("emailolapproval", "setupsystem", objDataCon, "")
         objCmd = New SqlCommand("select o.seq,o.applnum,o.daterequested,o.expires,o.offernote,o.offerreq,ola.approver,o.startdate,o.startingsal,o.requestedby,ola.olseq,a.lastname,a.firstname,a.nickname,a.homestreet1,a.homestreet2,a.homecity,a.homestate,a.homezip,a.homephone,a.email,a.workemail,a.primaryemail,a.applicationdate,a.resume,a.coverletter,a.resumefile,a.resumefiletype,a.referralsource,a.misc1,a.misc2,a.misc3,a.misc4,a.misc5,a.misc6,a.misc7,a.misc8,a.misc9,a.misc10,a.misc11,a.misc12,a.misc13,a.misc14,a.misc15,a.misc16,a.misc17,a.misc18,a.misc19,a.misc20 from offerletter o left outer join offerletterapprovals ola on o.seq=ola.olseq inner join applicant a on o.applnum=a.applnum where ola.seq=" & FBN(Seq), objDataCon)
         dr = objCmd.ExecuteReader
         If dr.HasRows Then
             dr.Read()
 
             If Len(Trim(Body)) > 0 Then
+                Body = "<HTML><BODY>" & Body & "</BODY></HTML>"
 
                 dSec = New SecureQueryString
                 dSec("applnum") = System.Web.HttpUtility.UrlEncode(FN(dr, "applnum"))

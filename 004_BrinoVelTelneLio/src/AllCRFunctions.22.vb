@@ -28,7 +28,7 @@ Partial Public Class AllCRFunctions
 
         Dbase = FindDBase(ConString)
 
-        Bemail = "<HTML><BODY>" & FindSetupField("emailrouting", "setupsystem", AppRecordsCon, "") & "</BODY></HTML>"
+        Bemail = FindSetupField("emailrouting", "setupsystem", AppRecordsCon, "")
 
         If Len(Trim(Seq)) <= 0 Then
             RoutingEmail = ""
@@ -107,6 +107,7 @@ Partial Public Class AllCRFunctions
                 myReader.Read()
 
                 If Len(Trim(Bemail)) > 0 Then
+                    Bemail = "<HTML><BODY>" & Bemail & "</BODY></HTML>"
                     Dim FindHT As New SecureQueryString
                     FindHT("applnum") = HttpUtility.UrlEncode(TU(Applnum))
                     FindHT("userid") = HttpUtility.UrlEncode(TU(RouteTo))

@@ -36,7 +36,7 @@ Partial Public Class AllCRFunctions
 
         strDBase = FindDBase(ConString)
 
-        strBaseEmail = "<HTML><BODY>" + FindSetupField("emailrouting", "setupsystem", con, "") + "</BODY></HTML>"
+        strBaseEmail = FindSetupField("emailrouting", "setupsystem", con, "")
 
         If Len(Trim(Seq)) <= 0 Then
             RoutingEmailCon = ""
@@ -121,6 +121,7 @@ Partial Public Class AllCRFunctions
                 drtRouting.Read()
 
                 If Len(Trim(strBaseEmail)) > 0 Then
+                    strBaseEmail = "<HTML><BODY>" + strBaseEmail + "</BODY></HTML>"
                     Dim sources As SecureQueryString
                     sources = New SecureQueryString()
                     sources("applnum") = System.Web.HttpUtility.UrlEncode(TU(Applnum))
