@@ -170,6 +170,7 @@ Partial Public Class AllCRFunctions
                         xBody = Replace(xBody, "{RMisc18}", "")
                         xBody = Replace(xBody, "{RMisc19}", "")
                         xBody = Replace(xBody, "{RMisc20}", "")
+                    End If
                         PrintPage = FindSetupField("reqprintpage", "setupsystem", con)
                         Tokens2 = New SecureQueryString
                         Tokens2("req") = System.Web.HttpUtility.UrlEncode(xReq)
@@ -181,7 +182,6 @@ Partial Public Class AllCRFunctions
                             xBody = Replace(xBody, "{PrintReq}", "<a href=" & Chr(34) & xCRLink & "ReqPrint.aspx?adata=" & Tokens2.ToString & Chr(34) & " target=" & Chr(34) & "_blank" & Chr(34) & ">Print Requisition</A>")
                         End If
 
-                    End If
 
                 ElseIf Len(Trim(xOldStatus)) > 0 Then
                     xBody = "This is to inform you that <B>" & FUFCon("username", xUser, con) & "</B> has changed the status of applicant <B>" & HttpUtility.HtmlEncode(FindApplicantName(xApplnum, con)) & "</B> from <B>" & FD(xOldStatus, "ST", con) & "</B> to <B>" & FD(xNewStatus, "ST", con) & "</B> on <B>" & Today.ToString("MM/dd/yyyy") & "</B> at <B>" & TimeOfDay.ToString("T") & "</B>"
