@@ -396,7 +396,7 @@ Partial Public Class AllCRFunctions
       ' Line breaks become "<BR>". Each pass keeps at most 100000 characters after the break.
       Do Until InStr(templine, vbCrLf) = 0
          findstartpoint = InStr(templine, vbCrLf)
-         templine = Left(templine, findstartpoint - 1) & "<BR>" & Trim(Mid(templine, findstartpoint + 1, 100000))
+         templine = Left(templine, findstartpoint - 1) & "<BR>" & Trim(Mid(templine, findstartpoint + 2, 100000))
       Loop
       Do Until InStr(templine, Chr(13)) = 0
          findstartpoint = InStr(templine, Chr(13))
