@@ -323,7 +323,7 @@ Partial Public Class AllCRFunctions
     Public Shared Function WriteMemoryNoSave(ByVal xMemory As String, ByVal xNew As String, ByVal xValue As Integer) As String
 
         Dim mString As String
-        mString = Microsoft.VisualBasic.Left(Trim(xMemory) & Microsoft.VisualBasic.Space(201), 200)
+        mString = Microsoft.VisualBasic.Left(RTrim(xMemory) & Microsoft.VisualBasic.Space(201), 200)
 
         WriteMemoryNoSave = ""
         ' Keeps the xValue-1 characters before the slot, then the first character of xNew, then
@@ -331,9 +331,8 @@ Partial Public Class AllCRFunctions
         ' empty xNew writes a space. An xValue above 200 leaves the string unchanged, and an
         ' xValue below 1 throws.
         WriteMemoryNoSave = Microsoft.VisualBasic.Left(mString, xValue - 1) & Microsoft.VisualBasic.Left(Trim(xNew) & Microsoft.VisualBasic.Space(2), 1) & Microsoft.VisualBasic.Mid(mString, xValue + 1, 200)
-        ' Trim strips leading as well as trailing blanks, so flags keep their positions only while
-        ' position 1 is not a space. The result is always exactly 200 characters.
-        WriteMemoryNoSave = Microsoft.VisualBasic.Left(Trim(WriteMemoryNoSave) & Microsoft.VisualBasic.Space(201), 200)
+        ' The result is always exactly 200 characters.
+        WriteMemoryNoSave = Microsoft.VisualBasic.Left(RTrim(WriteMemoryNoSave) & Microsoft.VisualBasic.Space(201), 200)
 
     End Function
 
@@ -341,13 +340,13 @@ Partial Public Class AllCRFunctions
         , ByRef con As SqlClient.SqlConnection, ByVal xUserID As String) As String
 
         Dim mString As String
-        mString = Microsoft.VisualBasic.Left(Trim(xMemory) & Microsoft.VisualBasic.Space(201), 200)
+        mString = Microsoft.VisualBasic.Left(RTrim(xMemory) & Microsoft.VisualBasic.Space(201), 200)
 
         WriteMemoryCon = ""
         ' Same slot rewrite as WriteMemoryNoSave, so the string saved and the string returned are
         ' identical.
         WriteMemoryCon = Microsoft.VisualBasic.Left(mString, xValue - 1) & Microsoft.VisualBasic.Left(Trim(xNew) & Microsoft.VisualBasic.Space(2), 1) & Microsoft.VisualBasic.Mid(mString, xValue + 1, 200)
-        WriteMemoryCon = Microsoft.VisualBasic.Left(Trim(WriteMemoryCon) & Microsoft.VisualBasic.Space(201), 200)
+        WriteMemoryCon = Microsoft.VisualBasic.Left(RTrim(WriteMemoryCon) & Microsoft.VisualBasic.Space(201), 200)
 
         Dim tSQL As String
         ' The stored userid is trimmed and upper-cased before comparison, so xUserID must reach
