@@ -223,7 +223,8 @@ Partial Public Class AllCRFunctions
     End Function
     Public Shared Function CountMyCreateReqTemplates(ByVal UserID As String, ByRef con As sqlconnection) As Integer
         Dim ReturnVal As Integer = 0
-        Dim objSql2 As New sqlcommand("select l.username,lg.createreqforms from login l inner join logingroup lg on l.logingroup=lg.groupname", con)
+        Dim objSql2 As New sqlcommand("select l.username,lg.createreqforms from login l inner join logingroup lg on l.logingroup=lg.groupname where rtrim(upper(l.userid))=@userid", con)
+        objSql2.Parameters.AddWithValue("@userid", TU(UserID))
         Dim Rs2 As SqlDataReader
         Rs2 = objSql2.ExecuteReader()
         Dim CountThem As Integer = 0
