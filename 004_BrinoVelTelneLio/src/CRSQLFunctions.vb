@@ -33,12 +33,12 @@ Public Class CRSQLFunctions
         ' Runs on the same open connection, so its reader must be closed before the insert or
         ' update starts.
         If Not RowExists(pTable, pKey, pKeyValue, con) Then
-            InsertToTableGetSeq(con, pTable, pFields, pValues, pSeq, pErrorMessage, pWhere)
+            InsertUpdateTable = InsertToTableGetSeq(con, pTable, pFields, pValues, pSeq, pErrorMessage, pWhere)
         Else
-            UpdateTable(con, pTable, pFields, pValues, pErrorMessage, pWhereFields, pWhereValues)
+            InsertUpdateTable = UpdateTable(con, pTable, pFields, pValues, pErrorMessage, pWhereFields, pWhereValues)
         End If
         con.Close()
-        Return True
+        Return InsertUpdateTable
     End Function
 
     ''' <summary>
@@ -127,7 +127,7 @@ Public Class CRSQLFunctions
                 Return False
             End Try
         End Using
-
+        Return True
     End Function
 
     ''' <summary>
@@ -228,7 +228,7 @@ Public Class CRSQLFunctions
         ' The where counts are compared only when both arrays are given.
         If Not IsNothing(pWhereFields) AndAlso Not IsNothing(pWhereValues) Then
             If Not (pWhereFields.Count = pWhereValues.Count) Then
-                pErrorMessage = "UpdateTable error: Number of where fields must match number of whre values."
+                pErrorMessage = "UpdateTable error: Number of where fields must match number of where values."
                 Return False
             End If
         End If
@@ -357,7 +357,7 @@ Public Class CRSQLFunctions
     ''' <summary>
     ''' Returns the row count of the whole table boxed as Object, or -1 when the query fails.
     ''' </summary>
-    Public Shared Function CountRowsInTable(ByVal pConnectionString As String, ByVal pTable As String, ByVal pErrorMessage As Integer) As Object
+    Public Shared Function CountRowsInTable(ByVal pConnectionString As String, ByVal pTable As String, ByRef pErrorMessage As String) As Object
         Dim tCnt As Integer
         Dim con As New SqlConnection(pConnectionString)
         con.Open()
