@@ -433,7 +433,7 @@ Partial Public Class AllCRFunctions
             startpoint = InStr(startpoint, UCase(templine), UCase(searchword)) + wordlen
          Loop
          ' Appends whatever follows the last match, up to 100000 characters.
-         tempstring = tempstring & Trim(Mid(templine, startpoint, 100000))
+         tempstring = tempstring & Mid(templine, startpoint, 100000)
       End If
       FindWord = tempstring
    End Function
