@@ -1,0 +1,76 @@
+' G12: existence and duplicate checks.
+Public Class ExistenceTests
+    <Fact>
+    Public Sub Rows_are_found_only_where_they_exist()
+        Dim cs = NewDatabase()
+        Exec(cs, "insert applicant(applnum,lastname) values(5,'Lee')")
+        Exec(cs, "insert requisition(code,descr) values('R1','Engineer')")
+        Exec(cs, "insert appreq(applnum,reqcode) values(5,'R1')")
+        Exec(cs, "insert applicantrankings(applnum,userid) values(5,'ANN')")
+        Exec(cs, "insert reqexport(code,jobboard) values('R1','DICE')")
+        Exec(cs, "insert reqquestions(code,qseq) values('R1',7)")
+        Exec(cs, "insert appreqquestions(applnum,appreqseq,qseq) values(5,1,7)")
+        Exec(cs, "insert employeereferral(applnum) values(5)")
+        Exec(cs, "insert setupcreatereqform(template) values('T1')")
+        Exec(cs, "insert setupcreatereqform(template) values(' ')")
+        Assert.True(AllCRFunctions.IsDup("code", " r1", "requisition", cs))
+        Assert.False(AllCRFunctions.IsDup("code", "R2", "requisition", cs))
+        Using c = Open(cs)
+            Assert.True(AllCRFunctions.IsAppDup("5", "lastname", "LEE", "applicant", c))
+            Assert.False(AllCRFunctions.IsAppDup("6", "lastname", "LEE", "applicant", c))
+            Assert.True(AllCRFunctions.IsReqDup("r1", "descr", "engineer", "requisition", c))
+            Assert.False(AllCRFunctions.IsReqDup("R1", "descr", "tester", "requisition", c))
+            Assert.True(AllCRFunctions.HasBeenRanked("5", "ann", c))
+            Assert.False(AllCRFunctions.HasBeenRanked("5", "bob", c))
+            Assert.True(AllCRFunctions.AppHasReq("5", "r1", c))
+            Assert.False(AllCRFunctions.AppHasReq("6", "R1", c))
+            Assert.True(AllCRFunctions.ReqIsOnExportList("r1", "DICE", c))
+            Assert.False(AllCRFunctions.ReqIsOnExportList("R1", "CB", c))
+            Assert.True(AllCRFunctions.ReqHasQuestion("r1", "7", c))
+            Assert.False(AllCRFunctions.ReqHasQuestion("R1", "8", c))
+            Assert.True(AllCRFunctions.AppHasReqQuestion("5", "1", "7", c))
+            Assert.False(AllCRFunctions.AppHasReqQuestion("5", "1", "8", c))
+            Assert.True(AllCRFunctions.AppHasReqQuestion("5", " ", "8", c))
+            Assert.True(AllCRFunctions.EmpRefExists("5", c))
+            Assert.False(AllCRFunctions.EmpRefExists("6", c))
+            Assert.True(AllCRFunctions.TableHasRecord("reqexport", "seq", c))
+            Assert.False(AllCRFunctions.TableHasRecord("favorites", "seq", c))
+            Assert.Equal(1, AllCRFunctions.CountCreateReqTemplates(c))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub Last_approver_has_the_highest_approval_order()
+        Dim cs = NewDatabase()
+        Exec(cs, "insert reqapproval(code,approvalname,approvalorder) values('R1','Boss',2)")
+        Exec(cs, "insert reqapproval(code,approvalname,approvalorder) values('R1','First',1)")
+        Exec(cs, "insert offerletterapprovals(olseq,approver,approvalorder) values(9,'BOB',3)")
+        Exec(cs, "insert offerletterapprovals(olseq,approver,approvalorder) values(9,'ANN',10)")
+        Using c = Open(cs)
+            Assert.True(AllCRFunctions.IsLastApprover("r1", "boss", c))
+            Assert.False(AllCRFunctions.IsLastApprover("R1", "First", c))
+            Assert.False(AllCRFunctions.IsLastApprover("R2", "Boss", c))
+            Assert.True(AllCRFunctions.IsLastOfferApprover("9", "ann", c))
+            Assert.False(AllCRFunctions.IsLastOfferApprover("9", "BOB", c))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub CheckAppDup_runs_the_tests_named_in_dupchecktype()
+        Dim cs = NewDatabase()
+        Exec(cs, "insert applicant(applnum,firstname,lastname,email,homezip) values(101,'Ann','Lee','ann@x.example','19103')")
+        Exec(cs, "insert applicant(applnum,firstname,lastname,email,homezip) values(103,'Al','Lee','al@x.example','19103')")
+        Exec(cs, "insert setup(dupchecktype) values('')")
+        Using c = Open(cs)
+            Assert.Equal("", AllCRFunctions.CheckAppDup("102", "Ann", "Lee", "19103", "ann@x.example", "", c))
+            Exec(cs, "update setup set dupchecktype='203'")
+            Assert.Equal("", AllCRFunctions.CheckAppDup("102", "Ann", "Lee", "19103", "ann@x.example", "", c))
+            Exec(cs, "update setup set dupchecktype='23'")
+            Assert.Equal("101*103*101*", AllCRFunctions.CheckAppDup("102", " ann ", "LEE", "19103", "", "", c))
+            Assert.Equal("103*", AllCRFunctions.CheckAppDup("101", "Ann", "Lee", "19103", "", "", c))
+            Exec(cs, "update setup set dupchecktype='15'")
+            Assert.Equal("101*101*", AllCRFunctions.CheckAppDup("102", "ann", "", "", "ANN@x.example", "", c))
+            Assert.Equal("", AllCRFunctions.CheckAppDup("102", "", "", "", "", "", c))
+        End Using
+    End Sub
+End Class
