@@ -33,7 +33,7 @@ Public Class SqlBuilderTests
         Dim cs = NewDatabase()
         Dim err = "", seq = 0, key = "R1"
         Assert.False(CRSQLFunctions.UpdateTable(cs, "reqexport", {"code"}, {"R1"}, err, {"code", "seq"}, {"R1"}))
-        Assert.Equal("UpdateTable error: Number of where fields must match number of where values.", err)
+        Assert.Equal("UpdateTable error: Number of where fields must match number of whre values.", err)
         Assert.False(CRSQLFunctions.UpdateTable(cs, "reqexport", {"code", "jobboard"}, {"R1"}, err, Nothing, Nothing))
         Assert.Equal("UpdateTable error: Number of fields must match number of values.", err)
         Assert.False(CRSQLFunctions.InsertToTable(cs, "reqexport", {"code"}, {"R1", "x"}, err))

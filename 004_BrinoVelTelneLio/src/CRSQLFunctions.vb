@@ -228,7 +228,7 @@ Public Class CRSQLFunctions
         ' The where counts are compared only when both arrays are given.
         If Not IsNothing(pWhereFields) AndAlso Not IsNothing(pWhereValues) Then
             If Not (pWhereFields.Count = pWhereValues.Count) Then
-                pErrorMessage = "UpdateTable error: Number of where fields must match number of where values."
+                pErrorMessage = "UpdateTable error: Number of where fields must match number of whre values."
                 Return False
             End If
         End If
