@@ -261,7 +261,7 @@ Partial Public Class AllCRFunctions
       WhichCombo.Items.Add("")
 
       Dim i As Integer
-      For i = 0 To 60
+      For i = 0 To 61
          ' Slots 3 and 46 are never assigned. Trim and Len treat Nothing as "", so those slots
          ' fail the checks below and are skipped rather than throwing.
          If Left(Trim(ll(i)), 5) <> "(Misc" Then
