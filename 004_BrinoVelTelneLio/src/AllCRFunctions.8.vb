@@ -223,12 +223,12 @@ Partial Public Class AllCRFunctions
         If InStr(IsCodeScheme, "{Next#}") > 0 Then
             NextSeq = NextSeq + 1
             STmp = ss
-            ss = Replace(STmp, "{Next#}", Trim(NextSeq))
+            ss = Replace(STmp, "{Next#}", ZeroPad(Trim(NextSeq), NumPadTo))
             lx = 0
             Do While lx < 10
                 If IsDup("code", ss, "requisition", ConString) = True Then
                     NextSeq = NextSeq + 1
-                    ss = Replace(STmp, "{Next#}", Trim(NextSeq))
+                    ss = Replace(STmp, "{Next#}", ZeroPad(Trim(NextSeq), NumPadTo))
                 Else
                     FoundOne = True
                     If OldNew = "OLD" Then
@@ -270,12 +270,12 @@ Partial Public Class AllCRFunctions
                 Else
                     iseq = dr1("lastnumber") + 1
                 End If
-                ss = Replace(STmp2, "{NextGroup#}", Trim(iseq))
+                ss = Replace(STmp2, "{NextGroup#}", ZeroPad(Trim(iseq), NumPadTo))
                 lx = 0
                 Do While lx < 10
                     If IsDup("code", ss, "requisition", ConString) = True Then
                         iseq = iseq + 1
-                        ss = Replace(STmp2, "{NextGroup#}", Trim(iseq))
+                        ss = Replace(STmp2, "{NextGroup#}", ZeroPad(Trim(iseq), NumPadTo))
                     Else
                         FoundOneGroup = True
                         cmd = New SqlCommand("update reqcodeschemes set lastnumber=" & Trim(iseq) & " where seq=" & SeqNext, con)
@@ -289,14 +289,14 @@ Partial Public Class AllCRFunctions
                 'not defined yet - create em
                 Dim TempBase As String
                 TempBase = ss
-                ss = Replace(ss, "{NextGroup#}", "1")
+                ss = Replace(ss, "{NextGroup#}", ZeroPad("1", NumPadTo))
                 Dim iseq As Integer
                 iseq = 1
                 lx = 0
                 Do While lx < 10
                     If IsDup("code", ss, "requisition", ConString) = True Then
                         iseq = iseq + 1
-                        ss = Replace(TempBase, "{NextGroup#}", Trim(iseq))
+                        ss = Replace(TempBase, "{NextGroup#}", ZeroPad(Trim(iseq), NumPadTo))
                     Else
                         FoundOneGroup = True
                         cmd = New SqlCommand("insert reqcodeschemes(reqscheme,lastnumber) values(@reqscheme,1)", con)

@@ -215,11 +215,11 @@ Public Class PopStuff
         If InStr(ReqCodeScheme, "{Next#}") > 0 Then
             LastNumber = LastNumber + 1
             ReqCode2 = ReqCode
-            ReqCode = Replace(ReqCode2, "{Next#}", Trim(CStr(LastNumber)))
+            ReqCode = Replace(ReqCode2, "{Next#}", CStr(ZeroPad(Trim(CStr(LastNumber)), Pad)))
             For ct = 0 To 9
                 If IsDup("code", ReqCode, "requisition", ConString) = True Then
                     LastNumber = LastNumber + 1
-                    ReqCode = Replace(ReqCode2, "{Next#}", Trim(CStr(LastNumber)))
+                    ReqCode = Replace(ReqCode2, "{Next#}", CStr(ZeroPad(Trim(CStr(LastNumber)), Pad)))
 
                 Else
 
@@ -273,11 +273,11 @@ Public Class PopStuff
                     JustGrabTheNextNumber = CInt(drXX("lastnumber") + 1)
                 End If
 
-                ReqCode = Replace(ReqCode2, "{NextGroup#}", Trim(CStr(JustGrabTheNextNumber)))
+                ReqCode = Replace(ReqCode2, "{NextGroup#}", CStr(ZeroPad(Trim(CStr(JustGrabTheNextNumber)), Pad)))
                 For ct = 0 To 9
                     If IsDup("code", ReqCode, "requisition", ConString) = True Then
                         JustGrabTheNextNumber = JustGrabTheNextNumber + 1
-                        ReqCode = Replace(ReqCode2, "{NextGroup#}", Trim(CStr(JustGrabTheNextNumber)))
+                        ReqCode = Replace(ReqCode2, "{NextGroup#}", CStr(ZeroPad(Trim(CStr(JustGrabTheNextNumber)), Pad)))
 
                     Else
                         OKJobCode2 = True
@@ -290,13 +290,13 @@ Public Class PopStuff
                 Next
             Else
 
-                ReqCode = Replace(ReqCode2, "{NextGroup#}", "1")
+                ReqCode = Replace(ReqCode2, "{NextGroup#}", CStr(ZeroPad("1", Pad)))
 
                 Dim NewGroupNumber As Integer = 1
                 For ct = 0 To 9
                     If IsDup("code", ReqCode, "requisition", ConString) = True Then
                         NewGroupNumber = NewGroupNumber + 1
-                        ReqCode = Replace(ReqCode2, "{NextGroup#}", Trim(CStr(NewGroupNumber)))
+                        ReqCode = Replace(ReqCode2, "{NextGroup#}", CStr(ZeroPad(Trim(CStr(NewGroupNumber)), Pad)))
 
                     Else
                         OKJobCode2 = True
