@@ -138,7 +138,7 @@ Partial Public Class AllCRFunctions
         End If
 
         If Len(Trim(advcr)) > 0 Then
-            scr = scr & " and " & Replace(advcr, "requisition.", "")
+            scr = scr & " and " & Replace(advcr, "requisition.", "", 1, -1, CompareMethod.Text)
         End If
 
         If Microsoft.VisualBasic.Left(Trim(ReqDef), 1) = "1" Then

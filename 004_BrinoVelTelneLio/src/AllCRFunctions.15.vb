@@ -145,7 +145,7 @@ Partial Public Class AllCRFunctions
             End If
         End If
 
-        If Len(Trim(AvailAdvSearchCriteria)) > 0 Then RestrictAddendum = RestrictAddendum & " and " & Replace(AvailAdvSearchCriteria, "requisition.", "", 1, -1, CompareMethod.Binary)
+        If Len(Trim(AvailAdvSearchCriteria)) > 0 Then RestrictAddendum = RestrictAddendum & " and " & Replace(AvailAdvSearchCriteria, "requisition.", "", 1, -1, CompareMethod.Text)
 
         Dim ReqOpen As String
         Dim ReqFilled As String
