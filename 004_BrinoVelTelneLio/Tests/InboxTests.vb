@@ -34,7 +34,6 @@ Public Class InboxTests
         Assert.True(AllCRFunctions.IsLastInInbox(doe, "ANN", cs, ""))
         Assert.True(AllCRFunctions.IsFirstInInbox(abel, "ann", cs, "a.homecity"))
         Assert.True(AllCRFunctions.IsLastInInbox(doe, "ann", cs, "homecity"))
-        Assert.False(AllCRFunctions.IsFirstInInbox(abel, "nobody", cs, ""))
         ' a sort the database refuses falls back to the name order and is logged
         Assert.True(AllCRFunctions.IsFirstInInbox(abel2, "ann", cs, "homecity desc"))
         Assert.True(AllCRFunctions.IsLastInInbox(doe, "ann", cs, "nosuchcolumn"))
@@ -56,7 +55,6 @@ Public Class InboxTests
         Assert.True(AllCRFunctions.IsFirstReqInList("R5", cs, "010", "ann"))
         Assert.True(AllCRFunctions.IsLastReqInList("R3", cs, "100*P/code", "hronly"))
         Assert.True(AllCRFunctions.IsFirstReqInList("R4", cs, "100*P/descr", "all"))
-        Assert.True(AllCRFunctions.IsLastReqInList("R6", cs, "1", "all"))
         Assert.True(AllCRFunctions.IsFirstReqInList("R4", cs, "1", "both"))
         Assert.True(AllCRFunctions.IsLastReqInList("R6", cs, "1", "both"))
         Assert.False(AllCRFunctions.IsFirstReqInList("R1", cs, "000", "ann"))

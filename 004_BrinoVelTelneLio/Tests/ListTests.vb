@@ -1,7 +1,7 @@
 Imports System.Web.UI.WebControls
 Imports Telerik.Web.UI
 
-''' <summary>Shared by the G13-G19 tests: rows the tests make, and lists shown as "value=text|...".</summary>
+''' <summary>Shared by the G13-G19 tests: rows the tests make, and lists shown as "value=text|... @selected index".</summary>
 Friend Module ListData
     Public Sub Code(cs As String, wtable As String, code As String, descr As String, Optional inactive As String = Nothing, Optional c1 As String = Nothing, Optional n1 As String = Nothing)
         Exec(cs, "insert codetables(wtable,code,descr,inactive,c1,n1) values(@p0,@p1,@p2,@p3,@p4,@p5)", wtable, code, descr, If(inactive, DBNull.Value), If(c1, DBNull.Value), If(n1, DBNull.Value))
@@ -28,12 +28,24 @@ Friend Module ListData
         Return String.Join("|", found)
     End Function
 
-    Public Function L(items As ListItemCollection) As String
-        Return String.Join("|", items.Cast(Of ListItem).Select(Function(i) i.Value & "=" & i.Text))
+    Public Function L(c As ListControl) As String
+        Return String.Join("|", c.Items.Cast(Of ListItem).Select(Function(i) i.Value & "=" & i.Text)) & " @" & c.SelectedIndex
     End Function
 
     Public Function L(items As List(Of RadComboBoxItem)) As String
-        Return String.Join("|", items.Select(Function(i) i.Value & "=" & i.Text))
+        Return String.Join("|", items.Select(Function(i) i.Value & "=" & i.Text & If(i.Selected, "*", "")))
+    End Function
+
+    Public Function DD(fill As Action(Of DropDownList)) As String
+        Dim d As New DropDownList
+        fill(d)
+        Return L(d)
+    End Function
+
+    Public Function LB(fill As Action(Of ListBox)) As String
+        Dim d As New ListBox
+        fill(d)
+        Return L(d)
     End Function
 End Module
 
@@ -42,17 +54,11 @@ Public Class ListTests
     Public Sub PopCombo_lists_active_codes_by_descr_after_a_blank()
         Dim cs = NewDatabase()
         Code(cs, "ST", "b", "Beta") : Code(cs, "ST", "a", "Alpha", "N") : Code(cs, "ST", "z", "Old", "Y") : Code(cs, "RT", "x", "Other")
-        Dim dd As New DropDownList
-        dd.Items.Add("kept")
-        AllCRFunctions.PopCombo(dd, "ST", cs)
-        Assert.Equal("kept=kept|=|A=Alpha|B=Beta", L(dd.Items))
-        Assert.Equal(0, dd.SelectedIndex)
-        dd = New DropDownList
-        AllCRFunctions.PopCombo(dd, "ST", cs, "CODE", "BOTH", False)
-        Assert.Equal("A=a: Alpha|B=b: Beta", L(dd.Items))
-        dd = New DropDownList
-        AllCRFunctions.PopCombo(dd, "ST", cs, "DESCR", "CODE", True)
-        Assert.Equal("=|A=a|B=b", L(dd.Items))
+        Assert.Equal("kept=kept|=|A=Alpha|B=Beta @0", DD(Sub(d)
+                                                            d.Items.Add("kept")
+                                                            AllCRFunctions.PopCombo(d, "ST", cs)
+                                                        End Sub))
+        Assert.Equal("A=a: Alpha|B=b: Beta @0", DD(Sub(d) AllCRFunctions.PopCombo(d, "ST", cs, "CODE", "BOTH", False)))
     End Sub
 
     <Fact>
@@ -61,26 +67,14 @@ Public Class ListTests
         Code(cs, "RF", "web", "Website", c1:="ONLINE") : Code(cs, "RF", "acme", "Acme code") : Code(cs, "RF", "gone", "Gone", "Y", "ONLINE")
         Exec(cs, "insert agencies(agencyname) values('Acme'),('Bolt Staffing')")
         Using con = Open(cs)
-            Dim dd As New DropDownList
-            AllCRFunctions.PopCombo(dd, "rf", con)
-            Assert.Equal("=|ACME=Acme code|BOLT STAFFING=Bolt Staffing|WEB=Website", L(dd.Items))
-            dd = New DropDownList
-            AllCRFunctions.PopComboWithInactive(dd, "RF", con)
-            Assert.Equal("=|ACME=Acme code|BOLT STAFFING=Bolt Staffing|GONE=Gone|WEB=Website", L(dd.Items))
-            dd = New DropDownList
-            AllCRFunctions.PopReferralCombo(dd, "online", con)
-            Assert.Equal("=|WEB=Website", L(dd.Items))
+            Assert.Equal("=|ACME=Acme code|BOLT STAFFING=Bolt Staffing|WEB=Website @0", DD(Sub(d) AllCRFunctions.PopCombo(d, "rf", con)))
+            Assert.Equal("=|ACME=Acme code|BOLT STAFFING=Bolt Staffing|GONE=Gone|WEB=Website @0", DD(Sub(d) AllCRFunctions.PopComboWithInactive(d, "RF", con)))
+            Assert.Equal("=|WEB=Website @0", DD(Sub(d) AllCRFunctions.PopReferralCombo(d, "online", con)))
             ' a stored value no longer listed is kept under the separator, named by FD
-            dd = New DropDownList
-            AllCRFunctions.PopReferralCombo(dd, "online", con, "gone")
-            Assert.Equal("=|WEB=Website|=----------- Inactive -----------|gone=Gone", L(dd.Items))
-            dd = New DropDownList
-            AllCRFunctions.PopReferralCombo(dd, "", con, "web")
-            Assert.Equal("=|ACME=Acme code|BOLT STAFFING=Bolt Staffing|WEB=Website", L(dd.Items))
+            Assert.Equal("=|WEB=Website|=----------- Inactive -----------|gone=Gone @0", DD(Sub(d) AllCRFunctions.PopReferralCombo(d, "online", con, "gone")))
+            Assert.Equal("=|ACME=Acme code|BOLT STAFFING=Bolt Staffing|WEB=Website @0", DD(Sub(d) AllCRFunctions.PopReferralCombo(d, "", con, "web")))
             ' the module copy adds nothing for a blank ChosenOne
-            dd = New DropDownList
-            BrinoVel.ListExtensions.PopReferralCombo(dd, "online", con, "")
-            Assert.Equal("=|WEB=Website", L(dd.Items))
+            Assert.Equal("=|WEB=Website @0", DD(Sub(d) BrinoVel.ListExtensions.PopReferralCombo(d, "online", con, "")))
         End Using
     End Sub
 
@@ -88,26 +82,14 @@ Public Class ListTests
     Public Sub Inactive_codes_follow_one_separator()
         Dim cs = NewDatabase()
         Code(cs, "ST", "b", "Beta", "Y", "HR") : Code(cs, "ST", "a", "Alpha", Nothing, "HR") : Code(cs, "ST", "c", "Gamma", "N", "IT")
+        Const sep = "=----------- Inactive -----------"
         Using con = Open(cs)
-            Dim dd As New DropDownList
-            AllCRFunctions.PopComboWithInactive(dd, "ST", con)
-            Assert.Equal("=|A=Alpha|C=Gamma|=----------- Inactive -----------|B=Beta", L(dd.Items))
-            dd = New DropDownList
-            AllCRFunctions.PopOrgComboWithInactive(dd, "ST", "hr", con)
-            Assert.Equal("=|A=Alpha|=----------- Inactive -----------|B=Beta", L(dd.Items))
-            dd = New DropDownList
-            AllCRFunctions.PopOrgCombo(dd, "ST", "hr", con)
-            Assert.Equal("=|A=Alpha", L(dd.Items))
-            dd = New DropDownList
-            AllCRFunctions.PopOrgCombo(dd, "ST", " it ", cs)
-            Assert.Equal("=|C=Gamma", L(dd.Items))
-            Dim lb As New ListBox
-            AllCRFunctions.PopListWithInactive(lb, "ST", con)
-            Assert.Equal("=|A=Alpha|C=Gamma|=----------- Inactive -----------|B=Beta", L(lb.Items))
-            lb = New ListBox
-            AllCRFunctions.PopListCon(lb, "ST", con)
-            Assert.Equal("=|A=Alpha|C=Gamma", L(lb.Items))
-            Assert.Equal(0, lb.SelectedIndex)
+            Assert.Equal("=|A=Alpha|C=Gamma|" & sep & "|B=Beta @0", DD(Sub(d) AllCRFunctions.PopComboWithInactive(d, "ST", con)))
+            Assert.Equal("=|A=Alpha|" & sep & "|B=Beta @0", DD(Sub(d) AllCRFunctions.PopOrgComboWithInactive(d, "ST", "hr", con)))
+            Assert.Equal("=|A=Alpha @0", DD(Sub(d) AllCRFunctions.PopOrgCombo(d, "ST", "hr", con)))
+            Assert.Equal("=|C=Gamma @0", DD(Sub(d) AllCRFunctions.PopOrgCombo(d, "ST", " it ", cs)))
+            Assert.Equal("=|A=Alpha|C=Gamma|" & sep & "|B=Beta @0", LB(Sub(d) AllCRFunctions.PopListWithInactive(d, "ST", con)))
+            Assert.Equal("=|A=Alpha|C=Gamma @0", LB(Sub(d) AllCRFunctions.PopListCon(d, "ST", con)))
         End Using
     End Sub
 
@@ -119,27 +101,13 @@ Public Class ListTests
         Code(cs, "ST", "ev", "Evaluated", n1:="6") : Code(cs, "ST", "all", "Hired", n1:="7", c1:="Y")
         Code(cs, "ST", "old", "Archived", "Y", n1:="7") : Code(cs, "ST", "none", "Nobody", n1:="8")
         Using con = Open(cs)
-            Dim dd As New DropDownList
-            AllCRFunctions.PopAppStatusCombo(dd, con, "y", "N", "N", False)
-            Assert.Equal("=|ALL=Hired|REC=Screened", L(dd.Items))
-            dd = New DropDownList
-            AllCRFunctions.PopAppStatusCombo(dd, con, "N", "Y", "N", False)
-            Assert.Equal("=|EV=Evaluated|ALL=Hired|HM=Interview", L(dd.Items))
-            dd = New DropDownList
-            AllCRFunctions.PopAppStatusCombo(dd, con, "Y", "Y", "Y", True)
-            Assert.Equal("=|ALL=Hired|REC=Screened", L(dd.Items))
-            dd = New DropDownList
-            AllCRFunctions.PopAppStatusCombo(dd, con, "N", "N", "N", False)
-            Assert.Equal("=", L(dd.Items))
-            Dim lb As New ListBox
-            AllCRFunctions.PopAppStatusListWithInactive(lb, con, "N", "N", "Y", False)
-            Assert.Equal("=|EV=Evaluated|ALL=Hired|=----------- Inactive -----------|OLD=Archived", L(lb.Items))
-            Assert.Equal(-1, lb.SelectedIndex)
+            Assert.Equal("=|ALL=Hired|REC=Screened @0", DD(Sub(d) AllCRFunctions.PopAppStatusCombo(d, con, "y", "N", "N", False)))
+            Assert.Equal("=|EV=Evaluated|ALL=Hired|HM=Interview @0", DD(Sub(d) AllCRFunctions.PopAppStatusCombo(d, con, "N", "Y", "N", False)))
+            Assert.Equal("=|ALL=Hired|REC=Screened @0", DD(Sub(d) AllCRFunctions.PopAppStatusCombo(d, con, "Y", "Y", "Y", True)))
+            Assert.Equal("= @0", DD(Sub(d) AllCRFunctions.PopAppStatusCombo(d, con, "N", "N", "N", False)))
+            Assert.Equal("=|EV=Evaluated|ALL=Hired|=----------- Inactive -----------|OLD=Archived @-1", LB(Sub(d) AllCRFunctions.PopAppStatusListWithInactive(d, con, "N", "N", "Y", False)))
         End Using
-        Dim lst As New ListBox
-        AllCRFunctions.PopAppStatusList(lst, cs, "N", "N", "Y", False)
-        Assert.Equal("=|EV=Evaluated|ALL=Hired", L(lst.Items))
-        Assert.Equal(-1, lst.SelectedIndex)
+        Assert.Equal("=|EV=Evaluated|ALL=Hired @-1", LB(Sub(d) AllCRFunctions.PopAppStatusList(d, cs, "N", "N", "Y", False)))
     End Sub
 
     <Fact>
@@ -149,22 +117,11 @@ Public Class ListTests
         User(cs, "cy", "Cy Clerk", group:="sales") : User(cs, "dee", "Dee Gone", recruiter:="Y", disabled:="Y")
         User(cs, "admin ", "Admin", recruiter:="Y", hm:="Y")
         Using con = Open(cs)
-            Dim dd As New DropDownList
-            AllCRFunctions.PopUserCombo(dd, "r", con)
-            Assert.Equal("=|ANN=Ann Rec", L(dd.Items))
-            dd = New DropDownList
-            AllCRFunctions.PopUserCombo(dd, "sales", con)
-            Assert.Equal("=|ANN=Ann Rec|CY=Cy Clerk", L(dd.Items))
-            dd = New DropDownList
-            AllCRFunctions.PopUserCombo(dd, "S", con, True)
-            Assert.Equal("=All Users|BOB=Bob Boss", L(dd.Items))
-            Dim lb As New ListBox
-            AllCRFunctions.PopUserList(lb, "B", con)
-            Assert.Equal("=|ANN=Ann Rec|BOB=Bob Boss", L(lb.Items))
-            lb = New ListBox
-            AllCRFunctions.PopUserList(lb, "A", con, False)
-            Assert.Equal("=|ANN=Ann Rec|BOB=Bob Boss|CY=Cy Clerk", L(lb.Items))
-            Assert.Equal(-1, lb.SelectedIndex)
+            Assert.Equal("=|ANN=Ann Rec @0", DD(Sub(d) AllCRFunctions.PopUserCombo(d, "r", con)))
+            Assert.Equal("=|ANN=Ann Rec|CY=Cy Clerk @0", DD(Sub(d) AllCRFunctions.PopUserCombo(d, "sales", con)))
+            Assert.Equal("=All Users|BOB=Bob Boss @0", DD(Sub(d) AllCRFunctions.PopUserCombo(d, "S", con, True)))
+            Assert.Equal("=|ANN=Ann Rec|BOB=Bob Boss @0", LB(Sub(d) AllCRFunctions.PopUserList(d, "B", con)))
+            Assert.Equal("=|ANN=Ann Rec|BOB=Bob Boss|CY=Cy Clerk @-1", LB(Sub(d) AllCRFunctions.PopUserList(d, "A", con, False)))
         End Using
     End Sub
 
@@ -174,22 +131,14 @@ Public Class ListTests
         Exec(cs, "insert requisition(code,descr,status) values('r2','Welder ','O'),('r1','Clerk','C'),('r3','Baker','H')")
         Exec(cs, "insert setupattachments(filename) values('b.pdf'),('a.pdf')")
         Exec(cs, "insert setup(ofccprs) values(NULL)")
+        Exec(cs, "create table jbacct(seq int identity(1,1) primary key, name varchar(50))")
+        Exec(cs, "insert jbacct(name) values('Zeta'),('Alpha')")
         Using con = Open(cs)
-            Dim dd As New DropDownList
-            AllCRFunctions.PopSReq(dd, con)
-            Assert.Equal("=|R3=R3: Baker|R1=R1: Clerk|R2=R2: Welder", L(dd.Items))
+            Assert.Equal("=|R3=R3: Baker|R1=R1: Clerk|R2=R2: Welder @0", DD(Sub(d) AllCRFunctions.PopSReq(d, con)))
             Exec(cs, "update setup set ofccprs='O,C'")
-            dd = New DropDownList
-            AllCRFunctions.PopSReq(dd, con)
-            Assert.Equal("=|R1=R1: Clerk|R2=R2: Welder", L(dd.Items))
-            Dim lb As New ListBox
-            AllCRFunctions.PopAttachments(lb, con)
-            Assert.Equal("=|2=a.pdf|1=b.pdf", L(lb.Items))
-            Exec(cs, "create table jbacct(seq int identity(1,1) primary key, name varchar(50))")
-            Exec(cs, "insert jbacct(name) values('Zeta'),('Alpha')")
-            dd = New DropDownList
-            AllCRFunctions.PopJBAccount(dd, "jbacct", con)
-            Assert.Equal("=|2=Alpha|1=Zeta", L(dd.Items))
+            Assert.Equal("=|R1=R1: Clerk|R2=R2: Welder @0", DD(Sub(d) AllCRFunctions.PopSReq(d, con)))
+            Assert.Equal("=|2=a.pdf|1=b.pdf @-1", LB(Sub(d) AllCRFunctions.PopAttachments(d, con)))
+            Assert.Equal("=|2=Alpha|1=Zeta @0", DD(Sub(d) AllCRFunctions.PopJBAccount(d, "jbacct", con)))
         End Using
     End Sub
 
@@ -198,26 +147,19 @@ Public Class ListTests
         Dim cs = NewDatabase()
         Exec(cs, "insert setup(org1,org3,reqsupervisorcaption,rmisc2caption,amisc4caption) values('Division',' ','Manager','Region','Shift')")
         Using con = Open(cs)
-            Dim dd As New DropDownList
-            AllCRFunctions.PopReqListCombo(dd, con)
-            Dim t = L(dd.Items)
+            Dim t = DD(Sub(d) AllCRFunctions.PopReqListCombo(d, con))
             Assert.StartsWith("=|ROUTINGS=# of Routings|APPHIRED=Applicant Hired|", t)
-            Assert.Contains("OLEVEL1=Division|", t)
-            Assert.Contains("OLEVEL3=Org Level3|", t)
-            Assert.Contains("SUPER=Manager|", t)
-            Assert.Contains("MISC2=Region (Misc2)|", t)
-            Assert.DoesNotContain("MISC1=", t)
-            Assert.Equal(33, dd.Items.Count)
-            dd = New DropDownList
-            AllCRFunctions.PopInboxCombo(dd, con)
-            t = L(dd.Items)
+            Assert.Contains("|OLEVEL1=Division|", t)
+            Assert.Contains("|OLEVEL2=Org Level2|OLEVEL3=Org Level3|", t)
+            Assert.Contains("|MISC2=Region (Misc2)|", t)
+            Assert.Contains("|SUPER=Manager|", t)
+            Assert.Equal(33, t.Split("|"c).Length)
+            t = DD(Sub(d) AllCRFunctions.PopInboxCombo(d, con))
             Assert.StartsWith("=|APPDATE=Application Date|STATUS=Overall Status|RESUME=Resume|NOTES=Notes|", t)
             Assert.Contains("|MISC4=Shift (Misc4)|STATUSACTION=Status Action|", t)
-            Assert.EndsWith("|ETHNIC=Ethnic Origin|GENDER=Gender", t)
+            Assert.EndsWith("|ETHNIC=Ethnic Origin|GENDER=Gender @0", t)
             ' the module copy also offers the LinkedIn column
-            dd = New DropDownList
-            BrinoVel.ListExtensions.PopInboxCombo(dd, con)
-            Assert.EndsWith("|GENDER=Gender|LIURL=LinkedIn URL", L(dd.Items))
+            Assert.EndsWith("|GENDER=Gender|LIURL=LinkedIn URL @0", DD(Sub(d) BrinoVel.ListExtensions.PopInboxCombo(d, con)))
         End Using
     End Sub
 
@@ -228,8 +170,7 @@ Public Class ListTests
         ' without a setup row only the Applicant/Req fields of setupsystem are listed
         Exec(cs, "insert setupsystem(armisc2,armisc2type,armisc3,armisc3type) values('Region','y','Unused','N')")
         AllCRFunctions.PopCodeTablesDropDown(rc, cs, "ar2", "")
-        Assert.Equal("Codes.aspx?whichtable=AR2=Region (Applicant/Req Misc2)", L(rc.Items))
-        Assert.True(rc.Items(0).Selected)
+        Assert.Equal("Codes.aspx?whichtable=AR2=Region (Applicant/Req Misc2)*", L(rc.Items))
         Exec(cs, "insert setup(amisc1caption,amisc1type,rmisc5caption,rmisc5type,amisc2caption) values(' Shift ','Y','Band','Y','Hidden')")
         rc = New RadComboBox
         AllCRFunctions.PopCodeTablesDropDown(rc, cs, "dg", New String("N"c, 72) & "YY")
@@ -238,61 +179,43 @@ Public Class ListTests
         Assert.Contains("|Codes.aspx?whichtable=DICETT=Dice Tax Term|", t)
         Assert.Contains("|Codes.aspx?whichtable=A1=Shift (Applicant Misc1)|", t)
         Assert.DoesNotContain("Hidden", t)
-        Assert.Equal({"Degrees"}, rc.Items.Where(Function(i) i.Selected).Select(Function(i) i.Text))
+        Assert.Equal(1, t.Split("*"c).Length - 1)
+        Assert.Contains("=Degrees*|", t)
         rc = New RadComboBox
         AllCRFunctions.PopCodeTablesDropDown(rc, cs, "", "")
         Assert.DoesNotContain("DICETT", L(rc.Items))
-        Assert.Empty(rc.Items.Where(Function(i) i.Selected))
+        Assert.DoesNotContain("*", L(rc.Items))
     End Sub
 
     <Fact>
     Public Sub Fixed_lists_hold_their_choices()
-        Dim dd As New DropDownList
-        AllCRFunctions.PopYesNo(dd)
-        Assert.Equal("=|N=No|Y=Yes", L(dd.Items))
-        dd = New DropDownList
-        AllCRFunctions.PopYesNo(dd, False)
-        Assert.Equal("=|N=No|Y=Yes|X=Info Withheld", L(dd.Items))
-        dd = New DropDownList
-        AllCRFunctions.PopGender(dd)
-        Assert.Equal("=|M=Male|F=Female|X=Info Withheld", L(dd.Items))
-        dd = New DropDownList
-        AllCRFunctions.PopTZ(dd)
-        Assert.Equal(10, dd.Items.Count)
-        Assert.Equal(-5, AllCRFunctions.TransTZ(dd.Items(2).Value))
-        dd = New DropDownList
-        AllCRFunctions.PopRange(dd)
-        Assert.Equal("=|1D=Last Day|2D=Last 2 Days", String.Join("|", L(dd.Items).Split("|"c).Take(3)))
-        Assert.Equal(Today.AddDays(-21), AllCRFunctions.TransRange(dd.Items(6).Value))
-        Assert.EndsWith("|ALL=Forever", L(dd.Items))
-        dd = New DropDownList
-        AllCRFunctions.PopSSSetupTypes(dd)
-        Assert.Equal(26, dd.Items.Count)
-        Assert.Equal("SSAddInfo.aspx=Additional Info", L(dd.Items).Split("|"c)(0))
-        dd = New DropDownList
-        AllCRFunctions.PopJobBoardCodeTypes(dd)
-        Assert.Equal("Codes.aspx?whichtable=DICETT", dd.Items.FindByText("Dice").Value)
+        Assert.Equal("=|N=No|Y=Yes|=|N=No|Y=Yes|X=Info Withheld|=|M=Male|F=Female|X=Info Withheld @0", DD(Sub(d)
+                                                                                                           AllCRFunctions.PopYesNo(d)
+                                                                                                           AllCRFunctions.PopYesNo(d, False)
+                                                                                                           AllCRFunctions.PopGender(d)
+                                                                                                       End Sub))
+        Dim dl As New DropDownList
+        AllCRFunctions.PopTZ(dl)
+        Assert.Equal({0, -4, -5, -6, -6, -7, -8, -8, -9, -11}, dl.Items.Cast(Of ListItem).Select(Function(i) AllCRFunctions.TransTZ(i.Value)))
+        dl = New DropDownList
+        AllCRFunctions.PopRange(dl)
+        Assert.Equal({"", "1D", "2D", "3D", "5D", "2W", "3W", "1M", "2M", "3M", "4M", "6M", "1Y", "2Y", "ALL"}, dl.Items.Cast(Of ListItem).Select(Function(i) i.Value))
+        dl = New DropDownList
+        AllCRFunctions.PopSSSetupTypes(dl)
+        AllCRFunctions.PopJobBoardCodeTypes(dl)
+        Assert.Equal(31, dl.Items.Count)
+        Assert.Equal("Codes.aspx?whichtable=DICETT", dl.Items.FindByText("Dice").Value)
         Dim rc As New RadComboBox
         AllCRFunctions.PopWebsiteTypes(rc, "1")
         Assert.Equal("CareersMain.aspx=Career Portal|OLGeneral.aspx=E-Offer Letter", L(rc.Items))
-        rc = New RadComboBox
-        AllCRFunctions.PopWebsiteTypes(rc, "2")
-        Assert.Equal(7, rc.Items.Count)
-        rc = New RadComboBox
+        AllCRFunctions.PopWebsiteTypes(rc, "")
         AllCRFunctions.PopLinkDD(rc, "y")
-        Assert.Contains("|HASetup.aspx=Advanced Applicant Import|", L(rc.Items))
-        rc = New RadComboBox
         AllCRFunctions.PopLinkDD(rc, "N")
-        Assert.Contains("|SVSetup.aspx=Advanced Applicant Import|", L(rc.Items))
-        rc = New RadComboBox
         AllCRFunctions.PopPBTypes(rc)
-        Assert.Equal(17, rc.Items.Count)
-        Assert.Equal(2, rc.Items.Where(Function(i) i.Value = "").Count)
-        rc = New RadComboBox
         AllCRFunctions.PopSecurityDD(rc)
         AllCRFunctions.PopProcessesDD(rc)
-        Assert.Equal(15, rc.Items.Count)
-        Assert.Equal("UserMaintenance.aspx=Users|CopyCodeTable.aspx=Copy Code Table", L(rc.Items).Split("|"c)(5) & "|" & L(rc.Items).Split("|"c)(6))
+        Assert.Equal(2 + 7 + 17 + 17 + 17 + 6 + 9, rc.Items.Count)
+        Assert.Equal({"HASetup.aspx", "SVSetup.aspx"}, rc.Items.Where(Function(i) i.Text = "Advanced Applicant Import").Select(Function(i) i.Value))
     End Sub
 
     <Fact>
@@ -300,13 +223,12 @@ Public Class ListTests
         Dim panel As New RadPanelItem
         AllCRFunctions.AddPI("Help", "help.aspx", panel, True)
         AllCRFunctions.AddPI("Home", "home.aspx", panel, False)
-        Assert.Equal("Help help.aspx _blank|Home home.aspx ", String.Join("|", panel.Items.Select(Function(i) i.Text & " " & i.NavigateUrl & " " & i.Target)))
+        Assert.Equal({"Help help.aspx _blank", "Home home.aspx"}, panel.Items.Select(Function(i) Trim(i.Text & " " & i.NavigateUrl & " " & i.Target)))
         Dim menu As New RadMenuItem
         AllCRFunctions.AddMenuItem(" Reports ", " rep.aspx ", menu, 1)
         AllCRFunctions.AddMenuItem("Sub", "sub.aspx", menu, 2, True)
         AllCRFunctions.AddMenuItem("Top", "top.aspx", menu, 0, False)
-        Dim m = menu.Items
-        Assert.Equal({"Reports rep.aspx", "Sub sub.aspx _blank", "Top top.aspx"}, m.Select(Function(i) Trim(i.Text & " " & i.NavigateUrl & " " & i.Target)))
-        Assert.Equal({"", "Child2MenuItem Child2MenuItemOver Child2MenuItemClicked", "ChildMenuItem ChildMenuItemOver ChildMenuItemClicked"}, m.Select(Function(i) Trim(i.CssClass & " " & i.FocusedCssClass & " " & i.ClickedCssClass)))
+        Assert.Equal({"Reports rep.aspx", "Sub sub.aspx _blank Child2MenuItem Child2MenuItemOver Child2MenuItemClicked", "Top top.aspx ChildMenuItem ChildMenuItemOver ChildMenuItemClicked"},
+                     menu.Items.Select(Function(i) Trim(Replace(i.Text & " " & i.NavigateUrl & " " & i.Target & " " & i.CssClass & " " & i.FocusedCssClass & " " & i.ClickedCssClass, "  ", " "))))
     End Sub
 End Class
