@@ -27,12 +27,12 @@ Public Class frmLogin
             RegKey.SetValue("Success", "")
             RegKey.SetValue("Failure", "")
         Else
-            txtUserID.Text = RegKey.GetValue("userid")
-            txtSQLServer.Text = RegKey.GetValue("server")
-            txtDatabase.Text = RegKey.GetValue("database")
-            txtSuccess.Text = RegKey.GetValue("success")
-            txtFailure.Text = RegKey.GetValue("failure")
-            txtPassword.Text = RegKey.GetValue("pwd")
+            txtUserID.Text = RegKey.GetValue("UserID")
+            txtSQLServer.Text = RegKey.GetValue("Server")
+            txtDatabase.Text = RegKey.GetValue("Database")
+            txtSuccess.Text = RegKey.GetValue("Success")
+            txtFailure.Text = RegKey.GetValue("Failure")
+            txtPassword.Text = RegKey.GetValue("Pwd")
 
         End If
 
