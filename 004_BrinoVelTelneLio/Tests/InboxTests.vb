@@ -18,7 +18,7 @@ Public Class InboxTests
             Assert.True(AllCRFunctions.IsInInbox("5", "ann", con))
             Assert.False(AllCRFunctions.IsInInbox("6", "CY", con))
         End Using
-        Assert.Equal("CY:5:REQ1:me|ANN:5:REQ1:me|BOB:5:REQ1:me", Rows(cs, "select userid,applnum,req,changedby from favorites order by seq"))
+        Assert.Equal("CY:5:REQ1:me|ANN:5:REQ1:me|BOB:5:REQ1:me", RowText(cs, "select userid,applnum,req,changedby from favorites order by seq"))
     End Sub
 
     <Fact>
@@ -37,7 +37,7 @@ Public Class InboxTests
         ' a sort the database refuses falls back to the name order and is logged
         Assert.True(AllCRFunctions.IsFirstInInbox(abel2, "ann", cs, "homecity desc"))
         Assert.True(AllCRFunctions.IsLastInInbox(doe, "ann", cs, "nosuchcolumn"))
-        Assert.Equal("2", Rows(cs, "select count(*) from errorlog"))
+        Assert.Equal("2", RowText(cs, "select count(*) from errorlog"))
     End Sub
 
     <Fact>

@@ -12,20 +12,8 @@ Friend Module ListData
     End Sub
 
     ''' <summary>The rows a query gives, fields joined by ":" and rows by "|".</summary>
-    Public Function Rows(cs As String, sql As String, ParamArray values() As Object) As String
-        Dim found As New List(Of String)
-        Using c = Open(cs)
-            Dim cmd As New SqlClient.SqlCommand(sql, c)
-            For i = 0 To values.Length - 1
-                cmd.Parameters.AddWithValue("@p" & i, values(i))
-            Next
-            Using r = cmd.ExecuteReader()
-                While r.Read()
-                    found.Add(String.Join(":", Enumerable.Range(0, r.FieldCount).Select(Function(f) Convert.ToString(r(f)))))
-                End While
-            End Using
-        End Using
-        Return String.Join("|", found)
+    Public Function RowText(cs As String, sql As String, ParamArray values() As Object) As String
+        Return String.Join("|", Rows(cs, sql, values).Select(Function(r) r.Replace("|", ":")))
     End Function
 
     Public Function L(c As ListControl) As String

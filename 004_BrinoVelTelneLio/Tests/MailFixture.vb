@@ -32,17 +32,6 @@ Friend Module MailFixture
         Return Assert.Single(MailTo(address))
     End Function
 
-    ''' <summary>Each row of the query as its columns joined by "|".</summary>
-    Friend Function Rows(ByVal cs As String, ByVal sql As String) As List(Of String)
-        Dim found As New List(Of String)
-        Using c = Open(cs), r = New SqlClient.SqlCommand(sql, c).ExecuteReader()
-            While r.Read()
-                found.Add(String.Join("|", Enumerable.Range(0, r.FieldCount).Select(Function(i) Convert.ToString(r(i)))))
-            End While
-        End Using
-        Return found
-    End Function
-
     ''' <summary>A folder holding images/EmailAccept.jpg, for the image-link branch of the approval mails.</summary>
     Friend Function ImageFolder() As String
         Dim d = Path.Combine(Path.GetTempPath(), "img" & Guid.NewGuid().ToString("N"))

@@ -61,7 +61,7 @@ Public Class QuestionTests
             AllCRFunctions.PopAppReqQuestions(applnum, "REQ1", LTrim(Str(ar)), con, con2, "API")
             AllCRFunctions.PopAppReqQuestions("", "REQ1", LTrim(Str(ar)), con, con2, "API")
         End Using
-        Assert.Equal("1:2:" & q2.ToString() & ":API|2:1:" & q1.ToString() & ":API", Rows(cs, "select qorder,qseq,oseq,changedby from appreqquestions where applnum=@p0 and appreqseq=@p1 and answer='' order by qorder", applnum, ar))
+        Assert.Equal("1:2:" & q2.ToString() & ":API|2:1:" & q1.ToString() & ":API", RowText(cs, "select qorder,qseq,oseq,changedby from appreqquestions where applnum=@p0 and appreqseq=@p1 and answer='' order by qorder", applnum, ar))
         Exec(cs, "update appreqquestions set answer='5 & more' where oseq=@p0", q1)
         Using con = Open(cs)
             Dim html = AllCRFunctions.ReqQList("req1", applnum, con)
@@ -74,7 +74,7 @@ Public Class QuestionTests
         Using con = Open(cs), con2 = Open(cs)
             BrinoVel.PopStuff.PopAppReqQuestions(applnum, "REQ2", ar2, con, con2, "x")
         End Using
-        Assert.Equal("1", Rows(cs, "select count(*) from appreqquestions where appreqseq=@p0", ar2))
+        Assert.Equal("1", RowText(cs, "select count(*) from appreqquestions where appreqseq=@p0", ar2))
     End Sub
 
     <Fact>

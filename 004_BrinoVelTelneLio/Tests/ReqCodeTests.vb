@@ -9,13 +9,13 @@ Public Class ReqCodeTests
         Exec(cs, "insert setup(reqautonumberscheme,reqautonumberlast,reqautonumbertruncate,reqautonumberpad) values('{ReqType}-{OrgLevel1} {Next#}',4,3,3)")
         Exec(cs, "insert requisition(code) values('FUL-SAL005')")
         Assert.Equal("FUL-SAL006", Gen(cs, "bob", "fulltime", "sales", "", "OLD"))
-        Assert.Equal("6", Rows(cs, "select reqautonumberlast from setup"))
+        Assert.Equal("6", RowText(cs, "select reqautonumberlast from setup"))
         Assert.Equal("FUL-SAL007", Gen(cs, "bob", "fulltime", "sales", "", "OLD"))
         ' ten codes in a row taken: no code is found and the counter stays
         Exec(cs, "update setup set reqautonumberscheme='X{Next#}',reqautonumberpad=0")
         Exec(cs, "insert requisition(code) values('X8'),('X9'),('X10'),('X11'),('X12'),('X13'),('X14'),('X15'),('X16'),('X17')")
         Assert.Equal("CANTFINDONE", Gen(cs, "bob", "", "", "", "OLD"))
-        Assert.Equal("7", Rows(cs, "select reqautonumberlast from setup"))
+        Assert.Equal("7", RowText(cs, "select reqautonumberlast from setup"))
         ' without a number token the scheme is filled in and cut to 30 characters
         Exec(cs, "update setup set reqautonumberscheme='{UserInitials}{4DigitYear}{2DigitMonth}{Misc3}{UserID}',reqautonumbertruncate=999")
         Assert.Equal(("JD" & Today.ToString("yyyyMM") & "NORTHWESTERN REGION OFFICEBOB").Substring(0, 30), Gen(cs, "bob", "", "", "northwestern region office", "OLD"))
@@ -33,7 +33,7 @@ Public Class ReqCodeTests
         Assert.Equal("ANN-01", Gen(cs, "ann", "", "", "", "NEW"))
         Assert.Equal("BOB-02", Gen(cs, "bob", "", "", "", "NEW"))
         Assert.Equal("BOB-04", Gen(cs, "bob", "", "", "", "NEW"))
-        Assert.Equal("BOB-:4|ANN-:1", Rows(cs, "select reqscheme,lastnumber from reqcodeschemes order by seq"))
-        Assert.Equal("", Rows(cs, "select reqautonumberlast from setupcreatereqform"))
+        Assert.Equal("BOB-:4|ANN-:1", RowText(cs, "select reqscheme,lastnumber from reqcodeschemes order by seq"))
+        Assert.Equal("", RowText(cs, "select reqautonumberlast from setupcreatereqform"))
     End Sub
 End Class

@@ -36,6 +36,23 @@ Public Module TestEnv
         End Using
     End Function
 
+    ''' <summary>The rows a query gives, each with its fields joined by "|".</summary>
+    Public Function Rows(ByVal con As String, ByVal sql As String, ParamArray values() As Object) As List(Of String)
+        Dim found As New List(Of String)
+        Using c = Open(con)
+            Dim cmd As New SqlCommand(sql, c)
+            For i = 0 To values.Length - 1
+                cmd.Parameters.AddWithValue("@p" & i, values(i))
+            Next
+            Using r = cmd.ExecuteReader()
+                While r.Read()
+                    found.Add(String.Join("|", Enumerable.Range(0, r.FieldCount).Select(Function(f) Convert.ToString(r(f)))))
+                End While
+            End Using
+        End Using
+        Return found
+    End Function
+
     Public Function Open(ByVal con As String) As SqlConnection
         Dim c As New SqlConnection(con)
         c.Open()
