@@ -189,7 +189,7 @@ Public Class CRApplicants
                         s = s & "<SerialNo>" & FN(r4, "SerialNo") & "</SerialNo>" & vbCrLf
                         s = s & "<Reserves>" & FN(r4, "Reserves") & "</Reserves>" & vbCrLf
                         s = s & "<Specialty><![CDATA[" & FN(r4, "Specialty") & "]]></Specialty>" & vbCrLf
-                        s = s & "<Note><![CDATA[" & FN(r4, "comment") & "]]></Note>" & vbCrLf
+                        s = s & "<Note><![CDATA[" & FN(r4, "note") & "]]></Note>" & vbCrLf
                         s = s & "</Military>" & vbCrLf
                     Loop
                     s = s & "</MilitaryHistory>" & vbCrLf
