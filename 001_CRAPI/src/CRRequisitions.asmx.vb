@@ -548,7 +548,7 @@ Public Class CRRequisitions
             Next
             Return sPassStrArr
         Else
-            Dim sPassArr(1) As String
+            Dim sPassArr(0) As String
             sPassArr(0) = "DEFAULT"
             Return sPassArr
         End If
