@@ -4,6 +4,8 @@
 #   ./run.sh services   001's web services at http://127.0.0.1:8080/ (nginx + fastcgi-mono-server4)
 #   ./run.sh setup      003's setup form under Xvfb (on $DISPLAY when one is set)
 #   ./run.sh standins   only the stand-ins, for trying 004 from the README example
+#   ./run.sh auth [con] sets the registry CSKey 001 reads (CR_CSKEY, else the one set, else a new one)
+#                       and prints the Auth for connection string con (default: database CRDemo)
 # Settings (environment): CR_SQL_PORT (1433), CR_SMTP_PORT (2525), CR_HTTP_PORT (8089),
 # CR_WEB_PORT (8080), CR_FCGI_PORT (9000), CR_RUN (./.run: SQLite files, received mail, logs).
 set -euo pipefail
@@ -64,7 +66,16 @@ case "${1:-}" in
     echo "(Ctrl+C stops)"
     wait
     ;;
+  auth)
+    dotnet build -v q 001_CRAPI/src/CRAPI.vbproj >/dev/null
+    export CR_CON=${2:-"Server=127.0.0.1,$CR_SQL_PORT;Database=CRDemo;User ID=sa;Password=x"}
+    export CR_KEYPATH=$(grep -o 'OpenSubKey("SOFTWARE\\[^"]*"' 001_CRAPI/src/Code.asmx.vb | sed 's/^OpenSubKey(//; s/"//g')
+    csharp -r:001_CRAPI/src/bin/BrinoVelTelneLio.dll -e 'var k = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(Environment.GetEnvironmentVariable("CR_KEYPATH"));
+      var key = Environment.GetEnvironmentVariable("CR_CSKEY") ?? k.GetValue("CSKey") as string;
+      if (key == null || key.Trim().Length != 24) key = Guid.NewGuid().ToString("N").Substring(0, 24);
+      k.SetValue("CSKey", key); print(BrinoVel.TelneLio.AllCRFunctions.EncryptString(Environment.GetEnvironmentVariable("CR_CON"), key));'
+    ;;
   *)
-    sed -n '2,8p' "$0"; exit 2
+    sed -n '2,10p' "$0"; exit 2
     ;;
 esac
