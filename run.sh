@@ -43,7 +43,7 @@ case "${1:-}" in
     rm -rf "$CR_MAIL_DIR" "$CR_RUN/data"/*
     dotnet build CRSuite.sln
     standins
-    xvfb-run -a -s "-screen 0 1280x1024x24" dotnet test CRSuite.sln --no-build
+    xvfb-run -a -s "-screen 0 1280x1024x24" dotnet test CRSuite.sln --no-build -m:1
     ;;
   services)
     dotnet build 001_CRAPI/src/CRAPI.vbproj

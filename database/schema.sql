@@ -529,14 +529,12 @@ CREATE TABLE logingroup (
     todo varchar(10)
 );
 
--- note is written by inserts; comment is read by name from a select *
 CREATE TABLE militaryhistory (
     applnum int,
     branch varchar(30),
     changedate datetime,
     changedby varchar(50),
     changetime varchar(20),
-    comment text,
     datedischarged datetime,
     dateentered datetime,
     finalrank varchar(30),

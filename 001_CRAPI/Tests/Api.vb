@@ -12,7 +12,7 @@ Public Module Api
         Return AllCRFunctions.EncryptString(con, TestEnv.CSKey)
     End Function
 
-    Public Function Rows(ByVal con As String, ByVal sql As String, ParamArray values() As Object) As Integer
+    Public Function CountRows(ByVal con As String, ByVal sql As String, ParamArray values() As Object) As Integer
         Return CInt(TestEnv.Exec(con, "select count(*) from " & sql, values))
     End Function
 End Module

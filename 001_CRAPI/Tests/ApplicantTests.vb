@@ -13,9 +13,9 @@ Public Class ApplicantTests
     Public Sub AddApplicant_StoresTheApplicantAndItsHistory_AndNeedsBothNames()
         Dim con As String = Nothing, auth = NewAuth(con), a As New CRApplicants
         Assert.Equal("1", AddAnn(a, auth))
-        Assert.Equal(1, Rows(con, "applicant where applnum=1 and status='NEW' and statusdate='04/01/2024' and homephone='2175550101' and ssn='123456789' and primaryemail='H' and primaryphone='W' and changedby='API'"))
-        Assert.Equal(1, Rows(con, "apphistory where applnum=1 and histtype='Applicant added'"))
-        Assert.Equal(0, Rows(con, "appreq"))
+        Assert.Equal(1, CountRows(con, "applicant where applnum=1 and status='NEW' and statusdate='04/01/2024' and homephone='2175550101' and ssn='123456789' and primaryemail='H' and primaryphone='W' and changedby='API'"))
+        Assert.Equal(1, CountRows(con, "apphistory where applnum=1 and histtype='Applicant added'"))
+        Assert.Equal(0, CountRows(con, "appreq"))
         Assert.Equal("First Name cannot be blank", a.AddApplicant("", "", "", " ", "", "Lee", "", "", "", "", "", "", "", "", "", "", "", P.Home, P.Home, "", "", "", "", "", "", "", "", "", "", "", auth))
         Assert.Equal("Last Name cannot be blank", a.AddApplicant("", "", "", "Ann", "", "", "", "", "", "", "", "", "", "", "", "", "", P.Home, P.Home, "", "", "", "", "", "", "", "", "", "", "", auth))
     End Sub
@@ -26,13 +26,13 @@ Public Class ApplicantTests
         TestEnv.Exec(con, "insert requisition(code,descr) values('R1','Developer')")
         TestEnv.Exec(con, "insert reqquestions(code,qseq,qorder) values('R1',7,1); insert reqquestions(code,qseq,qorder) values('R1',9,2); insert reqquestions(code,qorder) values('R1',3); insert reqquestions(code,qseq,qorder) values('R2',5,1)")
         Assert.Equal("1", AddAnn(a, auth, "screen", " r1 "))
-        Assert.Equal(1, Rows(con, "appreq where applnum=1 and reqcode='R1' and status='SCREEN' and assigndate='04/01/2024'"))
-        Assert.Equal(1, Rows(con, "reqhistory where code='R1' and prettyhistory='Applicant Assigned (Lee, Ann)'"))
-        Assert.Equal(2, Rows(con, "appreqquestions q join appreq r on q.appreqseq=r.seq where q.applnum=1 and q.oseq in (7,9)"))
-        Assert.Equal(2, Rows(con, "appreqquestions"))
+        Assert.Equal(1, CountRows(con, "appreq where applnum=1 and reqcode='R1' and status='SCREEN' and assigndate='04/01/2024'"))
+        Assert.Equal(1, CountRows(con, "reqhistory where code='R1' and prettyhistory='Applicant Assigned (Lee, Ann)'"))
+        Assert.Equal(2, CountRows(con, "appreqquestions q join appreq r on q.appreqseq=r.seq where q.applnum=1 and q.oseq in (7,9)"))
+        Assert.Equal(2, CountRows(con, "appreqquestions"))
         ' A requisition that does not exist is not assigned.
         Assert.Equal("2", AddAnn(a, auth, "", "R9"))
-        Assert.Equal(1, Rows(con, "appreq"))
+        Assert.Equal(1, CountRows(con, "appreq"))
     End Sub
 
     <Fact>
@@ -49,7 +49,7 @@ Public Class ApplicantTests
         Assert.Equal("Military History record added successfully", a.AddApplicantMilitaryHistory(n, "Navy", "LT", "01/01/2000", "01/01/2004", "N123", "Sonar", YN.No, "Honorable", auth))
         Assert.Equal("Note added successfully", a.AddApplicantNote(n, "PH", "04/02/2024", "", "bob", "Phone screen", auth))
         Assert.Equal("History record added successfully", a.AddApplicantHistory(n, "R1", "INT", "04/03/2024", "Interviewed", auth))
-        Assert.Equal(1, Rows(con, "apphistory where applnum=1 and reqcode='R1' and statuscode='INT' and histdate='04/03/2024' and prettyhistory='Interviewed'"))
+        Assert.Equal(1, CountRows(con, "apphistory where applnum=1 and reqcode='R1' and statuscode='INT' and histdate='04/03/2024' and prettyhistory='Interviewed'"))
 
         Dim x = a.GetApplicantByApplnum(1, auth)
         Dim app = XDocument.Parse(x).Root.Element("Applicant")
@@ -80,7 +80,7 @@ Public Class ApplicantTests
         Assert.Equal("Note cannot be blank", a.AddApplicantNote("1", "PH", "", "", "bob", " ", auth))
         Assert.Equal("Date cannot be blank", a.AddApplicantHistory("1", "", "", "", "x", auth))
         Assert.Equal("History record cannot be blank", a.AddApplicantHistory("1", "", "", "04/03/2024", "", auth))
-        Assert.Equal(0, Rows(con, "education") + Rows(con, "prevemp") + Rows(con, "skills") + Rows(con, "securityclearance") + Rows(con, "militaryhistory") + Rows(con, "appnote") + Rows(con, "apphistory"))
+        Assert.Equal(0, CountRows(con, "education") + CountRows(con, "prevemp") + CountRows(con, "skills") + CountRows(con, "securityclearance") + CountRows(con, "militaryhistory") + CountRows(con, "appnote") + CountRows(con, "apphistory"))
     End Sub
 
     <Fact>

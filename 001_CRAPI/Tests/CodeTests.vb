@@ -14,7 +14,7 @@ Public Class CodeTests
     Public Sub AddCode_StoresTheUpperCaseCodeOncePerTable_AndRefusesBadInput()
         Dim con As String = Nothing, auth = NewAuth(con), c As New CRCodes
         Assert.Equal("Code added successfully.", c.AddCode(" py ", "Python", T.Skill, auth))
-        Assert.Equal(1, Rows(con, "codetables where code='PY' and descr='Python' and wtable='SK' and changedby='API'"))
+        Assert.Equal(1, CountRows(con, "codetables where code='PY' and descr='Python' and wtable='SK' and changedby='API'"))
         Assert.Equal("This code already exists.", c.AddCode("Py", "Again", T.Skill, auth))
         Assert.Equal("Code added successfully.", c.AddCode("PY", "Paraguay", T.Country, auth))
         Assert.Equal("Code cannot be blank", c.AddCode(" ", "x", T.Skill, auth))
@@ -23,7 +23,7 @@ Public Class CodeTests
             Assert.StartsWith("Code cannot have a quote", c.AddCode(bad, "x", T.Skill, auth))
         Next
         Assert.Equal("ALL is a system word and cannot be used as a code.", c.AddCode("all", "x", T.Skill, auth))
-        Assert.Equal(2, Rows(con, "codetables"))
+        Assert.Equal(2, CountRows(con, "codetables"))
     End Sub
 
     <Fact>
@@ -35,7 +35,7 @@ Public Class CodeTests
         Assert.Equal("Code does not exists.", c.EditCode("ZZ", "x", T.Skill, auth))
         Assert.Equal("Code does not exists.", c.EditCode("PY", "x", T.Major, auth))
         Assert.Equal("Description cannot be blank", c.EditCode("PY", "", T.Skill, auth))
-        Assert.Equal(1, Rows(con, "codetables"))
+        Assert.Equal(1, CountRows(con, "codetables"))
     End Sub
 
     <Fact>
@@ -51,7 +51,7 @@ Public Class CodeTests
         Assert.Equal("Code deleted successfully.", c.DeleteCode("Hired", T.Skill, auth))
         Assert.Equal("Code does not exists.", c.DeleteCode("Hired", T.Skill, auth))
         Assert.Equal("Code cannot be blank", c.DeleteCode("", T.Skill, auth))
-        Assert.Equal(1, Rows(con, "codetables where wtable='ST'"))
-        Assert.Equal(0, Rows(con, "codetables where wtable='SK'"))
+        Assert.Equal(1, CountRows(con, "codetables where wtable='ST'"))
+        Assert.Equal(0, CountRows(con, "codetables where wtable='SK'"))
     End Sub
 End Class

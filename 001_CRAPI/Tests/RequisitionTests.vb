@@ -14,13 +14,13 @@ Public Class RequisitionTests
         Dim con As String = Nothing, auth = NewAuth(con), r As New CRRequisitions
         Assert.Equal("Requisition added successfully", AddReq(r, auth, "dev1", "O'Neil's team", "OPEN"))
         Dim today = Date.Today.ToString("MM/dd/yyyy")
-        Assert.Equal(1, Rows(con, "requisition where code='DEV1' and descr='O''Neil''s team' and opendate='01/02/2024' and statusdate=@p0 and closedate=@p0 and direct='Y' and exempt='N' and hotjob='Y' and openings=2 and recruiter='bob'", today))
-        Assert.Equal(1, Rows(con, "reqhistory where code='DEV1' and prettyhistory='Requisition added'"))
+        Assert.Equal(1, CountRows(con, "requisition where code='DEV1' and descr='O''Neil''s team' and opendate='01/02/2024' and statusdate=@p0 and closedate=@p0 and direct='Y' and exempt='N' and hotjob='Y' and openings=2 and recruiter='bob'", today))
+        Assert.Equal(1, CountRows(con, "reqhistory where code='DEV1' and prettyhistory='Requisition added'"))
         Assert.Equal("A requisition already exists with this code", AddReq(r, auth, " Dev1", "x", "OPEN"))
         Assert.Equal("Code cannot be blank", AddReq(r, auth, " ", "x", "OPEN"))
         Assert.Equal("Description cannot be blank", AddReq(r, auth, "DEV2", "", "OPEN"))
         Assert.Equal("Status cannot be blank", AddReq(r, auth, "DEV2", "x", ""))
-        Assert.Equal(1, Rows(con, "requisition"))
+        Assert.Equal(1, CountRows(con, "requisition"))
     End Sub
 
     <Fact>
@@ -36,7 +36,7 @@ Public Class RequisitionTests
         Assert.Equal("Cost item added successfully", r.AddRequisitionCost("DEV1", "AD", "03/05/2024", "$1,250.50", "Job board", auth))
         Assert.Equal("Cost item added successfully", r.AddRequisitionCost("DEV1", "AD", "", "lots", "", auth))
         Assert.Equal("History record added successfully", r.AddRequisitionHistory("DEV1", "03/06/2024", "Posted", auth))
-        Assert.Equal(1, Rows(con, "reqhistory where code='DEV1' and histdate='03/06/2024' and prettyhistory='Posted' and changedby='API'"))
+        Assert.Equal(1, CountRows(con, "reqhistory where code='DEV1' and histdate='03/06/2024' and prettyhistory='Posted' and changedby='API'"))
 
         Dim req = XDocument.Parse(r.GetAllRequisitions(auth)).Root.Element("Requisition")
         Dim v = Function(path As String) String.Join("|", req.XPathSelectElements(path).Select(Function(e) e.Value))
@@ -59,7 +59,7 @@ Public Class RequisitionTests
         Assert.Equal("Requisition code invalid", r.AddRequisitionHistory("", "03/06/2024", "x", auth))
         Assert.Equal("Date cannot be blank", r.AddRequisitionHistory("DEV1", "", "x", auth))
         Assert.Equal("History record cannot be blank", r.AddRequisitionHistory("DEV1", "03/06/2024", " ", auth))
-        Assert.Equal(0, Rows(con, "reqapproval") + Rows(con, "reqnote") + Rows(con, "reqcosts") + Rows(con, "reqhistory"))
+        Assert.Equal(0, CountRows(con, "reqapproval") + CountRows(con, "reqnote") + CountRows(con, "reqcosts") + CountRows(con, "reqhistory"))
     End Sub
 
     <Fact>
@@ -92,7 +92,7 @@ Public Class RequisitionTests
             HttpContext.Current = Nothing
         End Try
         Assert.Contains("Please approve DEV1 (Developer), Sue Jones", Assert.Single(TestEnv.MailTo(sue)))
-        Assert.Equal(1, Rows(con, "reqhistory where prettyhistory='Approval email sent to Sue Jones'"))
+        Assert.Equal(1, CountRows(con, "reqhistory where prettyhistory='Approval email sent to Sue Jones'"))
     End Sub
 
     ''' <summary>A request to 001's application folder, outside a web server.</summary>
