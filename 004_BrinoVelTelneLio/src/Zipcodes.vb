@@ -51,7 +51,7 @@ Public Class Zipcodes
                 radius2 = 1 'handle 0 entries
             End If
             ' The radius sent is always whole miles from 1 to 50.
-            call_url = "https://www.zipwise.com/webservices/radius.php?key=" + licensekey + "&zip=" + Trim(pZipCode) + "&radius=" + radius2.ToString
+            call_url = My.Settings.ZipCodeServiceURL + "radius.php?key=" + licensekey + "&zip=" + Trim(pZipCode) + "&radius=" + radius2.ToString
 
             Dim result
             Dim myClient As New Net.WebClient
@@ -117,7 +117,7 @@ Public Class Zipcodes
     ''' makes Convert.ToInt32 throw, and that exception reaches the caller.
     ''' </summary>
     Private Shared Sub CheckUsage(ByVal licenseKey As String, ByVal pUserid As String, ByVal pCon As SqlConnection)
-        Dim call_url As String = "https://www.zipwise.com/webservices/accountinfo.php?key=" + licenseKey + "&format=xml"
+        Dim call_url As String = My.Settings.ZipCodeServiceURL + "accountinfo.php?key=" + licenseKey + "&format=xml"
         Dim result
         Dim myClient As New Net.WebClient
         Dim documentXML As System.Xml.XmlDocument

@@ -43,6 +43,15 @@ Namespace My
                 Return defaultInstance
             End Get
         End Property
+
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(), _
+         Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
+         Global.System.Configuration.DefaultSettingValueAttribute("https://www.zipwise.com/webservices/")> _
+        Public ReadOnly Property ZipCodeServiceURL() As String
+            Get
+                Return CType(Me("ZipCodeServiceURL"), String)
+            End Get
+        End Property
     End Class
 End Namespace
 
