@@ -1,9 +1,6 @@
 Imports BrinoVel.TelneLio
 Imports CRAPI
 
-' One test at a time: a test here removes the machine-wide CSKey for a moment.
-<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
-
 Public Module Api
     ''' <summary>A new database (con) and the Auth the services decrypt it from, with CSKey set.</summary>
     Public Function NewAuth(ByRef con As String) As String

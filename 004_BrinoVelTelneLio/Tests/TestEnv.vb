@@ -2,6 +2,10 @@ Imports System.IO
 Imports System.Data.SqlClient
 Imports System.Text.RegularExpressions
 
+' One test at a time: tests share the machine-wide registry (CSKey), and Mono's test host has
+' crashed when many test classes start at once.
+<Assembly: Xunit.CollectionBehavior(DisableTestParallelization:=True)>
+
 ''' <summary>
 ''' What the tests share: a new database on the SQL Server stand-in for each caller, the CSKey of
 ''' the registry, and the mail the SMTP server received. run.sh starts the stand-ins and sets the
