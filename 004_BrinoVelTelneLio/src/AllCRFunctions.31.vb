@@ -283,9 +283,10 @@ DoNotWrite:
         SmtpMail.Host = FindSetupField("smtpserver", "setup", con)
         SmtpMail.Port = CInt(FindSetupField("smtpport", "setup", con))
         SmtpMail.EnableSsl = TU(FindSetupField("smtpssl", "setup", con)) = "Y"
-        If Len(Trim(FindSetupField("smtpuserid", "setup", con))) > 0 Then
+        Dim SmtpUser As String = FindSetupField("smtpuserid", "setup", con)
+        If Len(Trim(SmtpUser)) > 0 Then
             SmtpMail.UseDefaultCredentials = False
-            SmtpMail.Credentials = New System.Net.NetworkCredential(FindSetupField("smtpuserid", "setup", con), FindSetupField("smtppassword", "setup", con))
+            SmtpMail.Credentials = New System.Net.NetworkCredential(SmtpUser, FindSetupField("smtppassword", "setup", con))
         End If
         SmtpMail.Send(Msg)
         If WriteEmailLog Then AllCRFunctions.WriteEmailLog(ESubject, EText, UserID, con, ToAdd)
