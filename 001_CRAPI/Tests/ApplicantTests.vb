@@ -33,6 +33,9 @@ Public Class ApplicantTests
         ' A requisition that does not exist is not assigned.
         Assert.Equal("2", AddAnn(a, auth, "", "R9"))
         Assert.Equal(1, CountRows(con, "appreq"))
+        ' Without a status the requisition link takes the applicant's default, NEW.
+        Assert.Equal("3", AddAnn(a, auth, "", "R1"))
+        Assert.Equal(1, CountRows(con, "appreq where applnum=3 and status='NEW'"))
     End Sub
 
     <Fact>

@@ -533,7 +533,7 @@ Public Class CRApplicants
                     Dim ar As Integer = 0
                     Dim ac3 As SqlCommand
                     ac3 = New SqlCommand("insert appreq(applnum,assigndate,statusdate,status,reqcode,changedby,changedate,changetime) values(" & FBN(Re) & "," & FBD(AD) & "," & FBD(SD) & ",@status,@req,'API','" & Today.ToString("MM/dd/yyyy") & "','" & TimeOfDay.ToString("T") & "'); select seq from appreq where seq=@@IDENTITY", con)
-                    AddParam(ac3, "@status", AllCRFunctions.TU(AllCRFunctions.FL(Status, 50)))
+                    AddParam(ac3, "@status", AllCRFunctions.TU(AllCRFunctions.FL(S2, 50)))
                     AddParam(ac3, "@req", AllCRFunctions.TU(AllCRFunctions.FL(Req, 50)))
                     ar = ac3.ExecuteScalar()
 

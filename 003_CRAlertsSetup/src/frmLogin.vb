@@ -67,6 +67,7 @@ Public Class frmLogin
 
         RegKey.SetValue("Success", txtSuccess.Text)
         RegKey.SetValue("Failure", txtFailure.Text)
+        RegKey.Close()
 
         Dim TestResults As String
         TestResults = TestDatabases()

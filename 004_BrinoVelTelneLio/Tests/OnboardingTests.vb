@@ -59,6 +59,10 @@ Public Class OnboardingTests
             Assert.True(OnboardingFunctions.UpdateOnboardingFormsInstructions(seq2, "hr2", "New text", c))
             Assert.Equal("New text", OnboardingFunctions.FindOnboardingFormInstructions(seq2, c))
         End Using
+        ' a failed insert reports why
+        Dim err = ""
+        Assert.False(OnboardingFunctions.InsertOnboardingFormsTable("W-4", "W4.PDF", "hr1", "", New Byte() {1}, New SqlConnection(con), err))
+        Assert.NotEqual("", err)
     End Sub
 
     <Fact>

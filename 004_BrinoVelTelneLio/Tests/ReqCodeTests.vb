@@ -28,12 +28,14 @@ Public Class ReqCodeTests
     Public Sub GenerateReqCode_rolls_each_code_scheme_counter_on()
         Dim cs = NewDatabase()
         Exec(cs, "insert setupcreatereqform(template,reqautonumberscheme,reqautonumberpad) values('Default','{UserID}-{NextGroup#}',2)")
-        Exec(cs, "insert requisition(code) values('BOB-03')")
+        Exec(cs, "insert requisition(code) values('BOB-03'),('ANN-01'),('CY-01')")
         Assert.Equal("BOB-01", Gen(cs, "bob", "", "", "", "NEW"))
-        Assert.Equal("ANN-01", Gen(cs, "ann", "", "", "", "NEW"))
+        Assert.Equal("ANN-02", Gen(cs, "ann", "", "", "", "NEW"))
         Assert.Equal("BOB-02", Gen(cs, "bob", "", "", "", "NEW"))
         Assert.Equal("BOB-04", Gen(cs, "bob", "", "", "", "NEW"))
-        Assert.Equal("BOB-:4|ANN-:1", RowText(cs, "select reqscheme,lastnumber from reqcodeschemes order by seq"))
+        ' a new group stores the number it used; the module copy does the same
+        Assert.Equal("CY-02", BrinoVel.PopStuff.GenerateReqCode(cs, "", "cy", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "", "NEW", ""))
+        Assert.Equal("BOB-:4|ANN-:2|CY-:2", RowText(cs, "select reqscheme,lastnumber from reqcodeschemes order by seq"))
         Assert.Equal("", RowText(cs, "select reqautonumberlast from setupcreatereqform"))
     End Sub
 End Class

@@ -79,6 +79,7 @@ Public Class SelfServiceCaptionTests
         SSSetup.CreateGeneralCaptions(cs)
         Assert.Equal("Mail me|N", Caption(cs, "EMAIL", "general"))
         Assert.Equal("Email and Confirm Email do not match|Y", Caption(cs, "CONFIRMEMAILERROR", "general"))
+        Assert.Equal("Show Non-Open Jobs|Y", Caption(cs, "SHOWALLNONOPENJOBS", "general"))
         Assert.Equal(88, CInt(Exec(cs, "select count(*) from setupselfservicecaptions")))
         ' loading labels from an empty table seeds the general captions, for the next load
         Dim d As New Dictionary(Of String, SSSetup.clsControlCaption)

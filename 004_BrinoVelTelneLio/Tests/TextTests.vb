@@ -7,7 +7,7 @@ Public Class TextTests
         Assert.Equal("(555) 123-4567", AllCRFunctions.FixPhone("5551234567"))
         Assert.Equal("555-1234", AllCRFunctions.FixPhone("5551234"))
         Assert.Equal("123-45-6789", AllCRFunctions.FixSSN("123456789"))
-        Assert.Equal("5551234567", AllCRFunctions.AllNumeric("(555) 123-4567"))
+        Assert.Equal("5551234567", AllCRFunctions.AllNumeric(" (555) 123-4567"))
         Assert.Equal("abc", AllCRFunctions.FL("  abcdef  ", 3))
         Assert.Equal("00042", AllCRFunctions.ZeroPad("42", 5))
         Assert.Equal("07", AllCRFunctions.Make2("7"))
@@ -43,7 +43,7 @@ Public Class TextTests
         Assert.False(AllCRFunctions.HasValidCharacters("abd", "abc"))
         Assert.True(AllCRFunctions.HasSpace("a b"))
         Assert.False(AllCRFunctions.HasSpace(" ab "))
-        Assert.Equal("ab c", AllCRFunctions.AllLetters("a1b2 c3"))
+        Assert.Equal(" ab c", AllCRFunctions.AllLetters(" a1b2 c"))
         Assert.Equal(2, AllCRFunctions.CountStrings("a.b.c", "\."))
     End Sub
 

@@ -393,7 +393,7 @@ Partial Public Class AllCRFunctions
         Dim myReturn As String = ""
         If Len(Trim(xString)) > 0 Then
             Dim i As Integer
-            For i = 1 To Len(Trim(xString))
+            For i = 1 To Len(xString)
                 If IsNumeric(Mid(xString, i, 1)) Then myReturn = myReturn & Mid(xString, i, 1)
             Next
         End If
@@ -403,7 +403,7 @@ Partial Public Class AllCRFunctions
         Dim myReturn As String = ""
         If Len(Trim(xString)) > 0 Then
             Dim i As Integer
-            For i = 1 To Len(Trim(xString))
+            For i = 1 To Len(xString)
                 If HasValidCharacters(Mid(xString, i, 1), "abcdefghijklmnopqrstuvwxyzABCDEFGHIJKLMNOPQRSTUVWXYZ") Then myReturn = myReturn & Mid(xString, i, 1)
             Next
         End If

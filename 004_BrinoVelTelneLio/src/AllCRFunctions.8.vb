@@ -299,8 +299,9 @@ Partial Public Class AllCRFunctions
                         ss = Replace(TempBase, "{NextGroup#}", ZeroPad(Trim(iseq), NumPadTo))
                     Else
                         FoundOneGroup = True
-                        cmd = New SqlCommand("insert reqcodeschemes(reqscheme,lastnumber) values(@reqscheme,1)", con)
+                        cmd = New SqlCommand("insert reqcodeschemes(reqscheme,lastnumber) values(@reqscheme,@lastnumber)", con)
                         cmd.Parameters.AddWithValue("@reqscheme", S)
+                        cmd.Parameters.AddWithValue("@lastnumber", iseq)
                         cmd.ExecuteNonQuery()
                         ss = Replace(TempBase, "{NextGroup#}", ZeroPad(Trim(iseq), NumPadTo))
                         Exit Do

@@ -359,7 +359,7 @@ Public Class OnboardingFunctions
             cmd.Parameters.AddWithValue("@changedate", Today.ToString("MM/dd/yyyy"))
             cmd.ExecuteNonQuery()
         Catch ex As Exception
-            If pErrorMessage <> "" Then pErrorMessage = ex.Message
+            pErrorMessage = ex.Message
             Return False
         End Try
         Return True

@@ -695,7 +695,7 @@ Public Class SSSetup
             Case "NOTASKS"
                 Return "You have no outstanding tasks to complete."
 
-            Case "SHOWNONOPENJOBS"
+            Case "SHOWALLNONOPENJOBS"
                 Return "Show Non-Open Jobs"
 
             Case Else

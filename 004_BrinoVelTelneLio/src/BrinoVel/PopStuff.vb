@@ -301,8 +301,9 @@ Public Class PopStuff
                     Else
                         OKJobCode2 = True
                         Dim cmd3 As SqlCommand
-                        cmd3 = New SqlCommand("insert reqcodeschemes(reqscheme,lastnumber) values(@reqscheme,1)", con)
+                        cmd3 = New SqlCommand("insert reqcodeschemes(reqscheme,lastnumber) values(@reqscheme,@lastnumber)", con)
                         cmd3.Parameters.AddWithValue("@reqscheme", UseAsIs)
+                        cmd3.Parameters.AddWithValue("@lastnumber", NewGroupNumber)
                         cmd3.ExecuteNonQuery()
                         ReqCode = Replace(ReqCode2, "{NextGroup#}", CStr(ZeroPad(Trim(CStr(NewGroupNumber)), Pad)))
                         Exit For
