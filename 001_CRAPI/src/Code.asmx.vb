@@ -132,7 +132,7 @@ Public Class CRCodes
 
             Dim sCode As String = ""
             Dim SQLc1 As SqlCommand, SQLdr As SqlDataReader, SQLAdapter As SqlDataAdapter, sTemp As String, DS As DataSet
-            Dim SQLcon As SqlConnection
+            Dim SQLcon As SqlConnection = Nothing
 
             Try
 
@@ -158,6 +158,8 @@ Public Class CRCodes
                 ' Failures come back to the caller as text, not as a SOAP fault. Callers must read
                 ' the returned string to tell success from error.
                 sCode = FixEx(ex)
+            Finally
+                If SQLcon IsNot Nothing Then SQLcon.Dispose()
             End Try
             Return sCode
         Else
@@ -191,7 +193,7 @@ Public Class CRCodes
         ' same upper-cased code as the SQL below.
         If IsDupCode(TU(Code), TransTableCode(Table), CS) Then
 
-            Dim sCode As String = "", SQLc1 As SqlCommand, SQLcon As SqlConnection
+            Dim sCode As String = "", SQLc1 As SqlCommand, SQLcon As SqlConnection = Nothing
 
             Try
 
@@ -207,6 +209,8 @@ Public Class CRCodes
                 sCode = "Code deleted successfully."
             Catch ex As Exception
                 sCode = FixEx(ex)
+            Finally
+                If SQLcon IsNot Nothing Then SQLcon.Dispose()
             End Try
 
             Return sCode
@@ -231,7 +235,7 @@ Public Class CRCodes
         ' inserted.
         If IsDupCode(TU(Code), TransTableCode(Table), CS) Then
 
-            Dim sCode As String = "", SQLc1 As SqlCommand, SQLcon As SqlConnection
+            Dim sCode As String = "", SQLc1 As SqlCommand, SQLcon As SqlConnection = Nothing
 
             Try
 
@@ -248,6 +252,8 @@ Public Class CRCodes
                 sCode = "Code edited successfully."
             Catch ex As Exception
                 sCode = FixEx(ex)
+            Finally
+                If SQLcon IsNot Nothing Then SQLcon.Dispose()
             End Try
 
             Return sCode
@@ -422,8 +428,8 @@ Public Class CRCodes
     ''' </summary>
     Private Function FindConString(ByVal Auth As String) As String
 
-        ' The second argument opens the key for writing, although only a read follows.
-        Dim rkCR As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\CydeVo\Cyber Recruiter", True)
+        ' The second argument opens the key read-only, as only a read follows.
+        Dim rkCR As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\CydeVo\Cyber Recruiter", False)
 
         ' Check if key exists
         If rkCR Is Nothing Then
@@ -432,6 +438,7 @@ Public Class CRCodes
             ' Key exists
             Dim CS As String, CS2 As String
             CS = rkCR.GetValue("CSKey")
+            rkCR.Close()
             If Len(Trim(CS)) = 24 Then
                 ' Auth is the encrypted connection details and the registry value is the key. A
                 ' caller with a wrong Auth gets back whatever DecryptString produces.
