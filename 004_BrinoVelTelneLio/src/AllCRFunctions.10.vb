@@ -17,7 +17,7 @@ Partial Public Class AllCRFunctions
     ''' closed at the end.
     ''' </summary>
     Public Shared Sub PopCodeTablesDropDown(ByVal WhichCombo As RadComboBox, ByVal ConString As String, ByVal SelValue As String, ByVal Memory As String)
-        Dim SQLconn As New SqlConnection(ConString)
+        Using SQLconn As New SqlConnection(ConString)
         SQLconn.Open()
 
         Dim CMD As SqlCommand
@@ -787,6 +787,7 @@ Partial Public Class AllCRFunctions
         ' All readers are closed by this point. The sort below works only on the combo's items and
         ' needs no connection.
         SQLconn.Close()
+        End Using
         ' The final order is by item text, ascending, not the order in which items were added.
         ' Selected is set on each item, so the selection moves with its item during the sort.
         WhichCombo.Sort = RadComboBoxSort.Ascending
