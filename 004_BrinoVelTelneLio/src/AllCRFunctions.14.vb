@@ -207,6 +207,7 @@ Partial Public Class AllCRFunctions
         End Try
 
         conn = New SqlConnection(ConString)
+        Try
         conn.Open()
         cmd = New SqlCommand(sserch, conn)
         cmd.Parameters.AddWithValue("@WhichUser", TU(WhichUser))
@@ -223,6 +224,9 @@ Partial Public Class AllCRFunctions
             End If
         End If
         dr.Close()
+        Finally
+            conn.Close()
+        End Try
         IsFirstReqInList = IsIt
     End Function
 
