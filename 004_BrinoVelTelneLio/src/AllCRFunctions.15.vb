@@ -165,7 +165,7 @@ Partial Public Class AllCRFunctions
             If TU(OrderBy) = "CODE" Then
                 TextOrderBy = " order by code desc"
             Else
-                TextOrderBy = " order by " & QuoteReqListColumn(OrderBy) & " desc, code desc"
+                TextOrderBy = " order by " & String.Join(" desc, ", Array.ConvertAll(OrderBy.Split(","c), AddressOf QuoteReqListColumn)) & " desc, code desc"
             End If
         End If
 
@@ -194,6 +194,7 @@ Partial Public Class AllCRFunctions
 
         Dim dr As SqlDataReader
         Dim con As New SqlConnection(ConString)
+        Try
         con.Open()
         Dim cmd As SqlCommand = New SqlCommand(ReqObtainingSql, con)
         For ParamIdx As Integer = 0 To ReqParams.Count - 1
@@ -208,6 +209,9 @@ Partial Public Class AllCRFunctions
             If TU(FN(dr, "code")) = TU(WhichReq) Then LastRequisition = True
         End If
         dr.Close()
+        Finally
+            con.Close()
+        End Try
         Return LastRequisition
     End Function
 
