@@ -84,17 +84,17 @@ Partial Public Class AllCRFunctions
                         MailText = Replace(MailText, "{PrefString}", PrefString)
 
                         MailText = Replace(MailText, "{Applnum}", Trim(FN(appReader, "applnum")))
-                        MailText = Replace(MailText, "{LastName}", Trim(FN(appReader, "lastname")))
-                        MailText = Replace(MailText, "{FirstName}", Trim(FN(appReader, "firstname")))
-                        MailText = Replace(MailText, "{LastFirst}", Trim(FN(appReader, "lastname")) & ", " & Trim(FN(appReader, "firstname")))
-                        MailText = Replace(MailText, "{FirstLast}", Trim(FN(appReader, "firstname")) & " " & Trim(FN(appReader, "lastname")))
-                        MailText = Replace(MailText, "{Address}", Trim(FN(appReader, "homestreet1")) & " " & Trim(FN(appReader, "homestreet2")))
-                        MailText = Replace(MailText, "{CityStZip}", Trim(FN(appReader, "homecity")) & ", " & Trim(FN(appReader, "homestate")) & " " & Trim(FN(appReader, "homezip")))
-                        MailText = Replace(MailText, "{HPhone}", Trim(FN(appReader, "homephone")))
-                        MailText = Replace(MailText, "{Email}", Trim(FN(appReader, "email")))
-                        MailText = Replace(MailText, "{AppDate}", Trim(FN(appReader, "applicationdate")))
+                        MailText = Replace(MailText, "{LastName}", HttpUtility.HtmlEncode(Trim(FN(appReader, "lastname"))))
+                        MailText = Replace(MailText, "{FirstName}", HttpUtility.HtmlEncode(Trim(FN(appReader, "firstname"))))
+                        MailText = Replace(MailText, "{LastFirst}", HttpUtility.HtmlEncode(Trim(FN(appReader, "lastname")) & ", " & Trim(FN(appReader, "firstname"))))
+                        MailText = Replace(MailText, "{FirstLast}", HttpUtility.HtmlEncode(Trim(FN(appReader, "firstname")) & " " & Trim(FN(appReader, "lastname"))))
+                        MailText = Replace(MailText, "{Address}", HttpUtility.HtmlEncode(Trim(FN(appReader, "homestreet1")) & " " & Trim(FN(appReader, "homestreet2"))))
+                        MailText = Replace(MailText, "{CityStZip}", HttpUtility.HtmlEncode(Trim(FN(appReader, "homecity")) & ", " & Trim(FN(appReader, "homestate")) & " " & Trim(FN(appReader, "homezip"))))
+                        MailText = Replace(MailText, "{HPhone}", HttpUtility.HtmlEncode(Trim(FN(appReader, "homephone"))))
+                        MailText = Replace(MailText, "{Email}", HttpUtility.HtmlEncode(Trim(FN(appReader, "email"))))
+                        MailText = Replace(MailText, "{AppDate}", HttpUtility.HtmlEncode(Trim(FN(appReader, "applicationdate"))))
                         MailText = Replace(MailText, "{ReferralSource}", FD(FN(appReader, "referralsource"), "RF", con2))
-                        MailText = Replace(MailText, "{Resume}", Replace(Trim(FN(appReader, "resume")), Chr(13) & Chr(10), "<BR>"))
+                        MailText = Replace(MailText, "{Resume}", Replace(HttpUtility.HtmlEncode(Trim(FN(appReader, "resume"))), Chr(13) & Chr(10), "<BR>"))
                         If Len(TU(FN(appReader, "resumefiletype"))) > 0 Then
                             Dim ApSecureString3 As New SecureQueryString
                             ApSecureString3("applnum") = appReader("applnum")
@@ -105,7 +105,7 @@ Partial Public Class AllCRFunctions
                             MailText = Replace(MailText, "{ResumeFile}", "")
                         End If
                         MailText = Replace(MailText, "{Application}", "<a href=""" & CRLink & "AppPrint.aspx?adata=" & ApSecureString2.ToString & """ target=""_blank"">Print Application</A>")
-                        MailText = Replace(MailText, "{CoverLetter}", Replace(Trim(FN(appReader, "coverletter")), Chr(13) & Chr(10), "<BR>"))
+                        MailText = Replace(MailText, "{CoverLetter}", Replace(HttpUtility.HtmlEncode(Trim(FN(appReader, "coverletter"))), Chr(13) & Chr(10), "<BR>"))
 
                         MailText = Replace(MailText, "{OLQuestions}", GetOLQuestions(Trim(FN(appReader, "applnum")), TU(FN(appReader, "offerreq")), con2, con3, FN(appReader, "seq"), False))
                         MailText = Replace(MailText, "{OLQuestionsAnswersOnly}", GetOLQuestions(Trim(FN(appReader, "applnum")), TU(FN(appReader, "offerreq")), con2, con3, FN(appReader, "seq"), True))
