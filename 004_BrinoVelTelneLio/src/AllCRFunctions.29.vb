@@ -15,6 +15,7 @@ Partial Public Class AllCRFunctions
         Dim BaseS As String
         Dim BaseC As String
         DR = DSx.ExecuteReader
+        Try
         If DR.HasRows = True Then
             Dim LastApprovalNum As Integer = -1
             Do While DR.Read
@@ -85,7 +86,9 @@ Partial Public Class AllCRFunctions
                 End If
             Loop
         End If
-        DR.Close()
+        Finally
+            DR.Close()
+        End Try
     End Sub
     Public Shared Function FindVSLCompany(ByVal TS As String) As String
         FindVSLCompany = ""
@@ -255,7 +258,7 @@ Partial Public Class AllCRFunctions
             For iLoop = 1 To Len(sRawURL)
                 sTmp = Mid$(sRawURL, iLoop, 1)
                 If InStr(1, sValidChars, sTmp) = 0 Then
-                    sTmp = "%" & Hex(Asc(sTmp))
+                    sTmp = "%" & Hex(Asc(sTmp)).PadLeft(2, "0"c)
                     sTmp = Replace(sTmp, "%20", "+")
                 End If
                 sRtn = sRtn & sTmp
