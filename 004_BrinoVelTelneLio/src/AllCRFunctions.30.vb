@@ -32,6 +32,7 @@ Partial Public Class AllCRFunctions
 
         KeyCon = New SqlConnection(ConString)
         KeyCon.Open()
+        Try
 
 
         KeyCmd = New SqlCommand("select l.availreqsadvcrit,l.availreqsorg1,l.availreqsorg2,l.availreqsorg3,l.availreqsorg4,l.availreqsorg5, l.reqsecall,l.reqsecrec,l.reqsechm,l.reqsecapprover, l.reqseccreated from login l where rtrim(upper(l.userid))=@WhichUser", KeyCon)
@@ -185,6 +186,9 @@ Partial Public Class AllCRFunctions
         End If
         KeyDR2.Close()
         UserCanSeeReq = ReturnCode
+        Finally
+            KeyCon.Close()
+        End Try
     End Function
 
 
@@ -399,6 +403,7 @@ Partial Public Class AllCRFunctions
 
         KeyCon = New SqlConnection(ConString)
         KeyCon.Open()
+        Try
 
         KeyCmd = New SqlCommand("select l.availappsadvcrit,l.appsecall, l.appsecreq, l.appsecinvite, l.appsecroute, l.appsecoffer from login l where rtrim(upper(l.userid))=@WhichUser", KeyCon)
         KeyCmd.Parameters.AddWithValue("@WhichUser", TU(WhichUser))
@@ -439,6 +444,9 @@ Partial Public Class AllCRFunctions
             KeyDR2.Close()
         End If
         UserCanSeeApp = ReturnCode
+        Finally
+            KeyCon.Close()
+        End Try
     End Function
 
 End Class
