@@ -98,6 +98,7 @@ Partial Public Class AllCRFunctions
 
         Dim con As New SqlConnection(ConString)
         con.Open()
+        Try
         Dim NoteCMD As New SqlCommand("select seq from appnote where seq=@seq " & reststr, con)
         NoteCMD.Parameters.AddWithValue("@seq", If(WhichSeq, ""))
         For k As Integer = 0 To noteTypes.Count - 1
@@ -110,6 +111,9 @@ Partial Public Class AllCRFunctions
             UserCanSeeAppNote = False
         End If
         NoteDR.Close()
+        Finally
+            con.Close()
+        End Try
     End Function
     Public Shared Function UserCanSeeReqNote(ByVal WhichSeq As String, ByVal WhichUser As String, ByVal ConString As String) As Boolean
         Dim thenotestr As String = FUF("availreqnotes", TU(WhichUser), ConString)
@@ -138,6 +142,7 @@ Partial Public Class AllCRFunctions
 
         Dim con As New SqlConnection(ConString)
         con.Open()
+        Try
         Dim NoteCMD As New SqlCommand("select seq from reqnote where seq=@seq " & reststr, con)
         NoteCMD.Parameters.AddWithValue("@seq", If(WhichSeq, ""))
         For k As Integer = 0 To noteTypes.Count - 1
@@ -150,6 +155,9 @@ Partial Public Class AllCRFunctions
             UserCanSeeReqNote = False
         End If
         NoteDR.Close()
+        Finally
+            con.Close()
+        End Try
     End Function
 #End Region
 
