@@ -125,10 +125,10 @@ Partial Public Class AllCRFunctions
                                 SendTemp = Replace(SendTemp, "{Resume}", Replace(HttpUtility.HtmlEncode(Trim(FindAppFieldCon(xApplnum, "resume", con))), vbCrLf, "<BR>"))
                             End If
                             If Len(Trim(FindAppFieldCon(xApplnum, "resumefiletype", con))) > 0 Then
-                                ' The resume-file link carries the id and uniqueid of xUser, the
-                                ' user who changed the status, not the recipient's. The link only
-                                ' appears when the applicant has a resume file type.
-                                SendTemp = Replace(SendTemp, "{ResumeFile}", "<a href=""" & CRLink & "AppResumeFileRemote.aspx?applnum=" & xApplnum & "&userid=" & TU(xUser) & "&uniqueid=" & URLEncode(FUFCon("crdelegate", TU(xUser), con)) & """>Click here to view this applicant's formatted resume</A>")
+                                ' The resume-file link carries the id and uniqueid of the current
+                                ' recipient. The link only appears when the applicant has a resume
+                                ' file type.
+                                SendTemp = Replace(SendTemp, "{ResumeFile}", "<a href=""" & CRLink & "AppResumeFileRemote.aspx?applnum=" & xApplnum & "&userid=" & TU(Left(xusers, InStr(xusers, ",") - 1)) & "&uniqueid=" & URLEncode(FUFCon("crdelegate", TU(Left(xusers, InStr(xusers, ",") - 1)), con)) & """>Click here to view this applicant's formatted resume</A>")
                             Else
                                 ' With no resume file the placeholder is removed, so the reader
                                 ' sees no dead link.
