@@ -340,8 +340,8 @@ Partial Public Class AllCRFunctions
             While dr.Read()
                 If Not sl.Contains(TU(FN(dr, "code"))) Then
                     sl.Add(TU(FN(dr, "code")), FN(dr, "descr"))
-                    ' Only codetable rows can set blSelectedOneFound, so a ChosenOne equal to
-                    ' an agency name is still appended under the separator. The test runs only
+                    ' Only codetable rows set blSelectedOneFound; agency names are matched
+                    ' through sl further down. The test runs only
                     ' for the first row with a given key.
                     If TU(ChosenOne) = TU(FN(dr, "code")) Then blSelectedOneFound = True
                 End If
@@ -376,7 +376,7 @@ Partial Public Class AllCRFunctions
         ' When ChosenOne is not among the listed codes, for example because it is inactive or
         ' outside WhichCat, it is appended after a separator and labelled by FD. A value
         ' already stored on a record can then still appear in the list.
-        If Not (blSelectedOneFound) Then
+        If Not (blSelectedOneFound OrElse sl.Contains(TU(ChosenOne))) AndAlso Len(Trim(ChosenOne)) > 0 Then
             AddItemtoCombo(WhichCombo, "", "----------- Inactive -----------")
             ' ChosenOne is added as given, unlike the other values, which go through TU.
             AddItemtoCombo(WhichCombo, ChosenOne, FD(ChosenOne, "RF", con))
