@@ -42,6 +42,7 @@ Partial Public Class AllCRFunctions
             cmd = New SqlClient.SqlCommand("select code,descr,n1,c1 from codetables where wtable='ST' and isnull(inactive,'')<>'Y' order by descr", myconnection)
         End If
         myconnection.Open()
+        Try
         ' CloseConnection ties the connection to the reader, so the Close call after the loop
         ' also closes the connection.
         mydatareader = cmd.ExecuteReader(CommandBehavior.CloseConnection)
@@ -224,6 +225,9 @@ Partial Public Class AllCRFunctions
         End If
         ' Closing the reader here also closes the connection.
         mydatareader.Close()
+        Finally
+            myconnection.Close()
+        End Try
         ' With no matching rows, only the blank entry remains.
         If MySortedList.Keys.Count > 0 Then
 
