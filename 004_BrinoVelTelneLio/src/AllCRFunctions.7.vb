@@ -26,7 +26,7 @@ Partial Public Class AllCRFunctions
         Dim customers As SqlDataReader = cmd.ExecuteReader()
         Dim NumInactive = 0
 
-        Dim SortList As New SortedList
+        Dim SortList As New SortedList(StringComparer.Ordinal)
         If customers.HasRows Then
             While customers.Read()
                 Dim n1 = TU(FN(customers, "n1"))
