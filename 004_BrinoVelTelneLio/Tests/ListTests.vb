@@ -184,7 +184,7 @@ Public Class ListTests
                                                                                                        End Sub))
         Dim dl As New DropDownList
         AllCRFunctions.PopTZ(dl)
-        Assert.Equal({0, -4, -5, -6, -6, -7, -8, -8, -9, -11}, dl.Items.Cast(Of ListItem).Select(Function(i) AllCRFunctions.TransTZ(i.Value)))
+        Assert.Equal({0, -4, -5, -5, -6, -7, -7, -8, -9, -10}, dl.Items.Cast(Of ListItem).Select(Function(i) AllCRFunctions.TransTZ(i.Value)))
         dl = New DropDownList
         AllCRFunctions.PopRange(dl)
         Assert.Equal({"", "1D", "2D", "3D", "5D", "2W", "3W", "1M", "2M", "3M", "4M", "6M", "1Y", "2Y", "ALL"}, dl.Items.Cast(Of ListItem).Select(Function(i) i.Value))

@@ -93,12 +93,12 @@ Partial Public Class AllCRFunctions
             Case "ATLANTIC" : ReturnVal = -4
             Case "EASTERN" : ReturnVal = -5
             Case "CENTRAL" : ReturnVal = -6
-            Case "INDIANA" : ReturnVal = -6
+            Case "INDIANA" : ReturnVal = -5
             Case "MOUNTAIN" : ReturnVal = -7
-            Case "ARIZONA" : ReturnVal = -8
+            Case "ARIZONA" : ReturnVal = -7
             Case "PACIFIC" : ReturnVal = -8
             Case "ALASKA" : ReturnVal = -9
-            Case "HAWAII" : ReturnVal = -11
+            Case "HAWAII" : ReturnVal = -10
         End Select
         Return ReturnVal
     End Function
