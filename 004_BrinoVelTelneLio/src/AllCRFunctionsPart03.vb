@@ -17,9 +17,10 @@ Partial Public Class AllCRFunctions
         ' A second connection is needed because DR keeps myCon busy until it is closed, and the
         ' requisition and applicant lookups below run while DR is still open.
         Dim CmdCon As New SqlClient.SqlConnection(ConString)
-        Dim DR As SqlClient.SqlDataReader
+        Dim DR As SqlClient.SqlDataReader = Nothing
         Dim strMsg As String
         Dim FinalMsg As String = ""
+        Try
         myCon.Open()
         CmdCon.Open()
         ' The template is read on myCon before the reader opens, while the connection is still
@@ -109,9 +110,11 @@ Partial Public Class AllCRFunctions
             End If
 
         End If
-        DR.Close()
-        myCon.Close()
-        CmdCon.Close()
+        Finally
+            If DR IsNot Nothing Then DR.Close()
+            myCon.Close()
+            CmdCon.Close()
+        End Try
         Return FinalMsg
     End Function
 
