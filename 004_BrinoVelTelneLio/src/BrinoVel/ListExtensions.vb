@@ -1048,7 +1048,7 @@ Public Module ListExtensions
         ' (Pass in SQL Connection)
 
         Whichlist.Items.Add("")
-        Dim MySortedList As New SortedList
+        Dim MySortedList As New SortedList(System.StringComparer.Ordinal)
         Dim w1 As Integer = 0
         Dim sqlComm As SqlClient.SqlCommand
         If IsOverall = True Then
