@@ -122,7 +122,7 @@ Public Class MergeFunctions
 
 
 
-                If Len(Trim(FN(dr, "linkedinurl"))) > 0 Then CRString = Replace(CRString, "{LinkedInURL}", "<A href=""" & FN(dr, "linkedinurl") & """>LinkedIn Profile</A>") Else CRString = Replace(CRString, "{LinkedInURL}", "")
+                If Len(Trim(FN(dr, "linkedinurl"))) > 0 Then CRString = Replace(CRString, "{LinkedInURL}", "<A href=""" & System.Web.HttpUtility.HtmlAttributeEncode(FN(dr, "linkedinurl")) & """>LinkedIn Profile</A>") Else CRString = Replace(CRString, "{LinkedInURL}", "")
                 CRString = Replace(CRString, "{AppDate}", FN(dr, "applicationdate"))
                 CRString = Replace(CRString, "{ApplicationDate}", FN(dr, "applicationdate"))
                 CRString = Replace(CRString, "{DesiredSalary}", FN(dr, "DesiredSalary"))
@@ -139,8 +139,8 @@ Public Class MergeFunctions
                 CRString = Replace(CRString, "{ReferralSource}", FN(dr, "referraldescr"))
                 CRString = Replace(CRString, "{SourceDetails}", FN(dr, "empref"))
                 CRString = Replace(CRString, "{RefCat}", FN(dr, "refcat"))
-                CRString = Replace(CRString, "{Resume}", Replace(Trim(FN(dr, "resume")), vbNewLine, "<BR>"))
-                CRString = Replace(CRString, "{CoverLetter}", Replace(Trim(FN(dr, "coverletter")), vbNewLine, "<BR>"))
+                CRString = Replace(CRString, "{Resume}", Replace(System.Web.HttpUtility.HtmlEncode(Trim(FN(dr, "resume"))), vbNewLine, "<BR>"))
+                CRString = Replace(CRString, "{CoverLetter}", Replace(System.Web.HttpUtility.HtmlEncode(Trim(FN(dr, "coverletter"))), vbNewLine, "<BR>"))
                 CRString = Replace(CRString, "{Gender}", FN(dr, "gender"))
                 CRString = Replace(CRString, "{Ethnic}", FN(dr, "ethnicdescr"))
                 CRString = Replace(CRString, "{MaritalStatus}", FN(dr, "maritalstatus"))
@@ -673,6 +673,7 @@ Public Class MergeFunctions
         Dim ReturnString As String = ""
         Dim conX As New SqlConnection(pConString)
         conX.Open()
+        Try
         Dim cmdX As New SqlCommand
         With cmdX
             .Connection = conX
@@ -693,7 +694,9 @@ Public Class MergeFunctions
         Else
             ReturnString = ReplaceOfferFields(InitText, offerSeq, CRLink, UserID, conX)
         End If
-        conX.Close()
+        Finally
+            conX.Close()
+        End Try
         Return ReturnString
     End Function
     'This overload just replaces with offer and req fields, all other fields are expected to be handled somewhere else
@@ -759,6 +762,11 @@ Public Class MergeFunctions
                         CRString = Replace(CRString, "{OfferStartLong}", "")
                         CRString = Replace(CRString, "{OfferStartDOW}", "")
                     End If
+                Else
+                    CRString = Replace(CRString, "{OfferStart}", "")
+                    CRString = Replace(CRString, "{OfferStartShort}", "")
+                    CRString = Replace(CRString, "{OfferStartLong}", "")
+                    CRString = Replace(CRString, "{OfferStartDOW}", "")
                 End If
                 CRString = Replace(CRString, "{OfferSal}", ssal)
                 CRString = Replace(CRString, "{OfferNote}", pOfferNote)
@@ -777,7 +785,7 @@ Public Class MergeFunctions
         Try
             Dim cmdX As New SqlCommand("Select i.seq, i.applnum, i.invitedate, i.invitetime, i.comments, i.location, i.duration, i.tosee, i.reqcode, i.requestedby, r.descr, l.username As ToSeeName " &
                                         "from invite i left outer join requisition r On i.reqcode=r.code left outer join login l On i.tosee=l.userid " &
-                                        "where i.applnum=@applnum", conX)
+                                        "where i.applnum=@applnum order by i.seq desc", conX)
             cmdX.Parameters.AddWithValue("@applnum", Applnum)
             Dim dr As SqlDataReader = cmdX.ExecuteReader
             If dr.HasRows Then
@@ -906,7 +914,7 @@ Public Class MergeFunctions
             InStr(InitText, "{ReqRec}") > 0 Or
             InStr(InitText, "{ReqSup}") > 0 Or
             InStr(InitText, "{ReqSG}") > 0 Or
-            InStr(InitText, "{ReqFunctTitle}") > 0 Or
+            InStr(InitText, "{ReqFuncTitle}") > 0 Or
             InStr(InitText, "{ReqType}") > 0 Or
             InStr(InitText, "{ReqStatus}") > 0 Or
             InStr(InitText, "{ReqStatusDate}") > 0 Or
@@ -961,6 +969,7 @@ Public Class MergeFunctions
         CRString = Replace(CRString, "{FirstName}", "")
         CRString = Replace(CRString, "{MiddleName}", "")
         CRString = Replace(CRString, "{NickName}", "")
+        CRString = Replace(CRString, "{MaidenName}", "")
         CRString = Replace(CRString, "{LastFirst}", "")
         CRString = Replace(CRString, "{FirstLast}", "")
         CRString = Replace(CRString, "{Address}", "")
@@ -981,6 +990,8 @@ Public Class MergeFunctions
         CRString = Replace(CRString, "{Fax}", "")
         CRString = Replace(CRString, "{WorkExt}", "")
         CRString = Replace(CRString, "{Email}", "")
+        CRString = Replace(CRString, "{WEmail}", "")
+        CRString = Replace(CRString, "{SSN}", "")
         CRString = Replace(CRString, "{AppDate}", "")
         CRString = Replace(CRString, "{ApplicationDate}", "")
         CRString = Replace(CRString, "{AppStatus}", "")
@@ -1108,10 +1119,13 @@ Public Class MergeFunctions
         CRstring = Replace(CRstring, "{OfferReqRec}", "")
         CRstring = Replace(CRstring, "{OfferReqSup}", "")
         CRstring = Replace(CRstring, "{OfferReqSG}", "")
+        CRstring = Replace(CRstring, "{OfferReqFuncTitle}", "")
         CRstring = Replace(CRstring, "{ReqQ}", "")
         CRstring = Replace(CRstring, "{ReqJD}", "")
         CRstring = Replace(CRstring, "{ReqKSA}", "")
         CRstring = Replace(CRstring, "{ReqJDPublic}", "")
+        CRstring = Replace(CRstring, "{ReqPublicJD}", "")
+        CRstring = Replace(CRstring, "{ReqJDP}", "")
         CRstring = Replace(CRstring, "{ReqPJD}", "")
         CRstring = Replace(CRstring, "{ReqOtherJD}", "")
         CRstring = Replace(CRstring, "{ReqOther}", "")
