@@ -28,7 +28,7 @@ Public Class Requisition
                 ' The source reader stays open while the insert runs on pConDest. pConSource and
                 ' pConDest must therefore be different connections, because ADO.NET allows only
                 ' one open reader per connection unless multiple active result sets are enabled.
-                Dim myReader As SqlClient.SqlDataReader = cmd.ExecuteReader
+                Using myReader As SqlClient.SqlDataReader = cmd.ExecuteReader
                 If myReader.HasRows Then
                     ' Only the first row is copied, because code is treated as identifying one
                     ' requisition.
@@ -122,6 +122,7 @@ Public Class Requisition
                     End With
                 End If
                 myReader.Close()
+                End Using
             Catch ex As Exception
                 pError = FixEx(ex)
                 Return False
