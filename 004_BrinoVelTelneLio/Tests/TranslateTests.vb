@@ -8,7 +8,7 @@ Public Class TranslateTests
         Assert.Equal("Withheld", AllCRFunctions.TransYN("x"))
         Assert.Equal("No", AllCRFunctions.TransYN(" n "))
         Assert.Equal(-5, AllCRFunctions.TransTZ("eastern"))
-        Assert.Equal(-11, BrinoVel.PopStuff.TransTZ("HAWAII"))
+        Assert.Equal(-10, BrinoVel.PopStuff.TransTZ("HAWAII"))
         Assert.Equal("Internally/Externally", AllCRFunctions.TransPosted("e"))
         Assert.Equal(Today.AddDays(-21), AllCRFunctions.TransRange("3W"))
         Assert.Equal(Today.AddDays(-183), BrinoVel.PopStuff.TransRange("6m"))

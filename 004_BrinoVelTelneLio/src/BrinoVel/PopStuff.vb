@@ -440,17 +440,17 @@ Public Class PopStuff
             Case "CENTRAL"
                 FindTZ = -6
             Case "INDIANA"
-                FindTZ = -6
+                FindTZ = -5
             Case "MOUNTAIN"
                 FindTZ = -7
             Case "ARIZONA"
-                FindTZ = -8
+                FindTZ = -7
             Case "PACIFIC"
                 FindTZ = -8
             Case "ALASKA"
                 FindTZ = -9
             Case "HAWAII"
-                FindTZ = -11
+                FindTZ = -10
         End Select
         Return FindTZ
 
