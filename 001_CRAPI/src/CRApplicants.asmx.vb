@@ -249,12 +249,13 @@ Public Class CRApplicants
 
     Private Function FindConString(Auth As String) As String
         Dim conKey As Microsoft.Win32.RegistryKey
-        conKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\CydeVo\Cyber Recruiter", True)
+        conKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\CydeVo\Cyber Recruiter", False)
         If conKey Is Nothing Then Exit Function
 
         Dim csKey, s As String
 
         csKey = conKey.GetValue("CSKey")
+        conKey.Close()
 
         If Len(Trim(csKey)) = 24 Then
             s = AllCRFunctions.DecryptString(Auth, csKey)

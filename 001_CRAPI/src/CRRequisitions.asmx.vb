@@ -929,10 +929,11 @@ Public Class CRRequisitions
         rd.Close()
     End Function
     Private Function FindConString(ByVal Auth As String) As String
-        Dim key As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\CydeVo\Cyber Recruiter", True)
+        Dim key As RegistryKey = Registry.LocalMachine.OpenSubKey("SOFTWARE\CydeVo\Cyber Recruiter", False)
         If key Is Nothing Then
         Else
             Dim sTemp As String = CStr(key.GetValue("CSKey"))
+            key.Close()
             If Len(Trim(sTemp)) = 24 Then
                 Dim sTemp2 As String = DecryptString(Auth, sTemp)
                 sTemp2 = Replace(sTemp2, """", "")
