@@ -494,10 +494,11 @@ Partial Public Class AllCRFunctions
      Dim regKey As Microsoft.Win32.RegistryKey
      Dim key As String
      Try
-      regKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\CydeVo\Cyber Recruiter", True)
+      regKey = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\CydeVo\Cyber Recruiter", False)
       If regKey Is Nothing Then
       Else
        key = regKey.GetValue("CSKey")
+       regKey.Close()
        If Len(Trim(key)) = 24 Then
         If Len(Trim(FN(objDR, "f1"))) > 0 Then
          Try

@@ -78,13 +78,13 @@ Partial Public Class AllCRFunctions
             Try
                Dim Key As RegistryKey
                Dim CSvalue As String
-               ' The second argument opens the key writable, so the process needs write rights to
-               ' it. Any failure here is swallowed by the outer Try.
-               Key = Registry.LocalMachine.OpenSubKey("SOFTWARE\CydeVo\Cyber Recruiter", True)
+               ' The key is opened read-only. Any failure here is swallowed by the outer Try.
+               Key = Registry.LocalMachine.OpenSubKey("SOFTWARE\CydeVo\Cyber Recruiter", False)
                If Key Is Nothing Then
                   Exit Try
                End If
                CSvalue = CStr(Key.GetValue("CSKey"))
+               Key.Close()
                If Len(Trim(CSvalue)) = 24 Then
                   If Len(Trim(FN(dr, "f1"))) > 0 Then
                      Try
