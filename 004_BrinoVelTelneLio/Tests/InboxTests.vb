@@ -52,6 +52,7 @@ Public Class InboxTests
         Assert.True(AllCRFunctions.IsLastReqInList("r2", cs, "1", "ann"))
         Assert.True(AllCRFunctions.IsFirstReqInList("R2", cs, "100*P/descr", "ann"))
         Assert.True(AllCRFunctions.IsLastReqInList("R1", cs, "100*P/descr", "ann"))
+        Assert.True(AllCRFunctions.IsLastReqInList("R1", cs, "100*P/olevel1,descr", "ann"))
         Assert.True(AllCRFunctions.IsFirstReqInList("R5", cs, "010", "ann"))
         Assert.True(AllCRFunctions.IsLastReqInList("R3", cs, "100*P/code", "hronly"))
         Assert.True(AllCRFunctions.IsFirstReqInList("R4", cs, "100*P/descr", "all"))

@@ -61,6 +61,7 @@ Public Class ListTests
             ' a stored value no longer listed is kept under the separator, named by FD
             Assert.Equal("=|WEB=Website|=----------- Inactive -----------|gone=Gone @0", DD(Sub(d) AllCRFunctions.PopReferralCombo(d, "online", con, "gone")))
             Assert.Equal("=|ACME=Acme code|BOLT STAFFING=Bolt Staffing|WEB=Website @0", DD(Sub(d) AllCRFunctions.PopReferralCombo(d, "", con, "web")))
+            Assert.Equal("=|WEB=Website @0", DD(Sub(d) AllCRFunctions.PopReferralCombo(d, "online", con, "")))
             ' the module copy adds nothing for a blank ChosenOne
             Assert.Equal("=|WEB=Website @0", DD(Sub(d) BrinoVel.ListExtensions.PopReferralCombo(d, "online", con, "")))
         End Using
@@ -96,6 +97,12 @@ Public Class ListTests
             Assert.Equal("=|EV=Evaluated|ALL=Hired|=----------- Inactive -----------|OLD=Archived @-1", LB(Sub(d) AllCRFunctions.PopAppStatusListWithInactive(d, con, "N", "N", "Y", False)))
         End Using
         Assert.Equal("=|EV=Evaluated|ALL=Hired @-1", LB(Sub(d) AllCRFunctions.PopAppStatusList(d, cs, "N", "N", "Y", False)))
+        ' an active status late in the alphabet still comes before the separator
+        Code(cs, "ST", "z", "Zero", n1:="4")
+        Using con = Open(cs)
+            Assert.Equal("=|EV=Evaluated|ALL=Hired|Z=Zero|=----------- Inactive -----------|OLD=Archived @-1", LB(Sub(d) AllCRFunctions.PopAppStatusListWithInactive(d, con, "N", "N", "Y", False)))
+            Assert.Equal("=|EV=Evaluated|ALL=Hired|Z=Zero|=----------- Inactive -----------|OLD=Archived @-1", LB(Sub(d) BrinoVel.ListExtensions.PopAppStatusListWithInactive(d, con, "N", "N", "Y", False)))
+        End Using
     End Sub
 
     <Fact>

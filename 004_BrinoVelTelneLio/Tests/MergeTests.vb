@@ -59,6 +59,8 @@ Public Class MergeTests
         Const text = "{OfferReq} {OfferSal} {OfferStart} ({OfferStartLong}, {OfferStartDOW}) until {OfferExpires}: {OfferNote}"
         Assert.Equal("R100 55000 4/1/2024 (Monday, April 1, 2024, Monday) until 3/20/2024: Good fit", MergeFunctions.ReplaceOfferFields(text, "1", "R100", Link, "ANN", cs))
         Assert.Equal("   (, ) until : ", MergeFunctions.ReplaceOfferFields(text, "1", "R999", Link, "ANN", cs))
+        Exec(cs, "insert offerletter(applnum,offerreq,startingsal) values(2,'R100','60000')")
+        Assert.Equal("60000  (, )", MergeFunctions.ReplaceOfferFields("{OfferSal} {OfferStart} ({OfferStartLong}, {OfferStartDOW})", "2", "R100", Link, "ANN", cs))
         Assert.Equal("55000 for Welder (Rita Recruiter)", MergeFunctions.ReplaceOfferFieldsAndReq("{OfferSal} for {ReqDescr} ({Recruiter})", "1", Link, "ANN", cs))
     End Sub
 
@@ -80,6 +82,7 @@ Public Class MergeTests
         Assert.True(MergeFunctions.ContainsInviteMergeFields("at {IntLocation}"))
         Assert.False(MergeFunctions.ContainsInviteMergeFields("at {ReqCode}"))
         Assert.True(MergeFunctions.ContainsReqMergeFields("for {Position}"))
+        Assert.True(MergeFunctions.ContainsReqMergeFields("as {ReqFuncTitle}"))
         Assert.False(MergeFunctions.ContainsReqMergeFields("for {OfferSal}"))
         Assert.True(MergeFunctions.ContainsOfferMergeFields("at {OfferSal}"))
         Assert.False(MergeFunctions.ContainsOfferMergeFields("at {IntDate}"))

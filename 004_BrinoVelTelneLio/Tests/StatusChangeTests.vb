@@ -13,7 +13,8 @@ Public Class StatusChangeTests
     <Fact>
     Public Sub StatusChangedCon_mails_each_user_listed_for_the_new_status()
         Dim tag = "", cs = NewStatuses(tag)
-        Exec(cs, "update setupsystem set emailappstatus=@p0, emailappstatussubject=@p1", BodyTemplate, SubjectTemplate)
+        Exec(cs, "update setupsystem set emailappstatus=@p0, emailappstatussubject=@p1", BodyTemplate & " {ResumeFile}", SubjectTemplate)
+        Exec(cs, "update applicant set resumefiletype='pdf'")
         Using c = Open(cs)
             AllCRFunctions.StatusChangedCon("INT", "NEW", "1", c, "CARL", "R100", "Moving on", cs)
             AllCRFunctions.StatusChangedCon("INT", "NEW", "1", c, "CARL", "", "", cs)
@@ -25,6 +26,8 @@ Public Class StatusChangeTests
             Assert.Contains("From: " & Addr("CARL", tag), withReq)
             Assert.Contains("Jane Doe went New applicant -> Interview by Carl Creator on R100 Welder (Rita Recruiter) <font color=red>Moving on</font> <a href=""http://jobs.example.test/ReqPrint.aspx?adata=", withReq)
             Assert.Single(mails, Function(m) m.Contains("Jane Doe went New applicant -> Interview by Carl Creator on (None) (None) ()"))
+            ' the resume file link names the recipient, not the user who changed the status
+            Assert.Contains("AppResumeFileRemote.aspx?applnum=1&userid=" & u & "&uniqueid=", withReq)
         Next
         Assert.Equal(4, Rows(cs, "select * from emaillog where userid='CARL'").Count)
     End Sub
