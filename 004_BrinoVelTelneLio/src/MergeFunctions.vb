@@ -719,7 +719,7 @@ Public Class MergeFunctions
         End If
         dr.Close()
         ReturnString = ReplaceOfferFields(InitText, OfferSeq, CRLink, UserID, conX)
-        If Trim(rString <> "") Then
+        If rString <> "" Then
             ReturnString = ReplaceReqFields(ReturnString, rString, CRLink, UserID, pConString, conX)
         End If
         conX.Close()
@@ -750,7 +750,7 @@ Public Class MergeFunctions
                 D5.Close()
                 CRString = Replace(CRString, "{OfferReq}", pReq)
                 CRString = Replace(CRString, "{OfferExpires}", eDate)
-                If Trim(sdate <> "") Then
+                If sdate <> "" Then
                     If IsDate(sdate) Then
                         CRString = Replace(CRString, "{OfferStart}", sdate)
                         CRString = Replace(CRString, "{OfferStartShort}", FormatDateTime(CDate(sdate), DateFormat.ShortDate))
@@ -881,7 +881,7 @@ Public Class MergeFunctions
             CRString = Replace(CRString, "{IntEvalLink}", "<a href=""" & CRLink & "InterviewEvalForm.aspx?adata=" & System.Web.HttpUtility.UrlEncode(dbq.ToString) & "&dbase=" & System.Web.HttpUtility.UrlEncode(AllCRFunctions.EncryptString(FindDBase(pConString), sKey)) & """>Click here To complete the Interview Evaluation Form</a>")
             CRString = Replace(CRString, "{EvalLink}", "<a href=""" & CRLink & "InterviewEvalForm.aspx?adata=" & System.Web.HttpUtility.UrlEncode(dbq.ToString) & "&dbase=" & System.Web.HttpUtility.UrlEncode(AllCRFunctions.EncryptString(FindDBase(pConString), sKey)) & """>Click here To complete the Interview Evaluation Form</a>")
 
-            If Trim(iReq <> "") Then CRString = ReplaceReqFields(CRString, iReq, CRLink, UserID, pConString, conX)
+            If iReq <> "" Then CRString = ReplaceReqFields(CRString, iReq, CRLink, UserID, pConString, conX)
 
         Catch ex As Exception
             Call WriteLogCon(FixEx(ex), "SYSTEM", conX)
