@@ -1,4 +1,4 @@
-' G11: one applicant or requisition field.
+' One applicant or requisition field.
 Public Class ApplicantReqFieldTests
     Private Shared Function AppReqDatabase() As String
         Dim cs = NewDatabase()

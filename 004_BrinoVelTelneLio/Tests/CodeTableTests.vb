@@ -1,4 +1,4 @@
-' G10: codes looked up or counted in codetables.
+' Codes looked up or counted in codetables.
 Public Class CodeTableTests
     <Fact>
     Public Sub Codes_are_found_counted_and_described()

@@ -1,7 +1,7 @@
 Imports System.Security.Cryptography
 Imports System.Text
 
-' G03 encryption, hashes, scrambling and random keys; G04 self-service passwords; G05 licence fields.
+' Encryption, hashes, scrambling and random keys; self-service passwords; licence fields.
 Public Class CryptoTests
     <Fact>
     Public Sub Text_encrypts_hashes_and_scrambles_reversibly()

@@ -1,4 +1,4 @@
-' G12: existence and duplicate checks.
+' Existence and duplicate checks.
 Public Class ExistenceTests
     <Fact>
     Public Sub Rows_are_found_only_where_they_exist()

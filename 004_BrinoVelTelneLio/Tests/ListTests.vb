@@ -1,7 +1,7 @@
 Imports System.Web.UI.WebControls
 Imports Telerik.Web.UI
 
-''' <summary>Shared by the G13-G19 tests: rows the tests make, and lists shown as "value=text|... @selected index".</summary>
+''' <summary>Shared by the list tests: rows the tests make, and lists shown as "value=text|... @selected index".</summary>
 Friend Module ListData
     Public Sub Code(cs As String, wtable As String, code As String, descr As String, Optional inactive As String = Nothing, Optional c1 As String = Nothing, Optional n1 As String = Nothing)
         Exec(cs, "insert codetables(wtable,code,descr,inactive,c1,n1) values(@p0,@p1,@p2,@p3,@p4,@p5)", wtable, code, descr, If(inactive, DBNull.Value), If(c1, DBNull.Value), If(n1, DBNull.Value))

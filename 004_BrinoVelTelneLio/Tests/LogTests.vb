@@ -1,6 +1,6 @@
 Imports System.IO
 
-' G26: error and e-mail logs, text files, exception text.
+' Error and e-mail logs, text files, exception text.
 Public Class LogTests
     Private Shared Function Logged(ByVal cs As String, ByVal table As String, ByVal userid As String) As Integer
         Return CInt(Exec(cs, "select count(*) from " & table & " where userid=@p0", userid))

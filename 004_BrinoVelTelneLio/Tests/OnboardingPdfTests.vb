@@ -3,7 +3,7 @@ Imports iTextSharp.text
 Imports iTextSharp.text.pdf
 Imports BrinoVelTelneLio.Tests.OnboardingTests
 
-' G34: onboarding PDF forms filled, signed, flattened and stored (OnboardingFunctions.vb through Persits.PDF).
+' Onboarding PDF forms filled, signed, flattened and stored (OnboardingFunctions.vb through Persits.PDF).
 Public Class OnboardingPdfTests
     Private Const SignatureFont As String = "/usr/share/fonts/truetype/dejavu/DejaVuSans.ttf" ' Debian fonts-dejavu-core (fontconfig-config pulls it in)
 

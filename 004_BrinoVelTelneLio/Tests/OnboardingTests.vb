@@ -1,6 +1,6 @@
 Imports System.Data.SqlClient
 
-' G33: onboarding answers, questions, steps and status (OnboardingFunctions.vb).
+' Onboarding answers, questions, steps and status (OnboardingFunctions.vb).
 Public Class OnboardingTests
     Friend Shared Function NewRow(ByVal con As String, ByVal sql As String, ParamArray values() As Object) As Integer
         Return CInt(Exec(con, sql & "; select @@identity", values))

@@ -1,6 +1,6 @@
 Imports System.Data.SqlClient
 
-' G07: setup and configuration values.
+' Setup and configuration values.
 Public Class SetupLookupTests
     <Fact>
     Public Sub Setup_values_come_from_the_first_row()

@@ -1,4 +1,4 @@
-' G27: the SQL builders of CRSQLFunctions.
+' The SQL builders of CRSQLFunctions.
 Public Class SqlBuilderTests
     <Fact>
     Public Sub Rows_are_inserted_updated_read_and_deleted()

@@ -1,4 +1,4 @@
-' G24: standard correspondence templates.
+' Standard correspondence templates.
 Public Class StandardTemplateTests
     <Fact>
     Public Sub Template_subject_text_and_attachments_are_read()

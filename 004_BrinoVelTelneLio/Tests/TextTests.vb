@@ -1,4 +1,4 @@
-' G01: normalising and formatting text values.
+' Normalising and formatting text values.
 Public Class TextTests
     <Fact>
     Public Sub Text_values_are_normalised()

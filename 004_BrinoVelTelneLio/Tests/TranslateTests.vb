@@ -1,4 +1,4 @@
-' G02: stored codes turned into display text or values.
+' Stored codes turned into display text or values.
 Public Class TranslateTests
     <Fact>
     Public Sub Codes_turn_into_labels_numbers_and_dates()

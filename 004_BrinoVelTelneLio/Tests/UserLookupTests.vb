@@ -1,4 +1,4 @@
-' G08: user (login) fields, e-mail and rights; G09: the per-user memory string.
+' User (login) fields, e-mail and rights; the per-user memory string.
 Public Class UserLookupTests
     Private Shared Function UserDatabase() As String
         Dim cs = NewDatabase()
