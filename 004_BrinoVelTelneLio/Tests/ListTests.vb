@@ -62,6 +62,9 @@ Public Class ListTests
             Assert.Equal("=|WEB=Website|=----------- Inactive -----------|gone=Gone @0", DD(Sub(d) AllCRFunctions.PopReferralCombo(d, "online", con, "gone")))
             Assert.Equal("=|ACME=Acme code|BOLT STAFFING=Bolt Staffing|WEB=Website @0", DD(Sub(d) AllCRFunctions.PopReferralCombo(d, "", con, "web")))
             Assert.Equal("=|WEB=Website @0", DD(Sub(d) AllCRFunctions.PopReferralCombo(d, "online", con, "")))
+            ' an agency name already listed is not repeated under the separator
+            Assert.Equal("=|ACME=Acme code|BOLT STAFFING=Bolt Staffing|WEB=Website @0", DD(Sub(d) AllCRFunctions.PopReferralCombo(d, "", con, "bolt staffing")))
+            Assert.Equal("=|ACME=Acme code|BOLT STAFFING=Bolt Staffing|WEB=Website @0", DD(Sub(d) BrinoVel.ListExtensions.PopReferralCombo(d, "", con, "bolt staffing")))
             ' the module copy adds nothing for a blank ChosenOne
             Assert.Equal("=|WEB=Website @0", DD(Sub(d) BrinoVel.ListExtensions.PopReferralCombo(d, "online", con, "")))
         End Using

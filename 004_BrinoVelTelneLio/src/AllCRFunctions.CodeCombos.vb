@@ -326,9 +326,7 @@ Partial Public Class AllCRFunctions
         AddItemtoCombo(WhichCombo, "", "") 'add a blank item
         Dim cmd, cmd1 As SqlCommand
         Dim dr, dr1 As SqlDataReader
-        Dim blSelectedOneFound As Boolean
         Dim sl As New SortedList
-        blSelectedOneFound = False
         If Len(Trim(WhichCat)) > 0 Then
             cmd = New SqlCommand("select code,descr from codetables where wtable='RF' and isnull(inactive,'')<>'Y' and rtrim(upper(c1))='" & TU(FQ(WhichCat)) & "' order by descr", con)
         Else
@@ -340,10 +338,6 @@ Partial Public Class AllCRFunctions
             While dr.Read()
                 If Not sl.Contains(TU(FN(dr, "code"))) Then
                     sl.Add(TU(FN(dr, "code")), FN(dr, "descr"))
-                    ' Only codetable rows set blSelectedOneFound; agency names are matched
-                    ' through sl further down. The test runs only
-                    ' for the first row with a given key.
-                    If TU(ChosenOne) = TU(FN(dr, "code")) Then blSelectedOneFound = True
                 End If
             End While
         End If
@@ -373,10 +367,10 @@ Partial Public Class AllCRFunctions
                 AddItemtoCombo(WhichCombo, CStr(kvp.Key), CStr(kvp.Value))
             End While
         End If
-        ' When ChosenOne is not among the listed codes, for example because it is inactive or
-        ' outside WhichCat, it is appended after a separator and labelled by FD. A value
-        ' already stored on a record can then still appear in the list.
-        If Not (blSelectedOneFound OrElse sl.Contains(TU(ChosenOne))) AndAlso Len(Trim(ChosenOne)) > 0 Then
+        ' When a non-blank ChosenOne is not among the listed codes or agencies, for example
+        ' because it is inactive or outside WhichCat, it is appended after a separator and
+        ' labelled by FD. A value already stored on a record can then still appear in the list.
+        If Not sl.Contains(TU(ChosenOne)) AndAlso Len(Trim(ChosenOne)) > 0 Then
             AddItemtoCombo(WhichCombo, "", "----------- Inactive -----------")
             ' ChosenOne is added as given, unlike the other values, which go through TU.
             AddItemtoCombo(WhichCombo, ChosenOne, FD(ChosenOne, "RF", con))

@@ -363,7 +363,6 @@ Public Module ListExtensions
 
         AddItem(WhichCombo, "", "")
         Dim MyHash As New SortedList
-        Dim found As Boolean = False
         Dim sqlComm As SqlClient.SqlCommand
         If Len(Trim(WhichCat)) > 0 Then
             sqlComm = New SqlClient.SqlCommand("select code,descr from codetables where wtable='RF' and isnull(inactive,'')<>'Y' and rtrim(upper(c1))='" & TelneLio.AllCRFunctions.TU(TelneLio.AllCRFunctions.FQ(WhichCat)) & "' order by descr", con)
@@ -376,11 +375,6 @@ Public Module ListExtensions
             Do While reader.Read() = True
                 If MyHash.Contains(TelneLio.AllCRFunctions.TU(TelneLio.AllCRFunctions.FN(reader, "code"))) = False Then
                     MyHash.Add(TelneLio.AllCRFunctions.TU(TelneLio.AllCRFunctions.FN(reader, "code")), TelneLio.AllCRFunctions.FN(reader, "descr"))
-                    ' The match compares the TU form of both sides and looks only at code rows,
-                    ' not at agency names.
-                    If TelneLio.AllCRFunctions.TU(ChosenOne) = TelneLio.AllCRFunctions.TU(TelneLio.AllCRFunctions.FN(reader, "code")) Then
-                        found = True
-                    End If
                 End If
             Loop
         End If
@@ -405,8 +399,8 @@ Public Module ListExtensions
                 AddItem(WhichCombo, CStr(DE.Key), CStr(DE.Value))
             Next
         End If
-        ' A blank or Nothing ChosenOne adds nothing.
-        If found = False And Len(Trim(ChosenOne)) > 0 Then
+        ' A blank or Nothing ChosenOne, or one already listed as a code or agency, adds nothing.
+        If MyHash.Contains(TelneLio.AllCRFunctions.TU(ChosenOne)) = False And Len(Trim(ChosenOne)) > 0 Then
             AddItem(WhichCombo, "", "----------- Inactive -----------")
             ' The appended item keeps ChosenOne as passed for its value, not its TU form, and
             ' takes its text from FD with table RF.
