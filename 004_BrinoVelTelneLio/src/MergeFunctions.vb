@@ -750,18 +750,12 @@ Public Class MergeFunctions
                 D5.Close()
                 CRString = Replace(CRString, "{OfferReq}", pReq)
                 CRString = Replace(CRString, "{OfferExpires}", eDate)
-                If sdate <> "" Then
-                    If IsDate(sdate) Then
-                        CRString = Replace(CRString, "{OfferStart}", sdate)
-                        CRString = Replace(CRString, "{OfferStartShort}", FormatDateTime(CDate(sdate), DateFormat.ShortDate))
-                        CRString = Replace(CRString, "{OfferStartLong}", FormatDateTime(CDate(sdate), DateFormat.LongDate))
-                        CRString = Replace(CRString, "{OfferStartDOW}", TransDOW(CDate(sdate).DayOfWeek))
-                    Else
-                        CRString = Replace(CRString, "{OfferStart}", "")
-                        CRString = Replace(CRString, "{OfferStartShort}", "")
-                        CRString = Replace(CRString, "{OfferStartLong}", "")
-                        CRString = Replace(CRString, "{OfferStartDOW}", "")
-                    End If
+                ' IsDate is False for an empty start date too, so both blank the placeholders.
+                If IsDate(sdate) Then
+                    CRString = Replace(CRString, "{OfferStart}", sdate)
+                    CRString = Replace(CRString, "{OfferStartShort}", FormatDateTime(CDate(sdate), DateFormat.ShortDate))
+                    CRString = Replace(CRString, "{OfferStartLong}", FormatDateTime(CDate(sdate), DateFormat.LongDate))
+                    CRString = Replace(CRString, "{OfferStartDOW}", TransDOW(CDate(sdate).DayOfWeek))
                 Else
                     CRString = Replace(CRString, "{OfferStart}", "")
                     CRString = Replace(CRString, "{OfferStartShort}", "")
