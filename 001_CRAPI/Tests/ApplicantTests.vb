@@ -41,7 +41,7 @@ Public Class ApplicantTests
     <Fact>
     Public Sub GetApplicantByApplnum_ReturnsTheApplicantWithEveryRecordAdded()
         Dim con As String = Nothing, auth = NewAuth(con), a As New CRApplicants
-        TestEnv.Exec(con, "insert setup(amisc1caption) values('Shirt size')")
+        TestEnv.Exec(con, "insert setup(amisc1caption) values('Shirt & size')")
         TestEnv.Exec(con, "insert login(userid,username) values('bob','Bob Smith')")
         TestEnv.Exec(con, "insert codetables(code,descr,wtable) values('PY','Python','SK')")
         Dim n = AddAnn(a, auth)
@@ -50,7 +50,7 @@ Public Class ApplicantTests
         Assert.Equal("Skill record added successfully", a.AddApplicantSkill(n, "PY", 3.5D, "Scripts", auth))
         Assert.Equal("Security Clearance record added successfully", a.AddApplicantSecurityClearance(n, "DOD", 2D, YN.Yes, "01/01/2012", "01/01/2017", "not a date", "SSBI", "ok", auth))
         Assert.Equal("Military History record added successfully", a.AddApplicantMilitaryHistory(n, "Navy", "LT", "01/01/2000", "01/01/2004", "N123", "Sonar", YN.No, "Honorable", auth))
-        Assert.Equal("Note added successfully", a.AddApplicantNote(n, "PH", "04/02/2024", "", "bob", "Phone screen", auth))
+        Assert.Equal("Note added successfully", a.AddApplicantNote(n, "PH", "04/02/2024", "", "bob", "Phone screen: a[1]]>b", auth))
         Assert.Equal("History record added successfully", a.AddApplicantHistory(n, "R1", "INT", "04/03/2024", "Interviewed", auth))
         Assert.Equal(1, CountRows(con, "apphistory where applnum=1 and reqcode='R1' and statuscode='INT' and histdate='04/03/2024' and prettyhistory='Interviewed'"))
 
@@ -58,13 +58,13 @@ Public Class ApplicantTests
         Dim app = XDocument.Parse(x).Root.Element("Applicant")
         Dim v = Function(path As String) String.Join("|", app.XPathSelectElements(path).Select(Function(e) e.Value))
         Assert.Equal("Ann|Lee|NEW|(217) 555-0101|123-45-6789|Resume text", v("PrimaryInformation/*[self::FirstName or self::LastName or self::Status or self::HomePhone or self::SSN or self::Resume]"))
-        Assert.Equal("Shirt size", app.Element("PrimaryInformation").Element("Misc1").Attribute("caption").Value)
+        Assert.Equal("Shirt & size", app.Element("PrimaryInformation").Element("Misc1").Attribute("caption").Value)
         Assert.Equal("MIT|BS|CS|Y|Honors", v("EducationHistory/Education/*[self::School or self::Degree or self::Major or self::Graduated or self::Note]"))
         Assert.Equal("Initech|55000|N|Moved", v("PreviousEmploymentHistory/PreviousEmployment/*[self::Employer or self::EndSalary or self::CanContact or self::LeaveReason]"))
         Assert.Equal("PY|Python|3.5|Scripts", v("Skills/Skill/*"))
         Assert.Equal("Navy|LT|1/1/2000|N|Honorable", v("MilitaryHistory/Military/*[self::Branch or self::Rank or self::DateEntered or self::Reserves or self::Note]"))
         Assert.Equal("2|DOD|1/1/2017||Y", v("SecurityClearances/SecurityClearance/*[self::ClearanceType or self::Agency or self::DateExpires or self::InvestigationDate or self::Active]"))
-        Assert.Equal("bob|Bob Smith|4/2/2024||PH|Phone screen", v("Notes/Note/*[not(self::NoteTypeDescr)]"))
+        Assert.Equal("bob|Bob Smith|4/2/2024||PH|Phone screen: a[1]]>b", v("Notes/Note/*[not(self::NoteTypeDescr)]"))
         Assert.Equal("No Applicants Found", a.GetApplicantByApplnum(2, auth))
         Assert.Equal("No applicant number provided", a.GetApplicantByApplnum(0, auth))
     End Sub

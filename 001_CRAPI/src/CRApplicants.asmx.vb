@@ -4,6 +4,7 @@ Imports System.ComponentModel
 Imports System.Data.SqlClient
 Imports BrinoVel.TelneLio
 Imports BrinoVel.TelneLio.AllCRFunctions
+Imports System.Security
 
 <WebService(Namespace:="CRVS"), _
  System.Web.Services.WebServiceBinding(ConformsTo:=WsiProfiles.BasicProfile1_1), _
@@ -35,73 +36,73 @@ Public Class CRApplicants
                 If rdr.HasRows Then
                     rdr.Read()
                     s = s & "<PrimaryInformation>" & vbCrLf
-                    s = s & "<ApplicationDate>" & FN(rdr, "applicationdate") & "</ApplicationDate>" & vbCrLf
-                    s = s & "<FirstName>" & FN(rdr, "firstname") & "</FirstName>" & vbCrLf
-                    s = s & "<MiddleName>" & FN(rdr, "middlename") & "</MiddleName>" & vbCrLf
-                    s = s & "<LastName>" & FN(rdr, "lastname") & "</LastName>" & vbCrLf
-                    s = s & "<NickName>" & FN(rdr, "nickname") & "</NickName>" & vbCrLf
-                    s = s & "<Status>" & FN(rdr, "Status") & "</Status>" & vbCrLf
-                    s = s & "<StatusDescr>" & FN(rdr, "statusdescr") & "</StatusDescr>" & vbCrLf
-                    s = s & "<HomeStreet1>" & FN(rdr, "homestreet1") & "</HomeStreet1>" & vbCrLf
-                    s = s & "<HomeStreet2>" & FN(rdr, "homestreet2") & "</HomeStreet2>" & vbCrLf
-                    s = s & "<HomeCity>" & FN(rdr, "homecity") & "</HomeCity>" & vbCrLf
-                    s = s & "<HomeState>" & FN(rdr, "homestate") & "</HomeState>" & vbCrLf
-                    s = s & "<HomeStateDescr>" & FN(rdr, "homestatedescr") & "</HomeStateDescr>" & vbCrLf
-                    s = s & "<HomeZip>" & FN(rdr, "homezip") & "</HomeZip>" & vbCrLf
-                    s = s & "<HomeCountry>" & FN(rdr, "homecountry") & "</HomeCountry>" & vbCrLf
-                    s = s & "<HomePhone>" & FixPhone(FN(rdr, "homephone")) & "</HomePhone>" & vbCrLf
-                    s = s & "<WorkPhone>" & FixPhone(FN(rdr, "workphone")) & "</WorkPhone>" & vbCrLf
-                    s = s & "<WorkExt>" & FN(rdr, "workext") & "</WorkExt>" & vbCrLf
-                    s = s & "<CellPhone>" & FixPhone(FN(rdr, "cellphone")) & "</CellPhone>" & vbCrLf
-                    s = s & "<Email>" & FN(rdr, "email") & "</Email>" & vbCrLf
-                    s = s & "<WorkEmail>" & FN(rdr, "workemail") & "</WorkEmail>" & vbCrLf
-                    s = s & "<PrimaryEmail>" & FN(rdr, "primaryemail") & "</PrimaryEmail>" & vbCrLf
-                    s = s & "<PrimaryPhone>" & FN(rdr, "primaryphone") & "</PrimaryPhone>" & vbCrLf
-                    s = s & "<SSN>" & FixSSN(FN(rdr, "ssn")) & "</SSN>" & vbCrLf
-                    s = s & "<Ethnic>" & FN(rdr, "ethnic") & "</Ethnic>" & vbCrLf
-                    s = s & "<EthnicDescr>" & FN(rdr, "ethnicdescr") & "</EthnicDescr>" & vbCrLf
-                    s = s & "<Hispanic>" & FN(rdr, "hispanic") & "</Hispanic>" & vbCrLf
-                    s = s & "<Gender>" & FN(rdr, "gender") & "</Gender>" & vbCrLf
-                    s = s & "<MaritalStatus>" & FN(rdr, "maritalstatus") & "</MaritalStatus>" & vbCrLf
-                    s = s & "<BirthDate>" & FN(rdr, "birthdate") & "</BirthDate>" & vbCrLf
-                    s = s & "<Disabled>" & FN(rdr, "handicap") & "</Disabled>" & vbCrLf
-                    s = s & "<OtherVet>" & FN(rdr, "othervet") & "</OtherVet>" & vbCrLf
-                    s = s & "<VietnamVet>" & FN(rdr, "vietnamvet") & "</VietnamVet>" & vbCrLf
-                    s = s & "<NewlySeparatedVet>" & FN(rdr, "vetsep") & "</NewlySeparatedVet>" & vbCrLf
-                    s = s & "<ServiceMedalVet>" & FN(rdr, "medalvet") & "</ServiceMedalVet>" & vbCrLf
-                    s = s & "<DisabledVet>" & FN(rdr, "disvet") & "</DisabledVet>" & vbCrLf
-                    s = s & "<ReferralSource>" & FN(rdr, "referralsource") & "</ReferralSource>" & vbCrLf
-                    s = s & "<ReferralSourceDescr>" & FN(rdr, "referralsourcedescr") & "</ReferralSourceDescr>" & vbCrLf
-                    s = s & "<SSLogin>" & FN(rdr, "sslogin") & "</SSLogin>" & vbCrLf
-                    s = s & "<PIN>" & FN(rdr, "PIN") & "</PIN>" & vbCrLf
-                    s = s & "<AgreementSigned>" & FN(rdr, "agreement") & "</AgreementSigned>" & vbCrLf
-                    s = s & "<AgreeDate>" & FN(rdr, "agreedate") & "</AgreeDate>" & vbCrLf
-                    s = s & "<AgreeSignature>" & FN(rdr, "agreesignature") & "</AgreeSignature>" & vbCrLf
-                    s = s & "<BirthCity>" & FN(rdr, "birthcity") & "</BirthCity>" & vbCrLf
-                    s = s & "<FavoriteColor>" & FN(rdr, "FavoriteColor") & "</FavoriteColor>" & vbCrLf
-                    s = s & "<PetName>" & FN(rdr, "PetName") & "</PetName>" & vbCrLf
-                    s = s & "<Misc1 caption=""" & FN(setup, "amisc1caption") & """>" & FN(rdr, "misc1") & "</Misc1>" & vbCrLf
-                    s = s & "<Misc2 caption=""" & FN(setup, "amisc2caption") & """>" & FN(rdr, "misc2") & "</Misc2>" & vbCrLf
-                    s = s & "<Misc3 caption=""" & FN(setup, "amisc3caption") & """>" & FN(rdr, "misc3") & "</Misc3>" & vbCrLf
-                    s = s & "<Misc4 caption=""" & FN(setup, "amisc4caption") & """>" & FN(rdr, "misc4") & "</Misc4>" & vbCrLf
-                    s = s & "<Misc5 caption=""" & FN(setup, "amisc5caption") & """>" & FN(rdr, "misc5") & "</Misc5>" & vbCrLf
-                    s = s & "<Misc6 caption=""" & FN(setup, "amisc6caption") & """>" & FN(rdr, "misc6") & "</Misc6>" & vbCrLf
-                    s = s & "<Misc7 caption=""" & FN(setup, "amisc7caption") & """>" & FN(rdr, "misc7") & "</Misc7>" & vbCrLf
-                    s = s & "<Misc8 caption=""" & FN(setup, "amisc8caption") & """>" & FN(rdr, "misc8") & "</Misc8>" & vbCrLf
-                    s = s & "<Misc9 caption=""" & FN(setup, "amisc9caption") & """>" & FN(rdr, "misc9") & "</Misc9>" & vbCrLf
-                    s = s & "<Misc10 caption=""" & FN(setup, "amisc10caption") & """>" & FN(rdr, "misc10") & "</Misc10>" & vbCrLf
-                    s = s & "<Misc11 caption=""" & FN(setup, "amisc11caption") & """>" & FN(rdr, "misc11") & "</Misc11>" & vbCrLf
-                    s = s & "<Misc12 caption=""" & FN(setup, "amisc12caption") & """>" & FN(rdr, "misc12") & "</Misc12>" & vbCrLf
-                    s = s & "<Misc13 caption=""" & FN(setup, "amisc13caption") & """>" & FN(rdr, "misc13") & "</Misc13>" & vbCrLf
-                    s = s & "<Misc14 caption=""" & FN(setup, "amisc14caption") & """>" & FN(rdr, "misc14") & "</Misc14>" & vbCrLf
-                    s = s & "<Misc15 caption=""" & FN(setup, "amisc15caption") & """>" & FN(rdr, "misc15") & "</Misc15>" & vbCrLf
-                    s = s & "<Misc16 caption=""" & FN(setup, "amisc16caption") & """>" & FN(rdr, "misc16") & "</Misc16>" & vbCrLf
-                    s = s & "<Misc17 caption=""" & FN(setup, "amisc17caption") & """>" & FN(rdr, "misc17") & "</Misc17>" & vbCrLf
-                    s = s & "<Misc18 caption=""" & FN(setup, "amisc18caption") & """>" & FN(rdr, "misc18") & "</Misc18>" & vbCrLf
-                    s = s & "<Misc19 caption=""" & FN(setup, "amisc19caption") & """>" & FN(rdr, "misc19") & "</Misc19>" & vbCrLf
-                    s = s & "<Misc20 caption=""" & FN(setup, "amisc20caption") & """>" & FN(rdr, "misc20") & "</Misc20>" & vbCrLf
-                    s = s & "<Resume><![CDATA[" & FN(rdr, "resume") & "]]></Resume>" & vbCrLf
-                    s = s & "<CoverLetter><![CDATA[" & FN(rdr, "CoverLetter") & "]]></CoverLetter>" & vbCrLf
+                    s = s & "<ApplicationDate>" & SecurityElement.Escape(FN(rdr, "applicationdate")) & "</ApplicationDate>" & vbCrLf
+                    s = s & "<FirstName>" & SecurityElement.Escape(FN(rdr, "firstname")) & "</FirstName>" & vbCrLf
+                    s = s & "<MiddleName>" & SecurityElement.Escape(FN(rdr, "middlename")) & "</MiddleName>" & vbCrLf
+                    s = s & "<LastName>" & SecurityElement.Escape(FN(rdr, "lastname")) & "</LastName>" & vbCrLf
+                    s = s & "<NickName>" & SecurityElement.Escape(FN(rdr, "nickname")) & "</NickName>" & vbCrLf
+                    s = s & "<Status>" & SecurityElement.Escape(FN(rdr, "Status")) & "</Status>" & vbCrLf
+                    s = s & "<StatusDescr>" & SecurityElement.Escape(FN(rdr, "statusdescr")) & "</StatusDescr>" & vbCrLf
+                    s = s & "<HomeStreet1>" & SecurityElement.Escape(FN(rdr, "homestreet1")) & "</HomeStreet1>" & vbCrLf
+                    s = s & "<HomeStreet2>" & SecurityElement.Escape(FN(rdr, "homestreet2")) & "</HomeStreet2>" & vbCrLf
+                    s = s & "<HomeCity>" & SecurityElement.Escape(FN(rdr, "homecity")) & "</HomeCity>" & vbCrLf
+                    s = s & "<HomeState>" & SecurityElement.Escape(FN(rdr, "homestate")) & "</HomeState>" & vbCrLf
+                    s = s & "<HomeStateDescr>" & SecurityElement.Escape(FN(rdr, "homestatedescr")) & "</HomeStateDescr>" & vbCrLf
+                    s = s & "<HomeZip>" & SecurityElement.Escape(FN(rdr, "homezip")) & "</HomeZip>" & vbCrLf
+                    s = s & "<HomeCountry>" & SecurityElement.Escape(FN(rdr, "homecountry")) & "</HomeCountry>" & vbCrLf
+                    s = s & "<HomePhone>" & SecurityElement.Escape(FixPhone(FN(rdr, "homephone"))) & "</HomePhone>" & vbCrLf
+                    s = s & "<WorkPhone>" & SecurityElement.Escape(FixPhone(FN(rdr, "workphone"))) & "</WorkPhone>" & vbCrLf
+                    s = s & "<WorkExt>" & SecurityElement.Escape(FN(rdr, "workext")) & "</WorkExt>" & vbCrLf
+                    s = s & "<CellPhone>" & SecurityElement.Escape(FixPhone(FN(rdr, "cellphone"))) & "</CellPhone>" & vbCrLf
+                    s = s & "<Email>" & SecurityElement.Escape(FN(rdr, "email")) & "</Email>" & vbCrLf
+                    s = s & "<WorkEmail>" & SecurityElement.Escape(FN(rdr, "workemail")) & "</WorkEmail>" & vbCrLf
+                    s = s & "<PrimaryEmail>" & SecurityElement.Escape(FN(rdr, "primaryemail")) & "</PrimaryEmail>" & vbCrLf
+                    s = s & "<PrimaryPhone>" & SecurityElement.Escape(FN(rdr, "primaryphone")) & "</PrimaryPhone>" & vbCrLf
+                    s = s & "<SSN>" & SecurityElement.Escape(FixSSN(FN(rdr, "ssn"))) & "</SSN>" & vbCrLf
+                    s = s & "<Ethnic>" & SecurityElement.Escape(FN(rdr, "ethnic")) & "</Ethnic>" & vbCrLf
+                    s = s & "<EthnicDescr>" & SecurityElement.Escape(FN(rdr, "ethnicdescr")) & "</EthnicDescr>" & vbCrLf
+                    s = s & "<Hispanic>" & SecurityElement.Escape(FN(rdr, "hispanic")) & "</Hispanic>" & vbCrLf
+                    s = s & "<Gender>" & SecurityElement.Escape(FN(rdr, "gender")) & "</Gender>" & vbCrLf
+                    s = s & "<MaritalStatus>" & SecurityElement.Escape(FN(rdr, "maritalstatus")) & "</MaritalStatus>" & vbCrLf
+                    s = s & "<BirthDate>" & SecurityElement.Escape(FN(rdr, "birthdate")) & "</BirthDate>" & vbCrLf
+                    s = s & "<Disabled>" & SecurityElement.Escape(FN(rdr, "handicap")) & "</Disabled>" & vbCrLf
+                    s = s & "<OtherVet>" & SecurityElement.Escape(FN(rdr, "othervet")) & "</OtherVet>" & vbCrLf
+                    s = s & "<VietnamVet>" & SecurityElement.Escape(FN(rdr, "vietnamvet")) & "</VietnamVet>" & vbCrLf
+                    s = s & "<NewlySeparatedVet>" & SecurityElement.Escape(FN(rdr, "vetsep")) & "</NewlySeparatedVet>" & vbCrLf
+                    s = s & "<ServiceMedalVet>" & SecurityElement.Escape(FN(rdr, "medalvet")) & "</ServiceMedalVet>" & vbCrLf
+                    s = s & "<DisabledVet>" & SecurityElement.Escape(FN(rdr, "disvet")) & "</DisabledVet>" & vbCrLf
+                    s = s & "<ReferralSource>" & SecurityElement.Escape(FN(rdr, "referralsource")) & "</ReferralSource>" & vbCrLf
+                    s = s & "<ReferralSourceDescr>" & SecurityElement.Escape(FN(rdr, "referralsourcedescr")) & "</ReferralSourceDescr>" & vbCrLf
+                    s = s & "<SSLogin>" & SecurityElement.Escape(FN(rdr, "sslogin")) & "</SSLogin>" & vbCrLf
+                    s = s & "<PIN>" & SecurityElement.Escape(FN(rdr, "PIN")) & "</PIN>" & vbCrLf
+                    s = s & "<AgreementSigned>" & SecurityElement.Escape(FN(rdr, "agreement")) & "</AgreementSigned>" & vbCrLf
+                    s = s & "<AgreeDate>" & SecurityElement.Escape(FN(rdr, "agreedate")) & "</AgreeDate>" & vbCrLf
+                    s = s & "<AgreeSignature>" & SecurityElement.Escape(FN(rdr, "agreesignature")) & "</AgreeSignature>" & vbCrLf
+                    s = s & "<BirthCity>" & SecurityElement.Escape(FN(rdr, "birthcity")) & "</BirthCity>" & vbCrLf
+                    s = s & "<FavoriteColor>" & SecurityElement.Escape(FN(rdr, "FavoriteColor")) & "</FavoriteColor>" & vbCrLf
+                    s = s & "<PetName>" & SecurityElement.Escape(FN(rdr, "PetName")) & "</PetName>" & vbCrLf
+                    s = s & "<Misc1 caption=""" & SecurityElement.Escape(FN(setup, "amisc1caption")) & """>" & SecurityElement.Escape(FN(rdr, "misc1")) & "</Misc1>" & vbCrLf
+                    s = s & "<Misc2 caption=""" & SecurityElement.Escape(FN(setup, "amisc2caption")) & """>" & SecurityElement.Escape(FN(rdr, "misc2")) & "</Misc2>" & vbCrLf
+                    s = s & "<Misc3 caption=""" & SecurityElement.Escape(FN(setup, "amisc3caption")) & """>" & SecurityElement.Escape(FN(rdr, "misc3")) & "</Misc3>" & vbCrLf
+                    s = s & "<Misc4 caption=""" & SecurityElement.Escape(FN(setup, "amisc4caption")) & """>" & SecurityElement.Escape(FN(rdr, "misc4")) & "</Misc4>" & vbCrLf
+                    s = s & "<Misc5 caption=""" & SecurityElement.Escape(FN(setup, "amisc5caption")) & """>" & SecurityElement.Escape(FN(rdr, "misc5")) & "</Misc5>" & vbCrLf
+                    s = s & "<Misc6 caption=""" & SecurityElement.Escape(FN(setup, "amisc6caption")) & """>" & SecurityElement.Escape(FN(rdr, "misc6")) & "</Misc6>" & vbCrLf
+                    s = s & "<Misc7 caption=""" & SecurityElement.Escape(FN(setup, "amisc7caption")) & """>" & SecurityElement.Escape(FN(rdr, "misc7")) & "</Misc7>" & vbCrLf
+                    s = s & "<Misc8 caption=""" & SecurityElement.Escape(FN(setup, "amisc8caption")) & """>" & SecurityElement.Escape(FN(rdr, "misc8")) & "</Misc8>" & vbCrLf
+                    s = s & "<Misc9 caption=""" & SecurityElement.Escape(FN(setup, "amisc9caption")) & """>" & SecurityElement.Escape(FN(rdr, "misc9")) & "</Misc9>" & vbCrLf
+                    s = s & "<Misc10 caption=""" & SecurityElement.Escape(FN(setup, "amisc10caption")) & """>" & SecurityElement.Escape(FN(rdr, "misc10")) & "</Misc10>" & vbCrLf
+                    s = s & "<Misc11 caption=""" & SecurityElement.Escape(FN(setup, "amisc11caption")) & """>" & SecurityElement.Escape(FN(rdr, "misc11")) & "</Misc11>" & vbCrLf
+                    s = s & "<Misc12 caption=""" & SecurityElement.Escape(FN(setup, "amisc12caption")) & """>" & SecurityElement.Escape(FN(rdr, "misc12")) & "</Misc12>" & vbCrLf
+                    s = s & "<Misc13 caption=""" & SecurityElement.Escape(FN(setup, "amisc13caption")) & """>" & SecurityElement.Escape(FN(rdr, "misc13")) & "</Misc13>" & vbCrLf
+                    s = s & "<Misc14 caption=""" & SecurityElement.Escape(FN(setup, "amisc14caption")) & """>" & SecurityElement.Escape(FN(rdr, "misc14")) & "</Misc14>" & vbCrLf
+                    s = s & "<Misc15 caption=""" & SecurityElement.Escape(FN(setup, "amisc15caption")) & """>" & SecurityElement.Escape(FN(rdr, "misc15")) & "</Misc15>" & vbCrLf
+                    s = s & "<Misc16 caption=""" & SecurityElement.Escape(FN(setup, "amisc16caption")) & """>" & SecurityElement.Escape(FN(rdr, "misc16")) & "</Misc16>" & vbCrLf
+                    s = s & "<Misc17 caption=""" & SecurityElement.Escape(FN(setup, "amisc17caption")) & """>" & SecurityElement.Escape(FN(rdr, "misc17")) & "</Misc17>" & vbCrLf
+                    s = s & "<Misc18 caption=""" & SecurityElement.Escape(FN(setup, "amisc18caption")) & """>" & SecurityElement.Escape(FN(rdr, "misc18")) & "</Misc18>" & vbCrLf
+                    s = s & "<Misc19 caption=""" & SecurityElement.Escape(FN(setup, "amisc19caption")) & """>" & SecurityElement.Escape(FN(rdr, "misc19")) & "</Misc19>" & vbCrLf
+                    s = s & "<Misc20 caption=""" & SecurityElement.Escape(FN(setup, "amisc20caption")) & """>" & SecurityElement.Escape(FN(rdr, "misc20")) & "</Misc20>" & vbCrLf
+                    s = s & "<Resume><![CDATA[" & Replace(FN(rdr, "resume"), "]]>", "]]]]><![CDATA[>") & "]]></Resume>" & vbCrLf
+                    s = s & "<CoverLetter><![CDATA[" & Replace(FN(rdr, "CoverLetter"), "]]>", "]]]]><![CDATA[>") & "]]></CoverLetter>" & vbCrLf
                     s = s & "</PrimaryInformation>" & vbCrLf
 
                 End If
@@ -113,19 +114,19 @@ Public Class CRApplicants
                     s = s & "<EducationHistory>" & vbCrLf
                     Do While r1.Read
                         s = s & "<Education>" & vbCrLf
-                        s = s & "<School>" & FN(r1, "school") & "</School>" & vbCrLf
-                        s = s & "<SchoolDescr>" & FN(r1, "schooldescr") & "</SchoolDescr>" & vbCrLf
-                        s = s & "<Degree>" & FN(r1, "Degree") & "</Degree>" & vbCrLf
-                        s = s & "<DegreeDescr>" & FN(r1, "Degreedescr") & "</DegreeDescr>" & vbCrLf
-                        s = s & "<Major>" & FN(r1, "Major") & "</Major>" & vbCrLf
-                        s = s & "<MajorDescr>" & FN(r1, "Majordescr") & "</MajorDescr>" & vbCrLf
-                        s = s & "<GPA>" & FN(r1, "gpa") & "</GPA>" & vbCrLf
-                        s = s & "<Graduated>" & FN(r1, "grad") & "</Graduated>" & vbCrLf
-                        s = s & "<GradYear>" & FN(r1, "gradyear") & "</GradYear>" & vbCrLf
-                        s = s & "<YearsAttended>" & FN(r1, "YearsAttended") & "</YearsAttended>" & vbCrLf
-                        s = s & "<Note><![CDATA[" & FN(r1, "note") & "]]></Note>" & vbCrLf
-                        s = s & "<Address1>" & FN(r1, "address1") & "</Address1>" & vbCrLf
-                        s = s & "<Address2>" & FN(r1, "address2") & "</Address2>" & vbCrLf
+                        s = s & "<School>" & SecurityElement.Escape(FN(r1, "school")) & "</School>" & vbCrLf
+                        s = s & "<SchoolDescr>" & SecurityElement.Escape(FN(r1, "schooldescr")) & "</SchoolDescr>" & vbCrLf
+                        s = s & "<Degree>" & SecurityElement.Escape(FN(r1, "Degree")) & "</Degree>" & vbCrLf
+                        s = s & "<DegreeDescr>" & SecurityElement.Escape(FN(r1, "Degreedescr")) & "</DegreeDescr>" & vbCrLf
+                        s = s & "<Major>" & SecurityElement.Escape(FN(r1, "Major")) & "</Major>" & vbCrLf
+                        s = s & "<MajorDescr>" & SecurityElement.Escape(FN(r1, "Majordescr")) & "</MajorDescr>" & vbCrLf
+                        s = s & "<GPA>" & SecurityElement.Escape(FN(r1, "gpa")) & "</GPA>" & vbCrLf
+                        s = s & "<Graduated>" & SecurityElement.Escape(FN(r1, "grad")) & "</Graduated>" & vbCrLf
+                        s = s & "<GradYear>" & SecurityElement.Escape(FN(r1, "gradyear")) & "</GradYear>" & vbCrLf
+                        s = s & "<YearsAttended>" & SecurityElement.Escape(FN(r1, "YearsAttended")) & "</YearsAttended>" & vbCrLf
+                        s = s & "<Note><![CDATA[" & Replace(FN(r1, "note"), "]]>", "]]]]><![CDATA[>") & "]]></Note>" & vbCrLf
+                        s = s & "<Address1>" & SecurityElement.Escape(FN(r1, "address1")) & "</Address1>" & vbCrLf
+                        s = s & "<Address2>" & SecurityElement.Escape(FN(r1, "address2")) & "</Address2>" & vbCrLf
                         s = s & "</Education>" & vbCrLf
                     Loop
                     s = s & "</EducationHistory>" & vbCrLf
@@ -138,22 +139,22 @@ Public Class CRApplicants
                     s = s & "<PreviousEmploymentHistory>" & vbCrLf
                     Do While r3.Read
                         s = s & "<PreviousEmployment>" & vbCrLf
-                        s = s & "<Employer>" & FN(r3, "Employer") & "</Employer>" & vbCrLf
-                        s = s & "<JobTitle>" & FN(r3, "JobTitle") & "</JobTitle>" & vbCrLf
-                        s = s & "<FromDate>" & FN(r3, "fromdate") & "</FromDate>" & vbCrLf
-                        s = s & "<ToDate>" & FN(r3, "todate") & "</ToDate>" & vbCrLf
-                        s = s & "<BeginSalary>" & FN(r3, "beginsalary") & "</BeginSalary>" & vbCrLf
-                        s = s & "<EndSalary>" & FN(r3, "salary") & "</EndSalary>" & vbCrLf
-                        s = s & "<Per>" & FN(r3, "per") & "</Per>" & vbCrLf
-                        s = s & "<Supervisor>" & FN(r3, "Supervisor") & "</Supervisor>" & vbCrLf
-                        s = s & "<BusinessType>" & FN(r3, "BusinessType") & "</BusinessType>" & vbCrLf
-                        s = s & "<Note><![CDATA[" & FN(r3, "note") & "]]></Note>" & vbCrLf
-                        s = s & "<Address1>" & FN(r3, "Address1") & "</Address1>" & vbCrLf
-                        s = s & "<Address2>" & FN(r3, "Address2") & "</Address2>" & vbCrLf
-                        s = s & "<Phone>" & FN(r3, "Phone") & "</Phone>" & vbCrLf
-                        s = s & "<CanContact>" & FN(r3, "CanContact") & "</CanContact>" & vbCrLf
-                        s = s & "<LeaveReason><![CDATA[" & FN(r3, "LeaveReason") & "]]></LeaveReason>" & vbCrLf
-                        s = s & "<Responsibilities><![CDATA[" & FN(r3, "Responsibilities") & "]]></Responsibilities>" & vbCrLf
+                        s = s & "<Employer>" & SecurityElement.Escape(FN(r3, "Employer")) & "</Employer>" & vbCrLf
+                        s = s & "<JobTitle>" & SecurityElement.Escape(FN(r3, "JobTitle")) & "</JobTitle>" & vbCrLf
+                        s = s & "<FromDate>" & SecurityElement.Escape(FN(r3, "fromdate")) & "</FromDate>" & vbCrLf
+                        s = s & "<ToDate>" & SecurityElement.Escape(FN(r3, "todate")) & "</ToDate>" & vbCrLf
+                        s = s & "<BeginSalary>" & SecurityElement.Escape(FN(r3, "beginsalary")) & "</BeginSalary>" & vbCrLf
+                        s = s & "<EndSalary>" & SecurityElement.Escape(FN(r3, "salary")) & "</EndSalary>" & vbCrLf
+                        s = s & "<Per>" & SecurityElement.Escape(FN(r3, "per")) & "</Per>" & vbCrLf
+                        s = s & "<Supervisor>" & SecurityElement.Escape(FN(r3, "Supervisor")) & "</Supervisor>" & vbCrLf
+                        s = s & "<BusinessType>" & SecurityElement.Escape(FN(r3, "BusinessType")) & "</BusinessType>" & vbCrLf
+                        s = s & "<Note><![CDATA[" & Replace(FN(r3, "note"), "]]>", "]]]]><![CDATA[>") & "]]></Note>" & vbCrLf
+                        s = s & "<Address1>" & SecurityElement.Escape(FN(r3, "Address1")) & "</Address1>" & vbCrLf
+                        s = s & "<Address2>" & SecurityElement.Escape(FN(r3, "Address2")) & "</Address2>" & vbCrLf
+                        s = s & "<Phone>" & SecurityElement.Escape(FN(r3, "Phone")) & "</Phone>" & vbCrLf
+                        s = s & "<CanContact>" & SecurityElement.Escape(FN(r3, "CanContact")) & "</CanContact>" & vbCrLf
+                        s = s & "<LeaveReason><![CDATA[" & Replace(FN(r3, "LeaveReason"), "]]>", "]]]]><![CDATA[>") & "]]></LeaveReason>" & vbCrLf
+                        s = s & "<Responsibilities><![CDATA[" & Replace(FN(r3, "Responsibilities"), "]]>", "]]]]><![CDATA[>") & "]]></Responsibilities>" & vbCrLf
                         s = s & "</PreviousEmployment>" & vbCrLf
                     Loop
                     s = s & "</PreviousEmploymentHistory>" & vbCrLf
@@ -166,10 +167,10 @@ Public Class CRApplicants
                     s = s & "<Skills>" & vbCrLf
                     Do While r7.Read
                         s = s & "<Skill>" & vbCrLf
-                        s = s & "<SkillCode>" & FN(r7, "skill") & "</SkillCode>" & vbCrLf
-                        s = s & "<SkillDescr>" & FN(r7, "descr") & "</SkillDescr>" & vbCrLf
-                        s = s & "<Years>" & FN(r7, "years") & "</Years>" & vbCrLf
-                        s = s & "<Note><![CDATA[" & FN(r7, "comment") & "]]></Note>" & vbCrLf
+                        s = s & "<SkillCode>" & SecurityElement.Escape(FN(r7, "skill")) & "</SkillCode>" & vbCrLf
+                        s = s & "<SkillDescr>" & SecurityElement.Escape(FN(r7, "descr")) & "</SkillDescr>" & vbCrLf
+                        s = s & "<Years>" & SecurityElement.Escape(FN(r7, "years")) & "</Years>" & vbCrLf
+                        s = s & "<Note><![CDATA[" & Replace(FN(r7, "comment"), "]]>", "]]]]><![CDATA[>") & "]]></Note>" & vbCrLf
                         s = s & "</Skill>" & vbCrLf
                     Loop
                     s = s & "</Skills>" & vbCrLf
@@ -182,14 +183,14 @@ Public Class CRApplicants
                     s = s & "<MilitaryHistory>" & vbCrLf
                     Do While r4.Read
                         s = s & "<Military>" & vbCrLf
-                        s = s & "<Branch>" & FN(r4, "branch") & "</Branch>" & vbCrLf
-                        s = s & "<Rank>" & FN(r4, "finalrank") & "</Rank>" & vbCrLf
-                        s = s & "<DateEntered>" & FN(r4, "DateEntered") & "</DateEntered>" & vbCrLf
-                        s = s & "<DateDischarged>" & FN(r4, "Datedischarged") & "</DateDischarged>" & vbCrLf
-                        s = s & "<SerialNo>" & FN(r4, "SerialNo") & "</SerialNo>" & vbCrLf
-                        s = s & "<Reserves>" & FN(r4, "Reserves") & "</Reserves>" & vbCrLf
-                        s = s & "<Specialty><![CDATA[" & FN(r4, "Specialty") & "]]></Specialty>" & vbCrLf
-                        s = s & "<Note><![CDATA[" & FN(r4, "note") & "]]></Note>" & vbCrLf
+                        s = s & "<Branch>" & SecurityElement.Escape(FN(r4, "branch")) & "</Branch>" & vbCrLf
+                        s = s & "<Rank>" & SecurityElement.Escape(FN(r4, "finalrank")) & "</Rank>" & vbCrLf
+                        s = s & "<DateEntered>" & SecurityElement.Escape(FN(r4, "DateEntered")) & "</DateEntered>" & vbCrLf
+                        s = s & "<DateDischarged>" & SecurityElement.Escape(FN(r4, "Datedischarged")) & "</DateDischarged>" & vbCrLf
+                        s = s & "<SerialNo>" & SecurityElement.Escape(FN(r4, "SerialNo")) & "</SerialNo>" & vbCrLf
+                        s = s & "<Reserves>" & SecurityElement.Escape(FN(r4, "Reserves")) & "</Reserves>" & vbCrLf
+                        s = s & "<Specialty><![CDATA[" & Replace(FN(r4, "Specialty"), "]]>", "]]]]><![CDATA[>") & "]]></Specialty>" & vbCrLf
+                        s = s & "<Note><![CDATA[" & Replace(FN(r4, "note"), "]]>", "]]]]><![CDATA[>") & "]]></Note>" & vbCrLf
                         s = s & "</Military>" & vbCrLf
                     Loop
                     s = s & "</MilitaryHistory>" & vbCrLf
@@ -202,16 +203,16 @@ Public Class CRApplicants
                     s = s & "<SecurityClearances>" & vbCrLf
                     Do While r6.Read
                         s = s & "<SecurityClearance>" & vbCrLf
-                        s = s & "<ClearanceType>" & FN(r6, "ClearanceType") & "</ClearanceType>" & vbCrLf
-                        s = s & "<ClearanceTypeDescr>" & FN(r6, "ClearanceTypedescr") & "</ClearanceTypeDescr>" & vbCrLf
-                        s = s & "<Agency>" & FN(r6, "Agency") & "</Agency>" & vbCrLf
-                        s = s & "<AgencyDescr>" & FN(r6, "Agencydescr") & "</AgencyDescr>" & vbCrLf
-                        s = s & "<DateAttained>" & FN(r6, "DateAttained") & "</DateAttained>" & vbCrLf
-                        s = s & "<DateExpires>" & FN(r6, "DateExpires") & "</DateExpires>" & vbCrLf
-                        s = s & "<InvestigationType>" & FN(r6, "InvestigationType") & "</InvestigationType>" & vbCrLf
-                        s = s & "<InvestigationDate>" & FN(r6, "Investigationdate") & "</InvestigationDate>" & vbCrLf
-                        s = s & "<Active>" & FN(r6, "Active") & "</Active>" & vbCrLf
-                        s = s & "<Note><![CDATA[" & FN(r6, "note") & "]]></Note>" & vbCrLf
+                        s = s & "<ClearanceType>" & SecurityElement.Escape(FN(r6, "ClearanceType")) & "</ClearanceType>" & vbCrLf
+                        s = s & "<ClearanceTypeDescr>" & SecurityElement.Escape(FN(r6, "ClearanceTypedescr")) & "</ClearanceTypeDescr>" & vbCrLf
+                        s = s & "<Agency>" & SecurityElement.Escape(FN(r6, "Agency")) & "</Agency>" & vbCrLf
+                        s = s & "<AgencyDescr>" & SecurityElement.Escape(FN(r6, "Agencydescr")) & "</AgencyDescr>" & vbCrLf
+                        s = s & "<DateAttained>" & SecurityElement.Escape(FN(r6, "DateAttained")) & "</DateAttained>" & vbCrLf
+                        s = s & "<DateExpires>" & SecurityElement.Escape(FN(r6, "DateExpires")) & "</DateExpires>" & vbCrLf
+                        s = s & "<InvestigationType>" & SecurityElement.Escape(FN(r6, "InvestigationType")) & "</InvestigationType>" & vbCrLf
+                        s = s & "<InvestigationDate>" & SecurityElement.Escape(FN(r6, "Investigationdate")) & "</InvestigationDate>" & vbCrLf
+                        s = s & "<Active>" & SecurityElement.Escape(FN(r6, "Active")) & "</Active>" & vbCrLf
+                        s = s & "<Note><![CDATA[" & Replace(FN(r6, "note"), "]]>", "]]]]><![CDATA[>") & "]]></Note>" & vbCrLf
                         s = s & "</SecurityClearance>" & vbCrLf
                     Loop
                     s = s & "</SecurityClearances>" & vbCrLf
@@ -224,13 +225,13 @@ Public Class CRApplicants
                     s = s & "<Notes>" & vbCrLf
                     Do While r5.Read
                         s = s & "<Note>" & vbCrLf
-                        s = s & "<Author>" & FN(r5, "recruiter") & "</Author>" & vbCrLf
-                        s = s & "<AuthorName>" & FN(r5, "username") & "</AuthorName>" & vbCrLf
-                        s = s & "<NoteDate>" & FN(r5, "notedate") & "</NoteDate>" & vbCrLf
-                        s = s & "<FollowupDate>" & FN(r5, "Followup") & "</FollowupDate>" & vbCrLf
-                        s = s & "<NoteType>" & FN(r5, "NoteType") & "</NoteType>" & vbCrLf
-                        s = s & "<NoteTypeDescr>" & FN(r5, "descr") & "</NoteTypeDescr>" & vbCrLf
-                        s = s & "<NoteText><![CDATA[" & FN(r5, "note") & "]]></NoteText>" & vbCrLf
+                        s = s & "<Author>" & SecurityElement.Escape(FN(r5, "recruiter")) & "</Author>" & vbCrLf
+                        s = s & "<AuthorName>" & SecurityElement.Escape(FN(r5, "username")) & "</AuthorName>" & vbCrLf
+                        s = s & "<NoteDate>" & SecurityElement.Escape(FN(r5, "notedate")) & "</NoteDate>" & vbCrLf
+                        s = s & "<FollowupDate>" & SecurityElement.Escape(FN(r5, "Followup")) & "</FollowupDate>" & vbCrLf
+                        s = s & "<NoteType>" & SecurityElement.Escape(FN(r5, "NoteType")) & "</NoteType>" & vbCrLf
+                        s = s & "<NoteTypeDescr>" & SecurityElement.Escape(FN(r5, "descr")) & "</NoteTypeDescr>" & vbCrLf
+                        s = s & "<NoteText><![CDATA[" & Replace(FN(r5, "note"), "]]>", "]]]]><![CDATA[>") & "]]></NoteText>" & vbCrLf
                         s = s & "</Note>" & vbCrLf
                     Loop
                     s = s & "</Notes>" & vbCrLf

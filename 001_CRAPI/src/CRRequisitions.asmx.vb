@@ -6,6 +6,7 @@ Imports System.Data.SqlClient
 Imports System.Web.HttpContext
 Imports Microsoft.Win32
 Imports BrinoVel.TelneLio.AllCRFunctions
+Imports System.Security
 
 <System.Web.Services.WebService(Namespace:="CRVS")> _
 <System.Web.Services.WebServiceBinding(ConformsTo:=WsiProfiles.BasicProfile1_1)> _
@@ -23,83 +24,83 @@ Public Class CRRequisitions
             Dim rd As SqlClient.SqlDataReader = cmd.ExecuteReader
             If rd.HasRows Then
                 rd.Read()
-                RetVal = "<Requisition code=""" & Req & """>" & vbCrLf
+                RetVal = "<Requisition code=""" & SecurityElement.Escape(Req) & """>" & vbCrLf
                 Dim cmd3 As SqlClient.SqlCommand = New SqlCommand("select r.closedate,r.direct,r.eeo,r.exempt,r.jobtype,r.ftpt,r.olevel1,r.olevel2,r.olevel3,r.olevel4,r.olevel5,r.status,r.statusdate,r.opendate,r.recruiter,l.username as recruitername,l2.username as supervisorname,r.fromsalary,r.tosalary,r.salarygrade,r.supervisor,r.whyopen,ct.descr as whyopendescr,ct2.descr as jobtypedescr,ct3.descr as ftptdescr,ct4.descr as statusdescr,ct5.descr as olevel1descr,ct6.descr as olevel2descr,ct7.descr as olevel3descr,ct8.descr as olevel4descr,ct9.descr as olevel5descr,ct10.descr as salarygradedescr,ct11.descr as functionaltitledescr,r.FunctionalTitle,r.dateneeded,r.createdate,r.createtime,r.autopost,r.EmployeeReplacing,r.apptemplate,r.hotjob,r.openings,r.postuntil,r.postexternal,r.PostInternalUntil,r.postdate,r.code,r.descr,r.JobDesc,r.ksa,r.JobDescPublic,r.OtherDesc,r.misc1,r.misc2,r.misc3,r.misc4,r.misc5,r.misc6,r.misc7,r.misc8,r.misc9,r.misc10,r.misc11,r.misc12,r.misc13,r.misc14,r.misc15,r.misc16,r.misc17,r.misc18,r.misc19,r.misc20 from requisition r left outer join codetables ct on r.whyopen=ct.code and ct.wtable='WO' left outer join codetables ct2 on r.jobtype=ct2.code and ct2.wtable='RT' left outer join codetables ct3 on r.ftpt=ct3.code and ct3.wtable='FTPT' left outer join codetables ct4 on r.status=ct4.code and ct4.wtable='RS' left outer join codetables ct5 on r.olevel1=ct5.code and ct5.wtable='O1' left outer join codetables ct6 on r.olevel2=ct6.code and ct6.wtable='O2' left outer join codetables ct7 on r.olevel3=ct7.code and ct7.wtable='O3' left outer join codetables ct8 on r.olevel4=ct8.code and ct8.wtable='O4' left outer join codetables ct9 on r.olevel5=ct9.code and ct9.wtable='O5' left outer join login l on r.recruiter=l.userid left outer join login l2 on r.supervisor=l2.userid left outer join codetables ct10 on r.salarygrade=ct10.code and ct10.wtable='SG' left outer join codetables ct11 on r.functionaltitle=ct11.code and ct11.wtable='RFT' where rtrim(upper(r.code))='" & FQ(TU(Req)) & "'", con)
                 Dim rd3 As SqlClient.SqlDataReader = cmd3.ExecuteReader
                 If rd3.HasRows Then
                     rd3.Read()
                     RetVal &= "<PrimaryInformation>" & vbCrLf
-                    RetVal &= "<ReqTitle>" & FN(rd3, "descr") & "</ReqTitle>" & vbCrLf
-                    RetVal &= "<OpenDate>" & FN(rd3, "opendate") & "</OpenDate>" & vbCrLf
-                    RetVal &= "<PostDate>" & FN(rd3, "postdate") & "</PostDate>" & vbCrLf
-                    RetVal &= "<CloseDate>" & FN(rd3, "closedate") & "</CloseDate>" & vbCrLf
-                    RetVal &= "<Openings>" & FN(rd3, "Openings") & "</Openings>" & vbCrLf
-                    RetVal &= "<CreateDate>" & FN(rd3, "createdate") & "</CreateDate>" & vbCrLf
-                    RetVal &= "<CreateTime>" & FN(rd3, "createtime") & "</CreateTime>" & vbCrLf
-                    RetVal &= "<DateNeeded>" & FN(rd3, "dateneeded") & "</DateNeeded>" & vbCrLf
-                    RetVal &= "<Status>" & FN(rd3, "status") & "</Status>" & vbCrLf
-                    RetVal &= "<StatusDescr>" & FN(rd3, "statusdescr") & "</StatusDescr>" & vbCrLf
-                    RetVal &= "<StatusDate>" & FN(rd3, "statusdate") & "</StatusDate>" & vbCrLf
-                    RetVal &= "<OrgLevel1>" & FN(rd3, "olevel1") & "</OrgLevel1>" & vbCrLf
-                    RetVal &= "<OrgLevel1Descr>" & FN(rd3, "olevel1descr") & "</OrgLevel1Descr>" & vbCrLf
-                    RetVal &= "<OrgLevel2>" & FN(rd3, "olevel2") & "</OrgLevel2>" & vbCrLf
-                    RetVal &= "<OrgLevel2Descr>" & FN(rd3, "olevel2descr") & "</OrgLevel2Descr>" & vbCrLf
-                    RetVal &= "<OrgLevel3>" & FN(rd3, "olevel3") & "</OrgLevel3>" & vbCrLf
-                    RetVal &= "<OrgLevel3Descr>" & FN(rd3, "olevel3descr") & "</OrgLevel3Descr>" & vbCrLf
-                    RetVal &= "<OrgLevel4>" & FN(rd3, "olevel4") & "</OrgLevel4>" & vbCrLf
-                    RetVal &= "<OrgLevel4Descr>" & FN(rd3, "olevel4descr") & "</OrgLevel4Descr>" & vbCrLf
-                    RetVal &= "<OrgLevel5>" & FN(rd3, "olevel5") & "</OrgLevel5>" & vbCrLf
-                    RetVal &= "<OrgLevel5Descr>" & FN(rd3, "olevel5descr") & "</OrgLevel5Descr>" & vbCrLf
-                    RetVal &= "<EmployeeReplacing>" & FN(rd3, "EmployeeReplacing") & "</EmployeeReplacing>" & vbCrLf
-                    RetVal &= "<Direct>" & FN(rd3, "direct") & "</Direct>" & vbCrLf
-                    RetVal &= "<AutoPost>" & FN(rd3, "autopost") & "</AutoPost>" & vbCrLf
-                    RetVal &= "<ApplicationTemplate>" & FN(rd3, "apptemplate") & "</ApplicationTemplate>" & vbCrLf
-                    RetVal &= "<SalaryGrade>" & FN(rd3, "SalaryGrade") & "</SalaryGrade>" & vbCrLf
-                    RetVal &= "<SalaryGradeDescr>" & FN(rd3, "SalaryGradedescr") & "</SalaryGradeDescr>" & vbCrLf
-                    RetVal &= "<FromSalary>" & FN(rd3, "fromsalary") & "</FromSalary>" & vbCrLf
-                    RetVal &= "<ToSalary>" & FN(rd3, "tosalary") & "</ToSalary>" & vbCrLf
-                    RetVal &= "<FunctionalTitle>" & FN(rd3, "FunctionalTitle") & "</FunctionalTitle>" & vbCrLf
-                    RetVal &= "<FunctionalTitleDescr>" & FN(rd3, "FunctionalTitledescr") & "</FunctionalTitleDescr>" & vbCrLf
-                    RetVal &= "<Recruiter>" & FN(rd3, "recruiter") & "</Recruiter>" & vbCrLf
-                    RetVal &= "<RecruiterName>" & FN(rd3, "recruitername") & "</RecruiterName>" & vbCrLf
-                    RetVal &= "<Supervisor>" & FN(rd3, "Supervisor") & "</Supervisor>" & vbCrLf
-                    RetVal &= "<SupervisorName>" & FN(rd3, "Supervisorname") & "</SupervisorName>" & vbCrLf
-                    RetVal &= "<EEO>" & FN(rd3, "eeo") & "</EEO>" & vbCrLf
-                    RetVal &= "<Exempt>" & FN(rd3, "exempt") & "</Exempt>" & vbCrLf
-                    RetVal &= "<ReqReason>" & FN(rd3, "whyopen") & "</ReqReason>" & vbCrLf
-                    RetVal &= "<ReqReasonDescr>" & FN(rd3, "whyopendescr") & "</ReqReasonDescr>" & vbCrLf
-                    RetVal &= "<ReqType>" & FN(rd3, "jobtype") & "</ReqType>" & vbCrLf
-                    RetVal &= "<ReqTypeDescr>" & FN(rd3, "jobtypedescr") & "</ReqTypeDescr>" & vbCrLf
-                    RetVal &= "<FTPT>" & FN(rd3, "FTPT") & "</FTPT>" & vbCrLf
-                    RetVal &= "<FeaturedJob>" & FN(rd3, "hotjob") & "</FeaturedJob>" & vbCrLf
-                    RetVal &= "<FTPTDescr>" & FN(rd3, "FTPTdescr") & "</FTPTDescr>" & vbCrLf
-                    RetVal &= "<PostInternally>" & FN(rd3, "PostInternalUntil") & "</PostInternally>" & vbCrLf
-                    RetVal &= "<PostExternally>" & FN(rd3, "Postexternal") & "</PostExternally>" & vbCrLf
-                    RetVal &= "<RemovePosting>" & FN(rd3, "PostUntil") & "</RemovePosting>" & vbCrLf
-                    RetVal &= "<Misc1 caption=""" & FN(rd, "rmisc1caption") & """>" & FN(rd3, "misc1") & "</Misc1>" & vbCrLf
-                    RetVal &= "<Misc2 caption=""" & FN(rd, "rmisc2caption") & """>" & FN(rd3, "misc2") & "</Misc2>" & vbCrLf
-                    RetVal &= "<Misc3 caption=""" & FN(rd, "rmisc3caption") & """>" & FN(rd3, "misc3") & "</Misc3>" & vbCrLf
-                    RetVal &= "<Misc4 caption=""" & FN(rd, "rmisc4caption") & """>" & FN(rd3, "misc4") & "</Misc4>" & vbCrLf
-                    RetVal &= "<Misc5 caption=""" & FN(rd, "rmisc5caption") & """>" & FN(rd3, "misc5") & "</Misc5>" & vbCrLf
-                    RetVal &= "<Misc6 caption=""" & FN(rd, "rmisc6caption") & """>" & FN(rd3, "misc6") & "</Misc6>" & vbCrLf
-                    RetVal &= "<Misc7 caption=""" & FN(rd, "rmisc7caption") & """>" & FN(rd3, "misc7") & "</Misc7>" & vbCrLf
-                    RetVal &= "<Misc8 caption=""" & FN(rd, "rmisc8caption") & """>" & FN(rd3, "misc8") & "</Misc8>" & vbCrLf
-                    RetVal &= "<Misc9 caption=""" & FN(rd, "rmisc9caption") & """>" & FN(rd3, "misc9") & "</Misc9>" & vbCrLf
-                    RetVal &= "<Misc10 caption=""" & FN(rd, "rmisc10caption") & """>" & FN(rd3, "misc10") & "</Misc10>" & vbCrLf
-                    RetVal &= "<Misc11 caption=""" & FN(rd, "rmisc11caption") & """>" & FN(rd3, "misc11") & "</Misc11>" & vbCrLf
-                    RetVal &= "<Misc12 caption=""" & FN(rd, "rmisc12caption") & """>" & FN(rd3, "misc12") & "</Misc12>" & vbCrLf
-                    RetVal &= "<Misc13 caption=""" & FN(rd, "rmisc13caption") & """>" & FN(rd3, "misc13") & "</Misc13>" & vbCrLf
-                    RetVal &= "<Misc14 caption=""" & FN(rd, "rmisc14caption") & """>" & FN(rd3, "misc14") & "</Misc14>" & vbCrLf
-                    RetVal &= "<Misc15 caption=""" & FN(rd, "rmisc15caption") & """>" & FN(rd3, "misc15") & "</Misc15>" & vbCrLf
-                    RetVal &= "<Misc16 caption=""" & FN(rd, "rmisc16caption") & """>" & FN(rd3, "misc16") & "</Misc16>" & vbCrLf
-                    RetVal &= "<Misc17 caption=""" & FN(rd, "rmisc17caption") & """>" & FN(rd3, "misc17") & "</Misc17>" & vbCrLf
-                    RetVal &= "<Misc18 caption=""" & FN(rd, "rmisc18caption") & """>" & FN(rd3, "misc18") & "</Misc18>" & vbCrLf
-                    RetVal &= "<Misc19 caption=""" & FN(rd, "rmisc19caption") & """>" & FN(rd3, "misc19") & "</Misc19>" & vbCrLf
-                    RetVal &= "<Misc20 caption=""" & FN(rd, "rmisc20caption") & """>" & FN(rd3, "misc20") & "</Misc20>" & vbCrLf
-                    RetVal &= "<JobDescription><![CDATA[" & FN(rd3, "JobDesc") & "]]></JobDescription>" & vbCrLf
-                    RetVal &= "<Requirements><![CDATA[" & FN(rd3, "ksa") & "]]></Requirements>" & vbCrLf
-                    RetVal &= "<PublicJobDescription><![CDATA[" & FN(rd3, "JobDescPublic") & "]]></PublicJobDescription>" & vbCrLf
-                    RetVal &= "<OtherDescription><![CDATA[" & FN(rd3, "OtherDesc") & "]]></OtherDescription>" & vbCrLf
+                    RetVal &= "<ReqTitle>" & SecurityElement.Escape(FN(rd3, "descr")) & "</ReqTitle>" & vbCrLf
+                    RetVal &= "<OpenDate>" & SecurityElement.Escape(FN(rd3, "opendate")) & "</OpenDate>" & vbCrLf
+                    RetVal &= "<PostDate>" & SecurityElement.Escape(FN(rd3, "postdate")) & "</PostDate>" & vbCrLf
+                    RetVal &= "<CloseDate>" & SecurityElement.Escape(FN(rd3, "closedate")) & "</CloseDate>" & vbCrLf
+                    RetVal &= "<Openings>" & SecurityElement.Escape(FN(rd3, "Openings")) & "</Openings>" & vbCrLf
+                    RetVal &= "<CreateDate>" & SecurityElement.Escape(FN(rd3, "createdate")) & "</CreateDate>" & vbCrLf
+                    RetVal &= "<CreateTime>" & SecurityElement.Escape(FN(rd3, "createtime")) & "</CreateTime>" & vbCrLf
+                    RetVal &= "<DateNeeded>" & SecurityElement.Escape(FN(rd3, "dateneeded")) & "</DateNeeded>" & vbCrLf
+                    RetVal &= "<Status>" & SecurityElement.Escape(FN(rd3, "status")) & "</Status>" & vbCrLf
+                    RetVal &= "<StatusDescr>" & SecurityElement.Escape(FN(rd3, "statusdescr")) & "</StatusDescr>" & vbCrLf
+                    RetVal &= "<StatusDate>" & SecurityElement.Escape(FN(rd3, "statusdate")) & "</StatusDate>" & vbCrLf
+                    RetVal &= "<OrgLevel1>" & SecurityElement.Escape(FN(rd3, "olevel1")) & "</OrgLevel1>" & vbCrLf
+                    RetVal &= "<OrgLevel1Descr>" & SecurityElement.Escape(FN(rd3, "olevel1descr")) & "</OrgLevel1Descr>" & vbCrLf
+                    RetVal &= "<OrgLevel2>" & SecurityElement.Escape(FN(rd3, "olevel2")) & "</OrgLevel2>" & vbCrLf
+                    RetVal &= "<OrgLevel2Descr>" & SecurityElement.Escape(FN(rd3, "olevel2descr")) & "</OrgLevel2Descr>" & vbCrLf
+                    RetVal &= "<OrgLevel3>" & SecurityElement.Escape(FN(rd3, "olevel3")) & "</OrgLevel3>" & vbCrLf
+                    RetVal &= "<OrgLevel3Descr>" & SecurityElement.Escape(FN(rd3, "olevel3descr")) & "</OrgLevel3Descr>" & vbCrLf
+                    RetVal &= "<OrgLevel4>" & SecurityElement.Escape(FN(rd3, "olevel4")) & "</OrgLevel4>" & vbCrLf
+                    RetVal &= "<OrgLevel4Descr>" & SecurityElement.Escape(FN(rd3, "olevel4descr")) & "</OrgLevel4Descr>" & vbCrLf
+                    RetVal &= "<OrgLevel5>" & SecurityElement.Escape(FN(rd3, "olevel5")) & "</OrgLevel5>" & vbCrLf
+                    RetVal &= "<OrgLevel5Descr>" & SecurityElement.Escape(FN(rd3, "olevel5descr")) & "</OrgLevel5Descr>" & vbCrLf
+                    RetVal &= "<EmployeeReplacing>" & SecurityElement.Escape(FN(rd3, "EmployeeReplacing")) & "</EmployeeReplacing>" & vbCrLf
+                    RetVal &= "<Direct>" & SecurityElement.Escape(FN(rd3, "direct")) & "</Direct>" & vbCrLf
+                    RetVal &= "<AutoPost>" & SecurityElement.Escape(FN(rd3, "autopost")) & "</AutoPost>" & vbCrLf
+                    RetVal &= "<ApplicationTemplate>" & SecurityElement.Escape(FN(rd3, "apptemplate")) & "</ApplicationTemplate>" & vbCrLf
+                    RetVal &= "<SalaryGrade>" & SecurityElement.Escape(FN(rd3, "SalaryGrade")) & "</SalaryGrade>" & vbCrLf
+                    RetVal &= "<SalaryGradeDescr>" & SecurityElement.Escape(FN(rd3, "SalaryGradedescr")) & "</SalaryGradeDescr>" & vbCrLf
+                    RetVal &= "<FromSalary>" & SecurityElement.Escape(FN(rd3, "fromsalary")) & "</FromSalary>" & vbCrLf
+                    RetVal &= "<ToSalary>" & SecurityElement.Escape(FN(rd3, "tosalary")) & "</ToSalary>" & vbCrLf
+                    RetVal &= "<FunctionalTitle>" & SecurityElement.Escape(FN(rd3, "FunctionalTitle")) & "</FunctionalTitle>" & vbCrLf
+                    RetVal &= "<FunctionalTitleDescr>" & SecurityElement.Escape(FN(rd3, "FunctionalTitledescr")) & "</FunctionalTitleDescr>" & vbCrLf
+                    RetVal &= "<Recruiter>" & SecurityElement.Escape(FN(rd3, "recruiter")) & "</Recruiter>" & vbCrLf
+                    RetVal &= "<RecruiterName>" & SecurityElement.Escape(FN(rd3, "recruitername")) & "</RecruiterName>" & vbCrLf
+                    RetVal &= "<Supervisor>" & SecurityElement.Escape(FN(rd3, "Supervisor")) & "</Supervisor>" & vbCrLf
+                    RetVal &= "<SupervisorName>" & SecurityElement.Escape(FN(rd3, "Supervisorname")) & "</SupervisorName>" & vbCrLf
+                    RetVal &= "<EEO>" & SecurityElement.Escape(FN(rd3, "eeo")) & "</EEO>" & vbCrLf
+                    RetVal &= "<Exempt>" & SecurityElement.Escape(FN(rd3, "exempt")) & "</Exempt>" & vbCrLf
+                    RetVal &= "<ReqReason>" & SecurityElement.Escape(FN(rd3, "whyopen")) & "</ReqReason>" & vbCrLf
+                    RetVal &= "<ReqReasonDescr>" & SecurityElement.Escape(FN(rd3, "whyopendescr")) & "</ReqReasonDescr>" & vbCrLf
+                    RetVal &= "<ReqType>" & SecurityElement.Escape(FN(rd3, "jobtype")) & "</ReqType>" & vbCrLf
+                    RetVal &= "<ReqTypeDescr>" & SecurityElement.Escape(FN(rd3, "jobtypedescr")) & "</ReqTypeDescr>" & vbCrLf
+                    RetVal &= "<FTPT>" & SecurityElement.Escape(FN(rd3, "FTPT")) & "</FTPT>" & vbCrLf
+                    RetVal &= "<FeaturedJob>" & SecurityElement.Escape(FN(rd3, "hotjob")) & "</FeaturedJob>" & vbCrLf
+                    RetVal &= "<FTPTDescr>" & SecurityElement.Escape(FN(rd3, "FTPTdescr")) & "</FTPTDescr>" & vbCrLf
+                    RetVal &= "<PostInternally>" & SecurityElement.Escape(FN(rd3, "PostInternalUntil")) & "</PostInternally>" & vbCrLf
+                    RetVal &= "<PostExternally>" & SecurityElement.Escape(FN(rd3, "Postexternal")) & "</PostExternally>" & vbCrLf
+                    RetVal &= "<RemovePosting>" & SecurityElement.Escape(FN(rd3, "PostUntil")) & "</RemovePosting>" & vbCrLf
+                    RetVal &= "<Misc1 caption=""" & SecurityElement.Escape(FN(rd, "rmisc1caption")) & """>" & SecurityElement.Escape(FN(rd3, "misc1")) & "</Misc1>" & vbCrLf
+                    RetVal &= "<Misc2 caption=""" & SecurityElement.Escape(FN(rd, "rmisc2caption")) & """>" & SecurityElement.Escape(FN(rd3, "misc2")) & "</Misc2>" & vbCrLf
+                    RetVal &= "<Misc3 caption=""" & SecurityElement.Escape(FN(rd, "rmisc3caption")) & """>" & SecurityElement.Escape(FN(rd3, "misc3")) & "</Misc3>" & vbCrLf
+                    RetVal &= "<Misc4 caption=""" & SecurityElement.Escape(FN(rd, "rmisc4caption")) & """>" & SecurityElement.Escape(FN(rd3, "misc4")) & "</Misc4>" & vbCrLf
+                    RetVal &= "<Misc5 caption=""" & SecurityElement.Escape(FN(rd, "rmisc5caption")) & """>" & SecurityElement.Escape(FN(rd3, "misc5")) & "</Misc5>" & vbCrLf
+                    RetVal &= "<Misc6 caption=""" & SecurityElement.Escape(FN(rd, "rmisc6caption")) & """>" & SecurityElement.Escape(FN(rd3, "misc6")) & "</Misc6>" & vbCrLf
+                    RetVal &= "<Misc7 caption=""" & SecurityElement.Escape(FN(rd, "rmisc7caption")) & """>" & SecurityElement.Escape(FN(rd3, "misc7")) & "</Misc7>" & vbCrLf
+                    RetVal &= "<Misc8 caption=""" & SecurityElement.Escape(FN(rd, "rmisc8caption")) & """>" & SecurityElement.Escape(FN(rd3, "misc8")) & "</Misc8>" & vbCrLf
+                    RetVal &= "<Misc9 caption=""" & SecurityElement.Escape(FN(rd, "rmisc9caption")) & """>" & SecurityElement.Escape(FN(rd3, "misc9")) & "</Misc9>" & vbCrLf
+                    RetVal &= "<Misc10 caption=""" & SecurityElement.Escape(FN(rd, "rmisc10caption")) & """>" & SecurityElement.Escape(FN(rd3, "misc10")) & "</Misc10>" & vbCrLf
+                    RetVal &= "<Misc11 caption=""" & SecurityElement.Escape(FN(rd, "rmisc11caption")) & """>" & SecurityElement.Escape(FN(rd3, "misc11")) & "</Misc11>" & vbCrLf
+                    RetVal &= "<Misc12 caption=""" & SecurityElement.Escape(FN(rd, "rmisc12caption")) & """>" & SecurityElement.Escape(FN(rd3, "misc12")) & "</Misc12>" & vbCrLf
+                    RetVal &= "<Misc13 caption=""" & SecurityElement.Escape(FN(rd, "rmisc13caption")) & """>" & SecurityElement.Escape(FN(rd3, "misc13")) & "</Misc13>" & vbCrLf
+                    RetVal &= "<Misc14 caption=""" & SecurityElement.Escape(FN(rd, "rmisc14caption")) & """>" & SecurityElement.Escape(FN(rd3, "misc14")) & "</Misc14>" & vbCrLf
+                    RetVal &= "<Misc15 caption=""" & SecurityElement.Escape(FN(rd, "rmisc15caption")) & """>" & SecurityElement.Escape(FN(rd3, "misc15")) & "</Misc15>" & vbCrLf
+                    RetVal &= "<Misc16 caption=""" & SecurityElement.Escape(FN(rd, "rmisc16caption")) & """>" & SecurityElement.Escape(FN(rd3, "misc16")) & "</Misc16>" & vbCrLf
+                    RetVal &= "<Misc17 caption=""" & SecurityElement.Escape(FN(rd, "rmisc17caption")) & """>" & SecurityElement.Escape(FN(rd3, "misc17")) & "</Misc17>" & vbCrLf
+                    RetVal &= "<Misc18 caption=""" & SecurityElement.Escape(FN(rd, "rmisc18caption")) & """>" & SecurityElement.Escape(FN(rd3, "misc18")) & "</Misc18>" & vbCrLf
+                    RetVal &= "<Misc19 caption=""" & SecurityElement.Escape(FN(rd, "rmisc19caption")) & """>" & SecurityElement.Escape(FN(rd3, "misc19")) & "</Misc19>" & vbCrLf
+                    RetVal &= "<Misc20 caption=""" & SecurityElement.Escape(FN(rd, "rmisc20caption")) & """>" & SecurityElement.Escape(FN(rd3, "misc20")) & "</Misc20>" & vbCrLf
+                    RetVal &= "<JobDescription><![CDATA[" & Replace(FN(rd3, "JobDesc"), "]]>", "]]]]><![CDATA[>") & "]]></JobDescription>" & vbCrLf
+                    RetVal &= "<Requirements><![CDATA[" & Replace(FN(rd3, "ksa"), "]]>", "]]]]><![CDATA[>") & "]]></Requirements>" & vbCrLf
+                    RetVal &= "<PublicJobDescription><![CDATA[" & Replace(FN(rd3, "JobDescPublic"), "]]>", "]]]]><![CDATA[>") & "]]></PublicJobDescription>" & vbCrLf
+                    RetVal &= "<OtherDescription><![CDATA[" & Replace(FN(rd3, "OtherDesc"), "]]>", "]]]]><![CDATA[>") & "]]></OtherDescription>" & vbCrLf
                     RetVal &= "</PrimaryInformation>" & vbCrLf
                 End If
                 rd3.Close()
@@ -109,12 +110,12 @@ Public Class CRRequisitions
                     RetVal &= "<Approvers>" & vbCrLf
                     Do While rd4.Read
                         RetVal &= "<Approver>" & vbCrLf
-                        RetVal &= "<UserID>" & FN(rd4, "approvalname") & "</UserID>" & vbCrLf
-                        RetVal &= "<UserName>" & FN(rd4, "username") & "</UserName>" & vbCrLf
-                        RetVal &= "<ApprovalOrder>" & FN(rd4, "ApprovalOrder") & "</ApprovalOrder>" & vbCrLf
-                        RetVal &= "<Approved>" & FN(rd4, "done") & "</Approved>" & vbCrLf
-                        RetVal &= "<ApprovalDate>" & FN(rd4, "ApprovalDate") & "</ApprovalDate>" & vbCrLf
-                        RetVal &= "<Note><![CDATA[" & FN(rd4, "additionalinfo") & "]]></Note>" & vbCrLf
+                        RetVal &= "<UserID>" & SecurityElement.Escape(FN(rd4, "approvalname")) & "</UserID>" & vbCrLf
+                        RetVal &= "<UserName>" & SecurityElement.Escape(FN(rd4, "username")) & "</UserName>" & vbCrLf
+                        RetVal &= "<ApprovalOrder>" & SecurityElement.Escape(FN(rd4, "ApprovalOrder")) & "</ApprovalOrder>" & vbCrLf
+                        RetVal &= "<Approved>" & SecurityElement.Escape(FN(rd4, "done")) & "</Approved>" & vbCrLf
+                        RetVal &= "<ApprovalDate>" & SecurityElement.Escape(FN(rd4, "ApprovalDate")) & "</ApprovalDate>" & vbCrLf
+                        RetVal &= "<Note><![CDATA[" & Replace(FN(rd4, "additionalinfo"), "]]>", "]]]]><![CDATA[>") & "]]></Note>" & vbCrLf
                         RetVal &= "</Approver>" & vbCrLf
                     Loop
                     RetVal &= "</Approvers>" & vbCrLf
@@ -126,13 +127,13 @@ Public Class CRRequisitions
                     RetVal &= "<Notes>" & vbCrLf
                     Do While rd5.Read
                         RetVal &= "<Note>" & vbCrLf
-                        RetVal &= "<Author>" & FN(rd5, "recruiter") & "</Author>" & vbCrLf
-                        RetVal &= "<AuthorName>" & FN(rd5, "username") & "</AuthorName>" & vbCrLf
-                        RetVal &= "<NoteDate>" & FN(rd5, "notedate") & "</NoteDate>" & vbCrLf
-                        RetVal &= "<FollowupDate>" & FN(rd5, "Followup") & "</FollowupDate>" & vbCrLf
-                        RetVal &= "<NoteType>" & FN(rd5, "NoteType") & "</NoteType>" & vbCrLf
-                        RetVal &= "<NoteTypeDescr>" & FN(rd5, "descr") & "</NoteTypeDescr>" & vbCrLf
-                        RetVal &= "<NoteText><![CDATA[" & FN(rd5, "note") & "]]></NoteText>" & vbCrLf
+                        RetVal &= "<Author>" & SecurityElement.Escape(FN(rd5, "recruiter")) & "</Author>" & vbCrLf
+                        RetVal &= "<AuthorName>" & SecurityElement.Escape(FN(rd5, "username")) & "</AuthorName>" & vbCrLf
+                        RetVal &= "<NoteDate>" & SecurityElement.Escape(FN(rd5, "notedate")) & "</NoteDate>" & vbCrLf
+                        RetVal &= "<FollowupDate>" & SecurityElement.Escape(FN(rd5, "Followup")) & "</FollowupDate>" & vbCrLf
+                        RetVal &= "<NoteType>" & SecurityElement.Escape(FN(rd5, "NoteType")) & "</NoteType>" & vbCrLf
+                        RetVal &= "<NoteTypeDescr>" & SecurityElement.Escape(FN(rd5, "descr")) & "</NoteTypeDescr>" & vbCrLf
+                        RetVal &= "<NoteText><![CDATA[" & Replace(FN(rd5, "note"), "]]>", "]]]]><![CDATA[>") & "]]></NoteText>" & vbCrLf
                         RetVal &= "</Note>" & vbCrLf
                     Loop
                     RetVal &= "</Notes>" & vbCrLf
@@ -144,11 +145,11 @@ Public Class CRRequisitions
                     RetVal &= "<Costs>" & vbCrLf
                     Do While rd6.Read
                         RetVal &= "<Cost>" & vbCrLf
-                        RetVal &= "<CostItem>" & FN(rd6, "costitem") & "</CostItem>" & vbCrLf
-                        RetVal &= "<CostItemDescr>" & FN(rd6, "costitemdescr") & "</CostItemDescr>" & vbCrLf
-                        RetVal &= "<CostDate>" & FN(rd6, "costdate") & "</CostDate>" & vbCrLf
-                        RetVal &= "<Amount>" & FN(rd6, "Amount") & "</Amount>" & vbCrLf
-                        RetVal &= "<Note><![CDATA[" & FN(rd6, "comment") & "]]></Note>" & vbCrLf
+                        RetVal &= "<CostItem>" & SecurityElement.Escape(FN(rd6, "costitem")) & "</CostItem>" & vbCrLf
+                        RetVal &= "<CostItemDescr>" & SecurityElement.Escape(FN(rd6, "costitemdescr")) & "</CostItemDescr>" & vbCrLf
+                        RetVal &= "<CostDate>" & SecurityElement.Escape(FN(rd6, "costdate")) & "</CostDate>" & vbCrLf
+                        RetVal &= "<Amount>" & SecurityElement.Escape(FN(rd6, "Amount")) & "</Amount>" & vbCrLf
+                        RetVal &= "<Note><![CDATA[" & Replace(FN(rd6, "comment"), "]]>", "]]]]><![CDATA[>") & "]]></Note>" & vbCrLf
                         RetVal &= "</Cost>" & vbCrLf
                     Loop
                     RetVal &= "</Costs>" & vbCrLf
