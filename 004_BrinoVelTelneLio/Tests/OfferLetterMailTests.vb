@@ -14,11 +14,12 @@ Public Class OfferLetterMailTests
     <Fact>
     Public Sub OfferLetterEmail_and_subject_fill_the_templates()
         Dim tag = "", cs = NewOffer(tag)
+        Exec(cs, "update offerletter set offernote='Good fit & keen'")
         Exec(cs, "update setupsystem set emailolapproval=@p0, emailolapprovalsubject=@p1",
              "Offer for {FirstLast} ({Applnum}) on {ReqCode} {ReqDescr}: {OfferSal} from {OfferDateMonth}/{OfferDateDay}/{OfferDateYear}, ask {RequestedFrom} by {RequestedBy} {OfferNote} {AcceptDeny} {ApproverList}",
              "Offer: {LastFirst} {ReqCode} for {RequestedFromID} by {RequestedByID}")
         Dim body = AllCRFunctions.OfferLetterEmail("2", "BOB", "Carl", cs, "", "/nowhere")
-        Assert.StartsWith("<HTML><BODY>Offer for Jane Doe (1) on R100 Welder: 55000 from 4/1/2024, ask Bob Boss by Carl Creator <font color=red>Good fit</font> <a href=""http://jobs.example.test/ApproveOfferLetterFromEmail15.aspx?adata=", body)
+        Assert.StartsWith("<HTML><BODY>Offer for Jane Doe (1) on R100 Welder: 55000 from 4/1/2024, ask Bob Boss by Carl Creator <font color=red>Good fit &amp; keen</font> <a href=""http://jobs.example.test/ApproveOfferLetterFromEmail15.aspx?adata=", body)
         Assert.Contains(">Ann Approver</span></TD><TD align=left valign=top><span style=""font-family: verdana; font-size: 8pt"">3/12/2024</span></TD><TD align=left valign=top><span style=""font-family: verdana; font-size: 8pt"">Approved</span></TD><TD align=left valign=top><span style=""font-family: verdana; font-size: 8pt"">ok by me<", body)
         Assert.Contains(">Bob Boss</span></TD><TD align=left>&nbsp;</TD><TD align=left valign=top><span style=""font-family: verdana; font-size: 8pt"">Not Acknowledged<", body)
         Assert.Contains("by Ann Approver", AllCRFunctions.OfferLetterEmail("2", "BOB", "Carl", cs, "ANN", ImageFolder()))
@@ -64,7 +65,8 @@ Public Class OfferLetterMailTests
     <Fact>
     Public Sub Offer_status_mails_to_supervisor_and_recruiter()
         Dim tag = "", cs = NewOffer(tag)
-        Exec(cs, "insert standardcorrtemplates(emailtype,emailsubject,emailtext) values('SUPERVISOROLNOTIFICATION','Offer {LastFirst} on {ReqCode}','{FirstLast} for {ReqDescr} at {OfferSal}. {PrefString} {ApproverList}')")
+        Exec(cs, "insert standardcorrtemplates(emailtype,emailsubject,emailtext) values('SUPERVISOROLNOTIFICATION','Offer {LastFirst} on {ReqCode}','{FirstLast} for {ReqDescr} at {OfferSal}. {PrefString} {ApproverList} {OfferNote}')")
+        Exec(cs, "update offerletter set offernote='Good fit & keen'")
         Exec(cs, "update login set offerapprovalpref='END' where userid='BOB'")
         Using c = Open(cs), c2 = Open(cs), c3 = Open(cs)
             AllCRFunctions.EmailOLApprovalsToSupervisor("1", c, c2, c3, cs)
@@ -75,6 +77,7 @@ Public Class OfferLetterMailTests
         Assert.Contains("Jane Doe for Welder at 55000. You are currently configured to receive only the final offer approval notification.", sup)
         Assert.Contains("ChangeOfferApprovalPref.aspx?uniqueid=pw&pref=ALL&userid=BOB", sup)
         Assert.Contains(">ok by me<", sup)
+        Assert.Contains("<font color=red>Good fit &amp; keen</font>", sup)
         Dim rec = OneMail(Addr("RITA", tag))
         Assert.Contains("Subject: Offer Approval Notification", rec)
         Assert.Contains("the offer letter to Doe, Jane for requisition R100 (You are the recruiter assigned to this requisition)", rec)

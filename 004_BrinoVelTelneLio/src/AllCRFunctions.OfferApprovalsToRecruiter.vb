@@ -118,7 +118,7 @@ Partial Public Class AllCRFunctions
                         MailText = Replace(MailText, "{OfferDate}", Trim(FN(appReader, "startdate")))
                         MailText = Replace(MailText, "{OfferSal}", Trim(FN(appReader, "startingsal")))
                         MailText = Replace(MailText, "{Expires}", Trim(FN(appReader, "expires")))
-                        MailText = Replace(MailText, "{OfferNote}", "<font color=red>" & Replace(FN(appReader, "offernote"), Chr(13) & Chr(10), "<BR>") & "</font>")
+                        MailText = Replace(MailText, "{OfferNote}", "<font color=red>" & Replace(HttpUtility.HtmlEncode(FN(appReader, "offernote")), Chr(13) & Chr(10), "<BR>") & "</font>")
                         MailText = Replace(MailText, "{ReqCode}", TU(FN(appReader, "offerreq")))
                         MailText = Replace(MailText, "{ReqDescr}", FindReqFieldCon(FN(appReader, "offerreq"), "descr", con2))
                         MailText = Replace(MailText, "{Supervisor}", FUFCon("username", (FindReqFieldCon(TU(FN(appReader, "offerreq")), "supervisor", con2)), con2))

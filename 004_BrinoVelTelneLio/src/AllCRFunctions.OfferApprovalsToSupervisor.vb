@@ -74,7 +74,7 @@ Partial Public Class AllCRFunctions
                         SupNotifyBod = Replace(SupNotifyBod, "{OfferDate}", Trim(FN(dr, "startdate")))
                         SupNotifyBod = Replace(SupNotifyBod, "{OfferSal}", Trim(FN(dr, "startingsal")))
                         SupNotifyBod = Replace(SupNotifyBod, "{Expires}", Trim(FN(dr, "expires")))
-                        SupNotifyBod = Replace(SupNotifyBod, "{OfferNote}", "<font color=red>" & Replace(FN(dr, "offernote"), vbCrLf, "<BR>") & "</font>")
+                        SupNotifyBod = Replace(SupNotifyBod, "{OfferNote}", "<font color=red>" & Replace(HttpUtility.HtmlEncode(FN(dr, "offernote")), vbCrLf, "<BR>") & "</font>")
 
                         SupNotifyBod = Replace(SupNotifyBod, "{OfferReq}", TU(FN(dr, "offerreq")) & FindReqFieldCon(TU(FN(dr, "offerreq")), "descr", con2))
                         SupNotifyBod = Replace(SupNotifyBod, "{ReqCode}", TU(FN(dr, "offerreq")))

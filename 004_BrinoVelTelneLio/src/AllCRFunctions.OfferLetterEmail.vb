@@ -165,7 +165,7 @@ Partial Public Class AllCRFunctions
                     Body = Replace(Body, "{ExpiresDay}", "")
                     Body = Replace(Body, "{ExpiresYear}", "")
                 End If
-                Body = Replace(Body, "{OfferNote}", "<font color=red>" & Replace(FN(dr, "offernote"), Chr(13) & Chr(10), "<BR>") & "</font>")
+                Body = Replace(Body, "{OfferNote}", "<font color=red>" & Replace(System.Web.HttpUtility.HtmlEncode(FN(dr, "offernote")), Chr(13) & Chr(10), "<BR>") & "</font>")
                 Body = Replace(Body, "{ReqCode}", TU(FN(dr, "offerreq")))
                 Body = Replace(Body, "{ReqDescr}", FindReqFieldCon(FN(dr, "offerreq"), "descr", bCon))
                 Body = Replace(Body, "{Supervisor}", FUFCon("username", FindReqFieldCon(TU(FN(dr, "offerreq")), "supervisor", bCon), bCon))
