@@ -59,7 +59,7 @@ Partial Public Class AllCRFunctions
 
                     If InStr(xBody, "{Resume}") > 0 Then xBody = Replace(xBody, "{Resume}", Replace(HttpUtility.HtmlEncode(Trim(FindAppFieldCon(xApplnum, "resume", con))), vbCrLf, "<BR>"))
                     If Len(Trim(FindAppFieldCon(xApplnum, "resumefiletype", con))) > 0 Then
-                        xBody = Replace(xBody, "{ResumeFile}", "<a href=" & Chr(34) & xCRLink & "AppResumeFileRemote.aspx?applnum=" & xApplnum & "&userid=" & TU(xUser) & "&uniqueid=" & URLEncode(FUFCon("pwd", TU(xUser), con)) & Chr(34) & ">Click here to view this applicant's formatted resume</A>")
+                        xBody = Replace(xBody, "{ResumeFile}", "<a href=" & Chr(34) & xCRLink & "AppResumeFileRemote.aspx?adata=" & Tokens.ToString & Chr(34) & ">Click here to view this applicant's formatted resume</A>")
                     Else
                         xBody = Replace(xBody, "{ResumeFile}", "")
                     End If
