@@ -53,7 +53,8 @@ Public Class StatusChangeTests
         Dim tag = "", cs = NewStatuses(tag)
         Using c = Open(cs)
             AllCRFunctions.StatusChangedCon("INT", "NEW", "1", c, "CARL", "R100", "R", "", cs)
-            Exec(cs, "update setupsystem set emailappstatus=@p0, emailappstatussubject=@p1", BodyTemplate, SubjectTemplate)
+            Exec(cs, "update setupsystem set emailappstatus=@p0, emailappstatussubject=@p1", BodyTemplate & " {ResumeFile}", SubjectTemplate)
+            Exec(cs, "update applicant set resumefiletype='pdf'")
             AllCRFunctions.StatusChangedCon("INT", "NEW", "1", c, "CARL", "R100", "S", "Moving on", cs)
             AllCRFunctions.StatusChangedCon("INT", "NEW", "1", c, "CARL", "", "S", "", cs)
         End Using
@@ -64,6 +65,9 @@ Public Class StatusChangeTests
         Assert.Contains("Subject: Status: Doe, Jane Interview R100", sup)
         Assert.Contains("From: " & Addr("CARL", tag), sup)
         Assert.Contains("Jane Doe went New applicant -> Interview by Carl Creator on R100 Welder (Rita Recruiter) <font color=red>Moving on</font> <a href=""http://jobs.example.test/ReqPrint.aspx?adata=", sup)
+        ' the resume file link carries its ids in adata, not the user's password
+        Assert.Contains("<a href=""http://jobs.example.test/AppResumeFileRemote.aspx?adata=", sup)
+        Assert.DoesNotContain("uniqueid=", sup)
         Assert.Equal(2, Rows(cs, "select * from emaillog").Count)
     End Sub
 
@@ -94,5 +98,13 @@ Public Class StatusChangeTests
         Assert.Equal("<input type=hidden name=""username"" value=""carl-eq""><input type=hidden name=""password"" value=""secret""><input type=hidden name=""action"" value=""Delete"">" &
                      "<input type=hidden name=""return_url"" value=""http://jobs.example.test/back""><input type=hidden name=""requisition_number"" value=""" & req & """>" &
                      "<input type=hidden name=""board_id_1"" value=""B1""><input type=hidden name=""board_id_2"" value=""B2"">", Assert.Single(posted))
+        ' a removal that can't be posted leaves the board unstamped and the history still written
+        Exec(cs, "update setupequest set posturl='http://127.0.0.1:1/equest'")
+        Exec(cs, "insert reqequestboards(code,boardid) values('Q2','B3')")
+        Using c = Open(cs), cx = Open(cs)
+            AllCRFunctions.ReqStatusChangedCon("C", "O", "Q2", c, cx, "carl", "")
+        End Using
+        Assert.Equal({"B3|"}, Rows(cs, "select boardid,dateremoved from reqequestboards where code='Q2'"))
+        Assert.Single(Rows(cs, "select * from reqhistory where code='Q2'"))
     End Sub
 End Class

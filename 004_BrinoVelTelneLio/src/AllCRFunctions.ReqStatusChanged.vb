@@ -38,42 +38,53 @@ Partial Public Class AllCRFunctions
                 Dim xCount As Integer = 1
                 Dim cmd0 As New SqlCommand("select * from reqequestboards where rtrim(upper(code))='" & FQ(xReq) & "'", con)
                 Dim rs0 As SqlDataReader
+                Dim cmdStamps As New List(Of SqlCommand)
 
                 rs0 = cmd0.ExecuteReader
                 If rs0.HasRows Then
                     Do While rs0.Read
                         xURL &= "<input type=hidden name=""board_id_" & xCount.ToString & """ value=""" & WebUtility.HtmlEncode(FN(rs0, "boardid")) & """>"
                         xCount += 1
-                        'delete
+                        ' Run below, once the removal has been posted.
                         Dim cmdC As New SqlCommand("update reqequestboards set dateremoved='" & Today.ToString("MM/dd/yyyy") & "' where rtrim(upper(boardid))='" & FQ(FN(rs0, "boardid")) & "' and rtrim(upper(code))='" & FQ(xReq) & "'", conX)
-                        cmdC.ExecuteNonQuery()
+                        cmdStamps.Add(cmdC)
                     Loop
                 End If
                 rs0.Close()
 
                 If xCount > 1 Then
-                    Dim byteArray As Byte()
-                    Dim encode As ASCIIEncoding = New ASCIIEncoding()
-                    byteArray = encode.GetBytes(xURL)
+                    Try
+                        Dim byteArray As Byte()
+                        Dim encode As ASCIIEncoding = New ASCIIEncoding()
+                        byteArray = encode.GetBytes(xURL)
 
-                    Dim requestX As HttpWebRequest
-                    Dim responseX As System.Net.HttpWebResponse
-                    Dim requestStream As Stream
-                    requestX = CType(Net.WebRequest.Create(FindSetupField("posturl", "setupequest", con, "")), HttpWebRequest)
-                    requestX.Method = "POST"
-                    requestX.ContentType = "text/xml"
-                    requestX.ContentLength = byteArray.Length
+                        Dim requestX As HttpWebRequest
+                        Dim responseX As System.Net.HttpWebResponse
+                        Dim requestStream As Stream
+                        requestX = CType(Net.WebRequest.Create(FindSetupField("posturl", "setupequest", con, "")), HttpWebRequest)
+                        requestX.Method = "POST"
+                        requestX.ContentType = "text/xml"
+                        requestX.ContentLength = byteArray.Length
 
-                    requestStream = requestX.GetRequestStream()
-                    requestStream.Write(byteArray, 0, byteArray.Length)
-                    requestStream.Close()
+                        requestStream = requestX.GetRequestStream()
+                        requestStream.Write(byteArray, 0, byteArray.Length)
+                        requestStream.Close()
 
-                    Dim receiveStream As Stream
-                    responseX = CType(requestX.GetResponse, HttpWebResponse)
-                    receiveStream = responseX.GetResponseStream()
-                    Dim reader As New StreamReader(receiveStream)
+                        Dim receiveStream As Stream
+                        responseX = CType(requestX.GetResponse, HttpWebResponse)
+                        receiveStream = responseX.GetResponseStream()
+                        Dim reader As New StreamReader(receiveStream)
 
-                    Dim xResp As String = reader.ReadToEnd
+                        Dim xResp As String = reader.ReadToEnd
+                        reader.Close()
+                        responseX.Close()
+                        For Each cmdC As SqlCommand In cmdStamps
+                            cmdC.ExecuteNonQuery()
+                        Next
+                    Catch ex As Exception
+                        ' A failed post is logged, and the status change is still recorded below.
+                        WriteLogCon(ex, xUser, con)
+                    End Try
                 End If
             End If
         End If
