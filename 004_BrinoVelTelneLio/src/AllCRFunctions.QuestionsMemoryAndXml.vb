@@ -374,8 +374,8 @@ Partial Public Class AllCRFunctions
         Do While True
             l_objWebReq = HttpWebRequest.Create(v_strURL)
             Try
-                ' ASCII encoding turns every non-ASCII character into "?".
-                Dim l_arrPostData As Byte() = ASCIIEncoding.ASCII.GetBytes(l_strPostData)
+                ' Sent as UTF-8, the encoding the content type names.
+                Dim l_arrPostData As Byte() = Encoding.UTF8.GetBytes(l_strPostData)
                 l_objWebReq.Method = "POST"
                 ' ContentLength has to be set before GetRequestStream is called.
                 l_objWebReq.ContentLength = l_arrPostData.Length()

@@ -174,7 +174,7 @@ Public Class Zipcodes
 
             Try
                 '--Convert Our Request String into a Byte Array
-                byteDataArray = System.Text.Encoding.ASCII.GetBytes(strTransactionRequest)
+                byteDataArray = System.Text.Encoding.UTF8.GetBytes(strTransactionRequest)
 
                 '--Set Request Method to POST and set ContentType
                 objWebRequest.Method = "POST"
