@@ -69,6 +69,11 @@ Public Class OnboardingPdfTests
         Assert.True(IsReadOnly(f, "FirstLast") And IsReadOnly(f, "FavoriteColor") And IsReadOnly(f, "Gender"))
         Assert.False(IsReadOnly(f, "Signature"))
         Assert.Equal("Form NEWHIRE.PDF was created by Ann Smith.", Exec(con, "select top 1 prettyhistory from apphistory"))
+        ' without its template the stored copy stays and no history is written
+        Exec(con, "delete from onboardingforms")
+        Assert.False(OnboardingFunctions.CreateOnboardingForm("hr1", "NEWHIRE.PDF", 1, app, con, False))
+        Assert.Equal(1, CInt(Exec(con, "select count(*) from appforms")))
+        Assert.Equal(2, CInt(Exec(con, "select count(*) from apphistory")))
     End Sub
 
     <Fact>

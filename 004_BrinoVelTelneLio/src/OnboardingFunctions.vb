@@ -881,12 +881,15 @@ Public Class OnboardingFunctions
     End Function
     Public Shared Function CreateOnboardingForm(ByVal pUserid As String, ByVal pFilename As String, ByVal pFormSeq As Integer, ByVal pApplnum As String, ByVal pConString As String, ByVal pApplicantView As Boolean) As Boolean
         Dim newfile As Byte() = Nothing
-        PopulateOnboardingForm(pUserid, pFilename, pFormSeq, pApplnum, newfile, pConString, pApplicantView)
+        If Not PopulateOnboardingForm(pUserid, pFilename, pFormSeq, pApplnum, newfile, pConString, pApplicantView) Then Return False
         Dim newAttachSeq As Integer
         Dim con As New SqlConnection(pConString)
         con.Open()
         Try
-            AddFormToAppFormsTable(pUserid, newfile, pFilename, pApplnum, con, newAttachSeq)
+            If Not AddFormToAppFormsTable(pUserid, newfile, pFilename, pApplnum, con, newAttachSeq) Then
+                con.Close()
+                Return False
+            End If
             UpdateAppHistory(pUserid, "Form " & pFilename & " was created", pApplnum, pConString)
         Catch ex As Exception
             WriteLogCon("Unable to create onboarding form:" & pFilename & FixEx(ex), pUserid, con)
