@@ -44,6 +44,9 @@ Public Class SqlBuilderTests
         Assert.StartsWith("InsertTable error", err)
         Assert.False(CRSQLFunctions.InsertUpdateTable(cs, "reqexport", {"nosuch"}, {"x"}, "code", key, seq, err))
         Assert.Contains("nosuch", err)
+        ' a key column that isn't there is an error, not a missing row to insert
+        Assert.ThrowsAny(Of Exception)(Function() CRSQLFunctions.InsertUpdateTable(cs, "reqexport", {"code"}, {"R9"}, "nokey", key, seq, err))
+        Assert.Equal(0, CInt(Exec(cs, "select count(*) from reqexport")))
         Assert.False(CRSQLFunctions.InsertToTable(cs, "reqexport", {"nosuch"}, {"x"}, err))
         Assert.Contains("nosuch", err)
         Assert.False(CRSQLFunctions.DeleteFromTable(cs, "reqexport", {}, {}, err))

@@ -66,6 +66,8 @@ Public Class CRSQLFunctions
             dr.Close()
             Return tExists
         Catch ex As Exception
+            ' A failed query is passed on: False would send the caller down the insert path.
+            Throw
         End Try
     End Function
 
